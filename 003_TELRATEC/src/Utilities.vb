@@ -2247,7 +2247,7 @@ erreur1:
             If IsNothing(pZipFileContent) Then Return False
             If SpaceIfNull(pOutputPath).Trim = "" Then Return False
 
-            Using zip1 As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(pZipFileContent)
+            Using zip1 As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(New MemoryStream(pZipFileContent))
                 Dim xEnt As Ionic.Zip.ZipEntry
                 For Each xEnt In zip1
                     xEnt.Extract(pOutputPath, Ionic.Zip.ExtractExistingFileAction.OverwriteSilently)
