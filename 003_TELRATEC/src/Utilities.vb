@@ -232,6 +232,7 @@ Public Class Utilities
     End Function
 
     Public Shared Function Get_Log_Path() As String
+        If System.Environment.GetFolderPath(System.Environment.SpecialFolder.System) = "" Then Return System.IO.Path.Combine(System.IO.Path.GetTempPath(), "TELRATECSoft_Logs")
         Get_Log_Path = System.IO.Path.GetDirectoryName(System.Environment.GetFolderPath(System.Environment.SpecialFolder.System))
         Get_Log_Path = System.IO.Path.Combine(Get_Log_Path, "temp")
         Get_Log_Path = System.IO.Path.Combine(Get_Log_Path, "TELRATECSoft_Logs")
@@ -2368,7 +2369,7 @@ erreur1:
                     '* DO NOT LOG PASSWORD AND PARAMETERS! *
                     '***************************************
 
-                    resLic.ValuesReady = True
+                    resLic.ValuesReady = (xExceptionMessage = "")
                     Return resLic
                 End If
             Catch ex As Exception
