@@ -1,7 +1,6 @@
 using System;
 using System.Collections;
 using Org.BouncyCastle.Asn1;
-using Org.BouncyCastle.Asn1.Ess;
 using Org.BouncyCastle.Asn1.Cms;
 using Org.BouncyCastle.Asn1.X509;
 using Org.BouncyCastle.Asn1.Esf;
