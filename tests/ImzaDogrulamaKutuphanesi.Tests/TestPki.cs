@@ -1,0 +1,65 @@
+using System;
+using System.Collections;
+using System.IO;
+using Org.BouncyCastle.Cms;
+using Org.BouncyCastle.X509;
+using Org.BouncyCastle.X509.Store;
+using TrustServices;
+using Xunit;
+
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace ImzaDogrulamaKutuphanesi.Tests
+{
+    /// <summary>
+    /// The test PKI (RSA root, sub-root, signers) of the trust-services stand-in, started once on a
+    /// free 127.0.0.1 port, with a folder holding the root and sub-root as trusted roots.
+    /// </summary>
+    internal static class TestPki
+    {
+        private static TrustServer server;
+
+        internal static TrustServer Server
+        {
+            get
+            {
+                if (server == null)
+                {
+                    server = new TrustServer(0);
+                    server.Start();
+                }
+                return server;
+            }
+        }
+
+        internal static TestCA CA { get { return Server.CA; } }
+
+        /// <summary>A folder with the DER files of the given certificates (default: root and sub-root).</summary>
+        internal static string RootsFolder(params X509Certificate[] certs)
+        {
+            if (certs.Length == 0) certs = new[] { CA.Root.Certificate, CA.SubRoot.Certificate };
+            string dir = Path.Combine(Path.GetTempPath(), "imza-kokler-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(dir);
+            for (int i = 0; i < certs.Length; i++)
+                File.WriteAllBytes(Path.Combine(dir, i + ".cer"), certs[i].GetEncoded());
+            return dir;
+        }
+
+        /// <summary>CMS SignedData (SHA-256 with RSA) by the signer, attached or detached, carrying the given certificates.</summary>
+        internal static byte[] Sign(IssuedCertificate signer, byte[] data, bool attached, params X509Certificate[] certs)
+        {
+            CmsSignedDataGenerator g = Generator(signer, certs);
+            return g.Generate(new CmsProcessableByteArray(data), attached).GetEncoded();
+        }
+
+        internal static CmsSignedDataGenerator Generator(IssuedCertificate signer, params X509Certificate[] certs)
+        {
+            CmsSignedDataGenerator g = new CmsSignedDataGenerator();
+            g.AddSigner(signer.PrivateKey, signer.Certificate, CmsSignedGenerator.DigestSha256);
+            ArrayList all = new ArrayList { signer.Certificate };
+            all.AddRange(certs);
+            g.AddCertificates(X509StoreFactory.Create("Certificate/Collection", new X509CollectionStoreParameters(all)));
+            return g;
+        }
+    }
+}
