@@ -2614,7 +2614,7 @@ erreur1:
             End If
         End If
         If xTagCleanLoc > -1 Then
-            xTagString = xTagString.Substring(0, xTagCleanLoc)
+            xTagString = xTagString.Substring(0, xTagCleanLoc).Trim
         End If
 
         Try
