@@ -105,8 +105,15 @@ namespace TrustServices
         {
             return Issue(SubRoot, subjectDn, false, SubRootCertUrl, SubRootCrlUrl, g =>
             {
-                g.AddExtension(X509Extensions.KeyUsage, true, new KeyUsage(KeyUsage.DigitalSignature | KeyUsage.NonRepudiation));
                 if (extensions != null) extensions(g);
+                try
+                {
+                    g.AddExtension(X509Extensions.KeyUsage, true, new KeyUsage(KeyUsage.DigitalSignature | KeyUsage.NonRepudiation));
+                }
+                catch (ArgumentException)
+                {
+                    // the caller gave its own KeyUsage
+                }
             });
         }
 

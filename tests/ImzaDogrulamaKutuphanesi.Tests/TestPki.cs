@@ -1,7 +1,11 @@
 using System;
 using System.Collections;
 using System.IO;
+using Org.BouncyCastle.Asn1;
+using Org.BouncyCastle.Asn1.Ess;
+using Org.BouncyCastle.Asn1.X509;
 using Org.BouncyCastle.Cms;
+using Org.BouncyCastle.Security;
 using Org.BouncyCastle.X509;
 using Org.BouncyCastle.X509.Store;
 using TrustServices;
@@ -52,10 +56,38 @@ namespace ImzaDogrulamaKutuphanesi.Tests
             return g.Generate(new CmsProcessableByteArray(data), attached).GetEncoded();
         }
 
+        /// <summary>ESS signing-certificate v2 (which the library requires) and signing time.</summary>
+        internal static Org.BouncyCastle.Asn1.Cms.AttributeTable SignedAttributes(IssuedCertificate signer)
+        {
+            X509Certificate c = signer.Certificate;
+            EssCertIDv2 id = new EssCertIDv2(DigestUtilities.CalculateDigest("SHA256", c.GetEncoded()),
+                new IssuerSerial(new GeneralNames(new GeneralName(c.IssuerDN)), new DerInteger(c.SerialNumber)));
+            Asn1EncodableVector v = new Asn1EncodableVector();
+            v.Add(new Org.BouncyCastle.Asn1.Cms.Attribute(PkcsObjectIdentifiersSigningCertificateV2, new DerSet(new SigningCertificateV2(new[] { id }))));
+            v.Add(new Org.BouncyCastle.Asn1.Cms.Attribute(Org.BouncyCastle.Asn1.Cms.CmsAttributes.SigningTime, new DerSet(new Org.BouncyCastle.Asn1.Cms.Time(DateTime.UtcNow))));
+            return new Org.BouncyCastle.Asn1.Cms.AttributeTable(v);
+        }
+
+        private static readonly DerObjectIdentifier PkcsObjectIdentifiersSigningCertificateV2 = new DerObjectIdentifier("1.2.840.113549.1.9.16.2.47");
+
+        /// <summary>The signature with a counter-signature by counterSigner on its first signer.</summary>
+        internal static byte[] CounterSign(byte[] signature, IssuedCertificate counterSigner)
+        {
+            CmsSignedData sd = new CmsSignedData(signature);
+            SignerInformation first = null;
+            foreach (SignerInformation si in sd.GetSignerInfos().GetSigners()) { first = si; break; }
+            SignerInformationStore counter = Generator(counterSigner).GenerateCounterSigners(first);
+            SignerInformation withCounter = SignerInformation.AddCounterSigners(first, counter);
+            CmsSignedData replaced = CmsSignedData.ReplaceSigners(sd, new SignerInformationStore(withCounter));
+            IX509Store certs = X509StoreFactory.Create("Certificate/Collection", new X509CollectionStoreParameters(
+                new ArrayList(sd.GetCertificates("Collection").GetMatches(null)) { counterSigner.Certificate }));
+            return CmsSignedData.ReplaceCertificatesAndCrls(replaced, certs, null, null).GetEncoded();
+        }
+
         internal static CmsSignedDataGenerator Generator(IssuedCertificate signer, params X509Certificate[] certs)
         {
             CmsSignedDataGenerator g = new CmsSignedDataGenerator();
-            g.AddSigner(signer.PrivateKey, signer.Certificate, CmsSignedGenerator.DigestSha256);
+            g.AddSigner(signer.PrivateKey, signer.Certificate, CmsSignedGenerator.DigestSha256, SignedAttributes(signer), null);
             ArrayList all = new ArrayList { signer.Certificate };
             all.AddRange(certs);
             g.AddCertificates(X509StoreFactory.Create("Certificate/Collection", new X509CollectionStoreParameters(all)));
