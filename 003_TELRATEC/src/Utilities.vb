@@ -239,6 +239,7 @@ Public Class Utilities
     End Function
 
     Public Shared Function Get_Log_Path_Agent() As String
+        If System.Environment.GetEnvironmentVariable("TEMP") Is Nothing Then Return Get_Log_Path()
         Get_Log_Path_Agent = System.Environment.GetEnvironmentVariable("TEMP")
         Get_Log_Path_Agent = System.IO.Path.Combine(Get_Log_Path_Agent, "TELRATECSoft_Logs")
     End Function

@@ -5,6 +5,7 @@ Imports System.Net.Sockets
 ''' The licence check against the always-refusing dongle server stand-in, which the client finds through
 ''' TELRATECSoft\TELRATECDongleServer.ini (under Mono the TELRATECSoft folder lies in the current directory).
 ''' </summary>
+<Collection("Log")>
 Public Class LicenceTests
     Implements IDisposable
 

@@ -1,5 +1,7 @@
 Imports TELRATEC
 
+' The licence client logs too: both classes run in one collection, one after the other.
+<Collection("Log")>
 Public Class LoggingTests
 
     <Fact>
@@ -14,9 +16,11 @@ Public Class LoggingTests
 
         Utilities.Log("TestApp", Utilities.enumLogFileTypes.MONTHLY, lMark & "-monthly", "MON_")
         Utilities.Simple_Log(lMark & "-simple")
+        Utilities.Log("Agent", lMark & "-agent")
         Dim lFiles As String() = Directory.GetFiles(Utilities.Get_Log_Path())
         Assert.Contains(lFiles, Function(f) Path.GetFileName(f).StartsWith("MON_MONTHLY_") AndAlso File.ReadAllText(f).Contains(lMark & "-monthly"))
         Assert.Contains(lFiles, Function(f) Path.GetFileName(f).StartsWith("ENV_SIMPLE_") AndAlso File.ReadAllText(f).Contains(lMark & "-simple"))
+        Assert.Contains(Directory.GetFiles(Utilities.Get_Log_Path_Agent()), Function(f) Path.GetFileName(f).StartsWith("AgentREGULAR_") AndAlso File.ReadAllText(f).Contains(lMark & "-agent"))
 
         Dim lErr As String = Nothing
         Assert.False(Utilities.Delete_Log_File("../" & lName, lErr))
