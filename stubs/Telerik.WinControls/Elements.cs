@@ -65,12 +65,21 @@ namespace Telerik.WinControls.UI
 
         internal override ToolStripItem CreateView()
         {
-            ToolStripTextBox box = new ToolStripTextBox();
+            ToolStripTextBox box = new SizedTextBox();
             box.TextBox.KeyPress += (s, e) => KeyPress?.Invoke(this, e);
             box.TextBox.KeyDown += (s, e) => KeyDown?.Invoke(this, e);
             box.TextBox.MouseDown += (s, e) => MouseDown?.Invoke(this, e);
             box.TextBox.TextChanged += (s, e) => text = box.TextBox.Text;
             return box;
+        }
+
+        /// <summary>Keeps the width given by Bounds and MinSize in the strip's layout too.</summary>
+        private class SizedTextBox : ToolStripTextBox
+        {
+            public override Size GetPreferredSize(Size constrainingSize)
+            {
+                return AutoSize ? base.GetPreferredSize(constrainingSize) : Size;
+            }
         }
 
         internal override void Refresh()

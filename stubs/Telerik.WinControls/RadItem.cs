@@ -82,8 +82,11 @@ namespace Telerik.WinControls
             }
             if (!autoSize && bounds.Width > 0)
             {
+                Size size = new Size(Math.Max(bounds.Width, minSize.Width), Math.Max(bounds.Height, minSize.Height));
+                ToolStripControlHost hosted = view as ToolStripControlHost;
+                if (hosted != null) hosted.Control.Size = size;
                 view.AutoSize = false;
-                view.Size = new Size(Math.Max(bounds.Width, minSize.Width), Math.Max(bounds.Height, minSize.Height));
+                view.Size = size;
             }
         }
     }

@@ -153,10 +153,11 @@ namespace Telerik.WinControls.UI
             Box = new GroupBox();
             strip.GripStyle = ToolStripGripStyle.Hidden;
             strip.Dock = DockStyle.None;
+            strip.AutoSize = false;
             strip.CanOverflow = false;
             strip.ImageScalingSize = new Size(32, 32);
             strip.Location = new Point(4, 18);
-            strip.SizeChanged += (s, e) => Fit();
+            strip.Layout += (s, e) => Fit();
             Box.Controls.Add(strip);
             Items = new RadItemCollection(ItemsChanged);
         }
@@ -179,11 +180,21 @@ namespace Telerik.WinControls.UI
             Fit();
         }
 
+        /// <summary>Sizes the strip and the box to the elements shown, in a row or, for Vertical, in a column.</summary>
         private void Fit()
         {
-            Size size = strip.GetPreferredSize(Size.Empty);
-            if (strip.Size != size) strip.Size = size;
-            Box.Size = new Size(Math.Max(size.Width + 8, 60), size.Height + 24);
+            bool vertical = orientation == Orientation.Vertical;
+            int width = 0, height = 0;
+            foreach (ToolStripItem item in strip.Items)
+            {
+                if (!item.Available) continue;
+                Size size = (item.AutoSize ? item.GetPreferredSize(Size.Empty) : item.Size) + item.Margin.Size;
+                width = vertical ? Math.Max(width, size.Width) : width + size.Width;
+                height = vertical ? height + size.Height : Math.Max(height, size.Height);
+            }
+            Size stripSize = new Size(width + strip.Padding.Horizontal + 4, height + strip.Padding.Vertical + 4);
+            if (strip.Size != stripSize) strip.Size = stripSize;
+            Box.Size = new Size(Math.Max(stripSize.Width + 8, 60), stripSize.Height + 24);
         }
 
         /// <summary>Hidden keeps the group's place empty; Collapsed removes it.</summary>
