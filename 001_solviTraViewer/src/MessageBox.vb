@@ -4,23 +4,23 @@ Imports System.Windows.Forms
 Imports Telerik.WinControls
 
 
-Public Class solviTra
+Namespace Global.solviTra
     ''' <summary>
     ''' Every overload passes frmSafeVision2 as the owner, so the Telerik box opens over that
     ''' form.
     ''' </summary>
     Public Class MessageBox
         Public Shared Sub Show(ByVal text As String)
-            RadMessageBox.Show(frmSafeVision2, text)
+            RadMessageBox.Show(Global.solviTra.Viewer.My.MyProject.Forms.frmSafeVision2, text)
         End Sub
         Public Shared Sub Show(ByVal text As String, ByVal caption As String)
-            RadMessageBox.Show(frmSafeVision2, text, caption)
+            RadMessageBox.Show(Global.solviTra.Viewer.My.MyProject.Forms.frmSafeVision2, text, caption)
         End Sub
         ''' <summary>
         ''' No return type is declared, so the dialog result comes back as Object.
         ''' </summary>
         Public Shared Function Show(ByVal text As String, ByVal caption As String, ByVal icon As RadMessageIcon)
-            Return RadMessageBox.Show(frmSafeVision2, text, caption, MessageBoxButtons.OK, icon)
+            Return RadMessageBox.Show(Global.solviTra.Viewer.My.MyProject.Forms.frmSafeVision2, text, caption, MessageBoxButtons.OK, icon)
         End Function
 
         ''' <summary>
@@ -29,11 +29,11 @@ Public Class solviTra
         ''' </summary>
         Public Shared Function Show(ByVal text As String, ByVal caption As String, ByVal icon As RadMessageIcon, ByVal showCancelButton As Boolean) As Windows.Forms.DialogResult
             If showCancelButton Then
-                Return RadMessageBox.Show(frmSafeVision2, text, caption, MessageBoxButtons.YesNoCancel, icon, MessageBoxDefaultButton.Button3)
+                Return RadMessageBox.Show(Global.solviTra.Viewer.My.MyProject.Forms.frmSafeVision2, text, caption, MessageBoxButtons.YesNoCancel, icon, MessageBoxDefaultButton.Button3)
             Else
-                Return RadMessageBox.Show(frmSafeVision2, text, caption, MessageBoxButtons.YesNo, icon, MessageBoxDefaultButton.Button2)
+                Return RadMessageBox.Show(Global.solviTra.Viewer.My.MyProject.Forms.frmSafeVision2, text, caption, MessageBoxButtons.YesNo, icon, MessageBoxDefaultButton.Button2)
             End If
         End Function
 
     End Class
-End Class
+End Namespace

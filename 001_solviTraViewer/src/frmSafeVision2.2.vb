@@ -12,6 +12,13 @@ Partial Public Class frmSafeVision2
 
     Public WithEvents txtLog As Telerik.WinControls.UI.RadTextBox
 
+    ''' <summary>
+    ''' Appends one line to the log panel.
+    ''' </summary>
+    Private Sub Log(pMessage As String)
+        txtLog.AppendText(pMessage & Environment.NewLine)
+    End Sub
+
 #Region "Localization"
     Private Shared gSplash As frmSplashScreen = Nothing
     Friend Shared gRegisterOnly As Boolean = False

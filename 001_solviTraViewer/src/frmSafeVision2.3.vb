@@ -209,6 +209,7 @@ Partial Public Class frmSafeVision2
             End If
 
 
+            gDocumentURL = URL
             If Get_File(URL) = False Then
                 If Not IsNothing(gSplash) Then
                     gSplash.Close()

@@ -620,6 +620,7 @@ Partial Public Class frmSafeVision2
         ' Set to -1 so the first button click after a page change works out the annotations on the
         ' new page.
         gMostRecentlyFoundAnnotationPageNo = -1 ' Page değiştikten sonra ilk buton click da aktif sayfadaki annotation lar hesaplansın..
+        gMostRecentlyFoundRedactionPageNo = -1
 
     End Sub
     ''' <summary>

@@ -441,7 +441,7 @@ Partial Public Class frmSafeVision2
         vBorderColorRepresentation = String.Empty
         vTextColorRepresentation = String.Empty
         vTransparencyPercentRepresentation = String.Empty
-        If annotation.Type = PDFAnnotationType.Text Then
+        If annotation.Type = PDFAnnotationType.Text OrElse (annotation.Type = PDFAnnotationType.Stamp AndAlso CType(annotation, PDFStampAnnotation).IconName = "note") Then
             Dim stampAnnot As PDFStampAnnotation = CType(annotation, PDFStampAnnotation)
             vAnnotationType = "note"
             vAnnotationID = CType(stampAnnot, PDFMarkupAnnotation).Subject

@@ -247,7 +247,7 @@ Partial Public Class frmSafeVision2
         annotation.position.x = (rectangle.LLX * 100) / pdfDocument.Pages.Item(pagenumber).Width
         annotation.position.w = (rectangle.Width * 100) / pdfDocument.Pages.Item(pagenumber).Width
         annotation.position.h = (rectangle.Height * 100) / pdfDocument.Pages.Item(pagenumber).Height
-        annotation.position.y = (pdfDocument.Pages(annotation.pagenumber).Height - rectangle.LLY - ((annotation.position.h / 100.0) * pdfDocument.Pages(annotation.pagenumber).Height)) * 100 / pdfDocument.Pages(annotation.pagenumber).Height
+        annotation.position.y = (pdfDocument.Pages(pagenumber).Height - rectangle.LLY - ((annotation.position.h / 100.0) * pdfDocument.Pages(pagenumber).Height)) * 100 / pdfDocument.Pages(pagenumber).Height
         Return annotation
     End Function
 
@@ -518,6 +518,157 @@ Partial Public Class frmSafeVision2
         Else
             gRedactionMode = False
             readerPage.WorkMode = UserInteractiveWorkMode.Selection
+        End If
+    End Sub
+
+    Private Sub Toggle_All_Redactions(ByVal is_visible As Boolean)
+        Dim lPage As PDFPage
+        Dim lAnnot As PDFAnnotation
+        For Each lPage In pdfDocument.Pages
+            For Each lAnnot In lPage.Annotations
+                If Is_SafeVision_Markup(lAnnot) = True AndAlso Is_Redaction_Type(lAnnot) = True Then
+                    Dim lRectAnnot As Annotations.PDFRectangleAnnotation = lAnnot
+                    If is_visible = False Then
+                        lRectAnnot.Flags = Annotations.PDFAnnotationFlags.Hidden
+                    Else
+                        lRectAnnot.Flags = gDefaultRedactionFlags
+                    End If
+
+                End If
+            Next
+        Next
+
+        readerPage.Refresh()
+        If is_visible = False Then
+            btnAddRedaction.Tag = btnAddRedaction.Enabled
+            btnEditRedaction.Tag = btnEditRedaction.Enabled
+            btnAddRedaction.Enabled = False
+            btnEditRedaction.Enabled = False
+        Else
+            If IsNothing(btnAddRedaction.Tag) OrElse btnAddRedaction.Tag.ToString() = "" Then
+                btnAddRedaction.Tag = True
+            End If
+            If IsNothing(btnEditRedaction.Tag) OrElse btnEditRedaction.Tag.ToString() = "" Then
+                btnEditRedaction.Tag = True
+            End If
+            btnAddRedaction.Enabled = Convert.ToBoolean(btnAddRedaction.Tag) AndAlso gAddRedactionButtonEnabled
+            btnEditRedaction.Enabled = Convert.ToBoolean(btnEditRedaction.Tag) AndAlso gEditRedactionButtonEnabled
+
+        End If
+        Set_Status_Note()
+
+    End Sub
+
+    ''' <summary>
+    ''' Leaves the given tool toggles On and turns every other drawing, stamp and redaction tool
+    ''' Off; Nothing turns them all Off. The Off branches of the turned-off tools reset the work
+    ''' mode, so the mode the pressed tool set is kept (edit redaction sets none).
+    ''' </summary>
+    Private Sub ToggleOffOtherButton(pButtons As List(Of Telerik.WinControls.UI.RadToggleButtonElement))
+        Dim workMode As UserInteractiveWorkMode = readerPage.WorkMode
+        For Each btn As Telerik.WinControls.UI.RadToggleButtonElement In New Telerik.WinControls.UI.RadToggleButtonElement() {
+                btnAddNote, btnAddText, btnAddRectangle, btnAddEllipse, btnAddLine, btnAddArrow, btnAddDraw, btnAddHighlight,
+                btnAddS_Approved, btnAddS_Rejected, btnAddS_Private, btnAddS_Secret, btnAddS_Draft, btnAddS_Final,
+                btnAddS_Attention, btnAddS_ControlledCopy, btnAddS_FYI, btnAddRedaction, btnEditRedaction}
+            Dim state As Enumerations.ToggleState = Enumerations.ToggleState.Off
+            If pButtons IsNot Nothing AndAlso pButtons.Contains(btn) Then state = Enumerations.ToggleState.On
+            If btn.ToggleState <> state Then btn.ToggleState = state
+        Next
+        If pButtons IsNot Nothing Then
+            gRedactionMode = btnAddRedaction.ToggleState = Enumerations.ToggleState.On OrElse btnEditRedaction.ToggleState = Enumerations.ToggleState.On
+            If Not pButtons.Contains(btnEditRedaction) Then readerPage.WorkMode = workMode
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' On means the annotations are hidden, as Set_Status_Note reads it.
+    ''' </summary>
+    Private Sub btnToggleAnnotations_ToggleStateChanged(sender As Object, args As Telerik.WinControls.UI.StateChangedEventArgs) Handles btnToggleAnnotations.ToggleStateChanged
+        If args.ToggleState = Enumerations.ToggleState.On Then
+            Toggle_All_Annotations(False)
+            btnToggleAnnotations.Image = imgAnnotationsOff.Image
+        Else
+            Toggle_All_Annotations(True)
+            btnToggleAnnotations.Image = imgAnnotationsOn.Image
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' On means the redactions are hidden, as Set_Status_Note reads it.
+    ''' </summary>
+    Private Sub btnToggleRedactions_ToggleStateChanged(sender As Object, args As Telerik.WinControls.UI.StateChangedEventArgs) Handles btnToggleRedactions.ToggleStateChanged
+        If args.ToggleState = Enumerations.ToggleState.On Then
+            Toggle_All_Redactions(False)
+            btnToggleRedactions.Image = imgRedactionsOff.Image
+        Else
+            Toggle_All_Redactions(True)
+            btnToggleRedactions.Image = imgRedactionsOn.Image
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The twin of btnNextAnnotation_Click for pages holding a redaction.
+    ''' </summary>
+    Private Sub btnNextRedaction_Click(sender As Object, e As EventArgs) Handles btnNextRedaction.Click
+        Dim curPageNo As Integer = readerPage.PageNumber
+        For i As Integer = curPageNo To pdfDocument.Pages.Count - 1
+            For Each ann As PDFAnnotation In pdfDocument.Pages(i).Annotations
+                If (gMostRecentlyFoundRedactionPageNo <> i _
+                    AndAlso Is_SafeVision_Markup(ann) _
+                    AndAlso Is_Redaction_Type(ann) = True) Then
+                    readerPage.PageNumber = i
+                    readerPage.Refresh()
+                    gMostRecentlyFoundRedactionPageNo = i
+                    Exit Sub
+                End If
+            Next
+        Next
+        For i As Integer = 0 To readerPage.PageNumber - 1
+            For Each ann As PDFAnnotation In pdfDocument.Pages(i).Annotations
+                If (gMostRecentlyFoundRedactionPageNo <> i _
+                    AndAlso Is_SafeVision_Markup(ann) _
+                    AndAlso Is_Redaction_Type(ann) = True) Then
+                    readerPage.PageNumber = i
+                    readerPage.Refresh()
+                    gMostRecentlyFoundRedactionPageNo = i
+                    Exit Sub
+                End If
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Loads the document and its markup from the server again; changes not posted are dropped.
+    ''' </summary>
+    Private Sub btnReload_Click(sender As Object, e As EventArgs) Handles btnReload.Click
+        If String.IsNullOrEmpty(gDocumentURL) Then Return
+        gAnnotations_Modified = False
+        gRedactions_Modified = False
+        gAnnotations_InThisSession_Created.Clear()
+        gAnnotations_InThisSession_Deleted.Clear()
+        Get_File(gDocumentURL)
+    End Sub
+
+    ''' <summary>
+    ''' Keys for what the ribbon offers; each goes through its button, so the same privilege
+    ''' checks apply.
+    ''' </summary>
+    Private Sub frmSafeVision2_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
+        Dim button As Telerik.WinControls.UI.RadButtonElement = Nothing
+        Select Case e.KeyData
+            Case Keys.PageDown : button = btnNext
+            Case Keys.PageUp : button = btnPrevious
+            Case Keys.Control Or Keys.Home : button = btnFirst
+            Case Keys.Control Or Keys.End : button = btnLast
+            Case Keys.Control Or Keys.Add, Keys.Control Or Keys.Oemplus : button = btnZoomIn
+            Case Keys.Control Or Keys.Subtract, Keys.Control Or Keys.OemMinus : button = btnZoomOut
+            Case Keys.F3 : button = btnSearch
+            Case Keys.Control Or Keys.P : button = btnPrint
+            Case Keys.Control Or Keys.S : button = btnSave
+        End Select
+        If button IsNot Nothing AndAlso button.Enabled Then
+            e.Handled = True
+            button.PerformClick()
         End If
     End Sub
 

@@ -166,6 +166,35 @@ Partial Public Class frmSafeVision2
     Private gVisitedResults As List(Of String)
     Private gLastSearchValue As String
     Private gSelectedTheme As String
+    Private gDocumentURL As String
+
+    Private Enum enViewModes
+        FIT_WIDTH = 1
+        FIT_HEIGHT = 2
+        FIT_ALL = 3
+        NONE = 4
+    End Enum
+
+    Private Enum enumStamps
+        NONE = 0
+        APPROVED = 1
+        REJECTED = 2
+        [PRIVATE] = 3
+        SECRET = 4
+        DRAFT = 5
+        FINAL = 6
+        ATTENTION = 7
+        CONTROLLED_COPY = 8
+        FYI = 9
+    End Enum
+
+    ' Privilege bits of the ticket (field 1) checked by name.
+    Private Enum enumPrivilege
+        privExportAsImage = 8
+        privPrintDocument = 32
+        privAnnotate = 512
+        privManageRedactions = 8192
+    End Enum
 
     'Constant strings
     Private Const VIEWER_TICKET_EXTENSION As String = ".envt"
