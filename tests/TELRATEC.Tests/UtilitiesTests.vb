@@ -226,6 +226,19 @@ Public Class UtilitiesTests
         ' outside an ASP.NET session the stopwatch has nowhere to keep its start
         Utilities.Stopwatch_Start()
         Assert.Equal("No sessions found", Utilities.Stopwatch_Stop())
+        Dim lContext As New System.Web.HttpContext(New System.Web.HttpRequest("", "http://127.0.0.1/", ""), New System.Web.HttpResponse(New StringWriter()))
+        System.Web.SessionState.SessionStateUtility.AddHttpSessionStateToContext(lContext, New System.Web.SessionState.HttpSessionStateContainer("s1",
+            New System.Web.SessionState.SessionStateItemCollection(), New System.Web.HttpStaticObjectsCollection(), 20, True,
+            System.Web.HttpCookieMode.UseCookies, System.Web.SessionState.SessionStateMode.InProc, False))
+        System.Web.HttpContext.Current = lContext
+        Try
+            Assert.Equal("No value, use Stopwatch_Start first!", Utilities.Stopwatch_Stop())
+            Utilities.Stopwatch_Start()
+            Threading.Thread.Sleep(20)
+            Assert.Matches("^0\.\d\d secs$", Utilities.Stopwatch_Stop())
+        Finally
+            System.Web.HttpContext.Current = Nothing
+        End Try
         Assert.Equal("UtilitiesTests" & vbTab & ":" & vbTab & "Void DurationsStopwatchAndStackTrace()",
                      Utilities.Get_Stack_Trace_Info(Nothing, New List(Of String) From {"RuntimeMethodInfo"}))
         Assert.DoesNotContain("UtilitiesTests", Utilities.Get_Stack_Trace_Info(New List(Of String) From {"UtilitiesTests"}))
