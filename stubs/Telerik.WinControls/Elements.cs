@@ -3,6 +3,7 @@
 // through a Windows Forms ToolStripItem.
 using System;
 using System.Collections.ObjectModel;
+using System.ComponentModel;
 using System.Drawing;
 using System.Windows.Forms;
 using Telerik.WinControls.Enumerations;
@@ -125,7 +126,7 @@ namespace Telerik.WinControls.UI
     }
 
     /// <summary>A drop-down list of texts; selecting another entry, by the user or by code, raises SelectedIndexChanged.</summary>
-    public class RadDropDownListElement : RadItem
+    public class RadDropDownListElement : RadItem, ISupportInitialize
     {
         private int selectedIndex = -1;
         private bool syncing;
@@ -205,6 +206,9 @@ namespace Telerik.WinControls.UI
             combo.SelectedIndexChanged += (s, e) => { if (!syncing) SelectedIndex = combo.SelectedIndex; };
             return combo;
         }
+
+        void ISupportInitialize.BeginInit() { }
+        void ISupportInitialize.EndInit() { }
 
         private void ItemsChanged()
         {
