@@ -81,7 +81,7 @@ Module Program
         Dim lServer As New DongleServer(lPort)
         lServer.Start()
         Console.WriteLine("DongleServer (always refuses) listening on 127.0.0.1:" & lServer.Port & "; Enter stops it.")
-        Console.ReadLine()
+        If Console.ReadLine() Is Nothing Then Thread.Sleep(Timeout.Infinite) ' no console input: run until killed
         lServer.Stop()
     End Sub
 

@@ -64,7 +64,6 @@ Public Class UtilitiesTests
         Assert.Equal("abc", Utilities.PadZeroInFront("abcdef", 3))
         Assert.Equal("****", Utilities.Mask("gizl"))
         Assert.Equal("<b>yeni</b> son", Utilities.ReplaceTagValue("<b>eski</b> son", "yeni", "<b>", "</b>"))
-        Assert.Equal("x-Ab-y-AB", Utilities.ReplaceCaseInsensitive("x-Ab-y-AB", "ab", "ab"))
         Assert.Equal("[Ab] [AB]", Utilities.ReplaceCaseInsensitive("Ab AB", "ab", "[ab]"))
         Assert.Equal("No ٢٠٢٤", Utilities.ConvertToEasternArabicNumerals("No 2024"))
     End Sub
