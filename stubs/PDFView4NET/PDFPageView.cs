@@ -81,6 +81,7 @@ namespace O2S.Components.PDFView4NET
         private double _pictureScale;
         private byte[] _pictureBytes;
         private bool _programmaticScroll;
+        private bool _zooming;
 
         private PDFSearchTextResultCollection _searchResults;
         private int _searchIndex = -1;
@@ -264,8 +265,16 @@ namespace O2S.Components.PDFView4NET
         private void SetZoom(double value)
         {
             _zoom = Math.Max(1, value);
-            Relayout();
-            PageNumber = _pageNumber;
+            _zooming = true;
+            try
+            {
+                Relayout();
+                PageNumber = _pageNumber;
+            }
+            finally
+            {
+                _zooming = false;
+            }
         }
 
         private void ApplyZoomMode()
@@ -363,7 +372,8 @@ namespace O2S.Components.PDFView4NET
         protected override void OnResize(EventArgs e)
         {
             base.OnResize(e);
-            if (_zoomMode != PDFZoomMode.None) ApplyZoomMode();
+            // Scroll bars coming and going while the zoom is being set resize the view: that must not fit again.
+            if (_zoomMode != PDFZoomMode.None && !_zooming) ApplyZoomMode();
         }
 
         private void ClearPictures()

@@ -4,13 +4,12 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Globalization;
 using System.IO;
+using System.IO.Compression;
 using System.Linq;
 using System.Text;
 using O2S.Components.PDFView4NET.Annotations;
 using O2S.Components.PDFView4NET.Graphics;
-using PdfSharp.Drawing;
 using PdfSharp.Pdf;
-using PdfSharp.Pdf.Filters;
 using PdfSharp.Pdf.IO;
 
 namespace O2S.Components.PDFView4NET
@@ -294,9 +293,27 @@ namespace O2S.Components.PDFView4NET
             image.Elements.SetName("/ColorSpace", colorSpace);
             image.Elements.SetInteger("/BitsPerComponent", 8);
             image.Elements.SetName("/Filter", "/FlateDecode");
-            image.CreateStream(Filtering.FlateDecode.Encode(samples));
+            image.CreateStream(Zlib(samples));
             pdf.Internals.AddObject(image);
             return image;
+        }
+
+        /// <summary>zlib data for /FlateDecode (header, deflate, Adler-32), written here since the packaged encoder's checksum comes out wrong under Mono.</summary>
+        private static byte[] Zlib(byte[] data)
+        {
+            var ms = new MemoryStream();
+            ms.WriteByte(0x78);
+            ms.WriteByte(0x9C);
+            using (var deflate = new DeflateStream(ms, CompressionLevel.Optimal, true)) deflate.Write(data, 0, data.Length);
+            uint a = 1, b = 0;
+            foreach (byte x in data)
+            {
+                a = (a + x) % 65521;
+                b = (b + a) % 65521;
+            }
+            uint adler = (b << 16) | a;
+            ms.Write(new[] { (byte)(adler >> 24), (byte)(adler >> 16), (byte)(adler >> 8), (byte)adler }, 0, 4);
+            return ms.ToArray();
         }
 
         private static void SetText(PdfDictionary.DictionaryElements e, string key, string value)

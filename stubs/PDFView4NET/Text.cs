@@ -106,9 +106,8 @@ namespace O2S.Components.PDFView4NET.Text
         private static bool NeedsSpace(Letter previous, Letter next)
         {
             if (string.IsNullOrWhiteSpace(previous.Value) || string.IsNullOrWhiteSpace(next.Value)) return false;
-            if (Math.Abs(previous.StartBaseLine.Y - next.StartBaseLine.Y) > 1) return true;
-            double gap = next.StartBaseLine.X - previous.EndBaseLine.X;
-            return gap > Math.Max(1.0, previous.PointSize * 0.2);
+            double dx = next.StartBaseLine.X - previous.EndBaseLine.X, dy = next.StartBaseLine.Y - previous.EndBaseLine.Y;
+            return Math.Sqrt(dx * dx + dy * dy) > Math.Max(1.0, previous.PointSize * 0.2);
         }
 
         /// <summary>PdfPig gives positions on the page as shown (after /Rotate); the model keeps the unrotated page.</summary>
