@@ -16,7 +16,7 @@ Public Class MailTests
             "-m aiosmtpd -n -l 127.0.0.1:" & lPort & " -c aiosmtpd.handlers.Mailbox " & lDir) With {.UseShellExecute = False})
         Try
             Dim lReady As Boolean = False
-            For i As Integer = 1 To 100
+            For i As Integer = 1 To 300
                 Try
                     Using c As New TcpClient("127.0.0.1", lPort)
                     End Using
