@@ -711,7 +711,7 @@ namespace ImzaDogrulamaKutuphanesi
 
                 //dogrulanmamis attributelari alalim
                 DerSet unauthAttrs = (DerSet)signerInfoObj.UnauthenticatedAttributes;
-                foreach (DerSequence o in unauthAttrs)
+                if (unauthAttrs != null) foreach (DerSequence o in unauthAttrs)
                 {
                     Org.BouncyCastle.Asn1.Cms.Attribute unauthAttr = new Org.BouncyCastle.Asn1.Cms.Attribute(o);
 
@@ -755,7 +755,7 @@ namespace ImzaDogrulamaKutuphanesi
 
                 //dogrulanmamis attributelari alalim
                 DerSet unauthAttrs = (DerSet)signerInfoObj.UnauthenticatedAttributes;
-                foreach (DerSequence o in unauthAttrs)
+                if (unauthAttrs != null) foreach (DerSequence o in unauthAttrs)
                 {
                     Org.BouncyCastle.Asn1.Cms.Attribute unauthAttr = new Org.BouncyCastle.Asn1.Cms.Attribute(o);
 
@@ -812,7 +812,7 @@ namespace ImzaDogrulamaKutuphanesi
 
                 //dogrulanmamis attributelari alalým
                 DerSet unauthAttrs = (DerSet)signerInfoObj.UnauthenticatedAttributes;
-                foreach (DerSequence o in unauthAttrs)
+                if (unauthAttrs != null) foreach (DerSequence o in unauthAttrs)
                 {
                     Org.BouncyCastle.Asn1.Cms.Attribute unauthAttr = new Org.BouncyCastle.Asn1.Cms.Attribute(o);
 

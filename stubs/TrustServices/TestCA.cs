@@ -35,7 +35,7 @@ namespace TrustServices
 
     /// <summary>
     /// The test CA: root (no AIA, no CDP), sub-root under it, the TSA certificate and end-entity
-    /// certificates under the sub-root, one OCSP responder certificate (id-pkix-ocsp-nocheck) per CA,
+    /// certificates under the sub-root, one OCSP responder certificate per CA,
     /// and the revocation list of each CA.
     /// </summary>
     public class TestCA
@@ -81,19 +81,20 @@ namespace TrustServices
                 g.AddExtension(X509Extensions.ExtendedKeyUsage, true, new ExtendedKeyUsage(KeyPurposeID.IdKPTimeStamping));
                 g.AddExtension(X509Extensions.KeyUsage, true, new KeyUsage(KeyUsage.DigitalSignature | KeyUsage.NonRepudiation));
             });
-            RootOcspResponder = IssueResponder(Root);
-            SubRootOcspResponder = IssueResponder(SubRoot);
+            RootOcspResponder = IssueResponder(Root, RootCrlUrl);
+            SubRootOcspResponder = IssueResponder(SubRoot, SubRootCrlUrl);
             Save();
         }
 
-        private IssuedCertificate IssueResponder(IssuedCertificate ca)
+        /// <summary>A responder certificate issued by the CA itself, without id-pkix-ocsp-nocheck: its
+        /// own status is taken from the CA's CRL (which then covers the TSA certificate too).</summary>
+        private IssuedCertificate IssueResponder(IssuedCertificate ca, string crlUrl)
         {
             AsymmetricCipherKeyPair keys = NewKeyPair();
             X509Name name = new X509Name("CN=Test OCSP " + ca.Certificate.SubjectDN.GetValueList(X509Name.CN)[0] + ", O=Test ESHS, C=TR");
-            return new IssuedCertificate(Build(name, ca.Certificate.SubjectDN, keys.Public, ca.PrivateKey, 5, false, null, null, g =>
+            return new IssuedCertificate(Build(name, ca.Certificate.SubjectDN, keys.Public, ca.PrivateKey, 5, false, null, crlUrl, g =>
             {
                 g.AddExtension(X509Extensions.ExtendedKeyUsage, true, new ExtendedKeyUsage(KeyPurposeID.IdKPOcspSigning));
-                g.AddExtension(OcspObjectIdentifiers.PkixOcspNocheck, false, DerNull.Instance);
             }), keys.Private);
         }
 

@@ -38,6 +38,19 @@ namespace ImzaDogrulamaKutuphanesi.Tests
 
         internal static TestCA CA { get { return Server.CA; } }
 
+        /// <summary>A TSA address on a 127.0.0.1 port where nothing listens.</summary>
+        internal static string KapaliAdres
+        {
+            get
+            {
+                System.Net.Sockets.TcpListener l = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+                l.Start();
+                int port = ((System.Net.IPEndPoint)l.LocalEndpoint).Port;
+                l.Stop();
+                return "http://127.0.0.1:" + port + "/tsa";
+            }
+        }
+
         /// <summary>A folder with the DER files of the given certificates (default: root and sub-root).</summary>
         internal static string RootsFolder(params X509Certificate[] certs)
         {
