@@ -99,6 +99,7 @@ namespace Telerik.WinControls.UI
             Page = new TabPage();
             flow.Dock = DockStyle.Fill;
             flow.WrapContents = false;
+            flow.AutoScroll = true;
             Page.Controls.Add(flow);
             Items = new RadItemCollection(ItemsChanged);
         }
@@ -151,12 +152,13 @@ namespace Telerik.WinControls.UI
         public RadRibbonBarGroup()
         {
             Box = new GroupBox();
+            Box.Margin = new Padding(2, 0, 2, 0);
             strip.GripStyle = ToolStripGripStyle.Hidden;
             strip.Dock = DockStyle.None;
             strip.AutoSize = false;
             strip.CanOverflow = false;
             strip.ImageScalingSize = new Size(32, 32);
-            strip.Location = new Point(4, 18);
+            strip.Location = new Point(4, 16);
             strip.Layout += (s, e) => Fit();
             Box.Controls.Add(strip);
             Items = new RadItemCollection(ItemsChanged);
@@ -194,7 +196,7 @@ namespace Telerik.WinControls.UI
             }
             Size stripSize = new Size(width + strip.Padding.Horizontal + 4, height + strip.Padding.Vertical + 4);
             if (strip.Size != stripSize) strip.Size = stripSize;
-            Box.Size = new Size(Math.Max(stripSize.Width + 8, 60), stripSize.Height + 24);
+            Box.Size = new Size(Math.Max(stripSize.Width + 8, 60), stripSize.Height + 20);
         }
 
         /// <summary>Hidden keeps the group's place empty; Collapsed removes it.</summary>
