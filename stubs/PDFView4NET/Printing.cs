@@ -65,6 +65,8 @@ namespace O2S.Components.PDFView4NET.Printing
                         RectangleF area = e.PageSettings.PrintableArea;
                         if (e.PageSettings.Landscape) area = new RectangleF(area.Y, area.X, area.Height, area.Width);
                         area.Offset(-e.PageSettings.HardMarginX, -e.PageSettings.HardMarginY);
+                        // Mono gives no printable area: the whole sheet is used then.
+                        if (area.Width <= 0 || area.Height <= 0) area = e.PageBounds;
                         float factor = settings.PageScaling == PageScaling.FitToPrintableArea
                             ? Math.Min(area.Width / natural.Width, area.Height / natural.Height) : 1f;
                         var target = new RectangleF(area.X, area.Y, natural.Width * factor, natural.Height * factor);

@@ -4,6 +4,8 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Drawing;
 using System.Globalization;
+using System.Linq;
+using System.Runtime.CompilerServices;
 using O2S.Components.PDFView4NET.Graphics;
 using UglyToad.PdfPig.Content;
 using UglyToad.PdfPig.Core;
@@ -49,33 +51,25 @@ namespace O2S.Components.PDFView4NET.Text
 
     internal static class TextSearch
     {
+        /// <summary>A page's text, with a space put in where letters stand apart; Map[i] is the letter behind character i (-1 for such a space).</summary>
+        private class PageText
+        {
+            internal readonly System.Text.StringBuilder Text = new System.Text.StringBuilder();
+            internal readonly List<int> Map = new List<int>();
+            internal RectangleF[] Boxes;
+            internal PointF[] Origins;
+        }
+
+        private static readonly ConditionalWeakTable<PDFPage, PageText> Texts = new ConditionalWeakTable<PDFPage, PageText>();
+
         internal static PDFSearchTextResultCollection Find(PDFPage page, string text)
         {
             var results = new List<PDFSearchTextResult>();
             if (string.IsNullOrEmpty(text) || page.Document.Bytes == null)
                 return new PDFSearchTextResultCollection(results);
 
-            Page pigPage = page.Document.TextDocument.GetPage(page.Index + 1);
-            IReadOnlyList<Letter> letters = pigPage.Letters;
-
-            // The page text, with a space put in where letters stand apart; map[i] is the letter behind character i.
-            var sb = new System.Text.StringBuilder();
-            var map = new List<int>();
-            for (int i = 0; i < letters.Count; i++)
-            {
-                if (i > 0 && NeedsSpace(letters[i - 1], letters[i]))
-                {
-                    sb.Append(' ');
-                    map.Add(-1);
-                }
-                foreach (char c in letters[i].Value)
-                {
-                    sb.Append(c);
-                    map.Add(i);
-                }
-            }
-
-            string all = sb.ToString();
+            PageText pageText = Texts.GetValue(page, Read);
+            string all = pageText.Text.ToString();
             CompareInfo compare = CultureInfo.CurrentCulture.CompareInfo;
             int start = 0;
             while (start < all.Length)
@@ -83,24 +77,48 @@ namespace O2S.Components.PDFView4NET.Text
                 int at = compare.IndexOf(all, text, start, CompareOptions.IgnoreCase);
                 if (at < 0) break;
                 RectangleF bounds = RectangleF.Empty;
-                Letter first = null;
+                int first = -1;
                 for (int k = at; k < Math.Min(at + text.Length, all.Length); k++)
                 {
-                    if (map[k] < 0) continue;
-                    Letter l = letters[map[k]];
-                    if (first == null) first = l;
-                    RectangleF box = ToUserSpace(page, pigPage, l.BoundingBox);
-                    bounds = bounds.IsEmpty ? box : RectangleF.Union(bounds, box);
+                    int letter = pageText.Map[k];
+                    if (letter < 0) continue;
+                    if (first < 0) first = letter;
+                    bounds = bounds.IsEmpty ? pageText.Boxes[letter] : RectangleF.Union(bounds, pageText.Boxes[letter]);
                 }
-                if (first != null)
+                if (first >= 0)
                 {
-                    PointF origin = ToUserSpace(page, pigPage, first.StartBaseLine);
+                    PointF origin = pageText.Origins[first];
                     var run = new PDFTextRun(all.Substring(at, Math.Min(text.Length, all.Length - at)), new PDFMatrix(origin.X, origin.Y));
                     results.Add(new PDFSearchTextResult(page.Index, bounds, run));
                 }
                 start = at + Math.Max(1, text.Length);
             }
             return new PDFSearchTextResultCollection(results);
+        }
+
+        private static PageText Read(PDFPage page)
+        {
+            Page pigPage = page.Document.TextDocument.GetPage(page.Index + 1);
+            IReadOnlyList<Letter> letters = pigPage.Letters;
+            var result = new PageText
+            {
+                Boxes = letters.Select(l => ToUserSpace(page, pigPage, l.BoundingBox)).ToArray(),
+                Origins = letters.Select(l => ToUserSpace(page, pigPage, l.StartBaseLine)).ToArray()
+            };
+            for (int i = 0; i < letters.Count; i++)
+            {
+                if (i > 0 && NeedsSpace(letters[i - 1], letters[i]))
+                {
+                    result.Text.Append(' ');
+                    result.Map.Add(-1);
+                }
+                foreach (char c in letters[i].Value)
+                {
+                    result.Text.Append(c);
+                    result.Map.Add(i);
+                }
+            }
+            return result;
         }
 
         private static bool NeedsSpace(Letter previous, Letter next)
