@@ -324,6 +324,26 @@ namespace solviTra.ESignature
             }
         }
 
+        /// <summary>
+        /// PolicyBytes verilirse politika bu baytlardan okunur ve PolicyPath klasöründeki güvenilir sertifikalar eklenir;
+        /// verilmezse iki argümanlı SetPolicy gibi davranır.
+        /// </summary>
+        public static void SetPolicy(bool GetPolicyFromXml, string PolicyPath, byte[] PolicyBytes)
+        {
+            if (PolicyBytes == null)
+            {
+                SetPolicy(GetPolicyFromXml, PolicyPath);
+                return;
+            }
+
+            OwnPolicy = PolicyReader.readValidationPolicy(new MemoryStream(PolicyBytes));
+
+            Dictionary<String, Object> parameters = new Dictionary<String, Object>();
+            parameters.Add("dizin", PolicyPath);
+            OwnPolicy.bulmaPolitikasiAl().addTrustedCertificateFinder(
+                "tr.gov.tubitak.uekae.esya.api.certificate.validation.find.certificate.trusted.TrustedCertificateFinderFromFileSystem", parameters);
+        }
+
         private static void setLicence()
         {
             using (Stream fis = new FileStream(LICENCE_FILE, FileMode.Open, FileAccess.Read))

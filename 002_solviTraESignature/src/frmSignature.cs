@@ -38,6 +38,11 @@ namespace solviTra.ESignature
         private bool gIsZip = false;
         private byte[] gPolicyBytes = null;
 
+        /// <summary>
+        /// Kök sertifikaların açıldığı ve güvenilir sayıldığı klasör (ayar: TrustedCertificatesFolder)
+        /// </summary>
+        private static string gTrustedCertificatesFolder = System.Configuration.ConfigurationManager.AppSettings["TrustedCertificatesFolder"] ?? "C:\\IxtaRel\\TrustedCertificates\\";
+
         public enum enLanguage
         {
             Türkçe = 1, English = 2
@@ -150,7 +155,7 @@ namespace solviTra.ESignature
                 bool isRootCertificatesExist = false;
                 Utilities.fileDownload_From_Base64(TELRATECUtilities.PARAM_url5.ToString().Trim(), Path.Combine(gStorePath, "RootCertificates.zip"));
                 if (File.Exists(path))
-                    TELRATECUtilities.Unzip(path, "C:\\IxtaRel\\TrustedCertificates", ref isRootCertificatesExist);
+                    TELRATECUtilities.Unzip(path, gTrustedCertificatesFolder, ref isRootCertificatesExist);
                 TELRATECUtilities.Log("RootCertificates GetURL " + path);
             }
             else
@@ -201,12 +206,12 @@ namespace solviTra.ESignature
             if (TELRATECUtilities.PARAM_ISFINANCIALSEAL.Trim().ToLower() == "false")//Yüklenen dosya mali mühür mü CONTROL ET
             {
                 gPolicyBytes = File.ReadAllBytes(Path.Combine(gStorePath, "certval-policy_xml"));
-                TELRATECSigner.SetPolicy(false, "C:\\IxtaRel\\TrustedCertificates\\", gPolicyBytes);
+                TELRATECSigner.SetPolicy(false, gTrustedCertificatesFolder, gPolicyBytes);
             }
             else
             {
                 gPolicyBytes = File.ReadAllBytes(Path.Combine(gStorePath, "certval-policy-malimuhur.xml"));
-                TELRATECSigner.SetPolicy(false, "C:\\IxtaRel\\TrustedCertificates\\", gPolicyBytes);
+                TELRATECSigner.SetPolicy(false, gTrustedCertificatesFolder, gPolicyBytes);
             }
         }
 
@@ -296,7 +301,7 @@ namespace solviTra.ESignature
 
                     bool isRootCertificatesUnzipExist = false;
                     if (File.Exists(path))
-                        TELRATECUtilities.Unzip(path, "C:\\IxtaRel\\TrustedCertificates", ref isRootCertificatesUnzipExist);
+                        TELRATECUtilities.Unzip(path, gTrustedCertificatesFolder, ref isRootCertificatesUnzipExist);
 
                     TELRATECUtilities.Log("RootCertificates GetURL " + url5New);
                 }
@@ -363,12 +368,12 @@ namespace solviTra.ESignature
             if (TELRATECUtilities.PARAM_ISFINANCIALSEAL.Trim().ToLower() == "false")//Yüklenen dosya mali mühür mü CONTROL ET
             {
                 gPolicyBytes = File.ReadAllBytes(Path.Combine(gStorePath, "certval-policy_xml"));
-                TELRATECSigner.SetPolicy(false, "C:\\IxtaRel\\TrustedCertificates\\", gPolicyBytes);
+                TELRATECSigner.SetPolicy(false, gTrustedCertificatesFolder, gPolicyBytes);
             }
             else
             {
                 gPolicyBytes = File.ReadAllBytes(Path.Combine(gStorePath, "certval-policy-malimuhur.xml"));
-                TELRATECSigner.SetPolicy(false, "C:\\IxtaRel\\TrustedCertificates\\", gPolicyBytes);
+                TELRATECSigner.SetPolicy(false, gTrustedCertificatesFolder, gPolicyBytes);
             }
 
         }
