@@ -94,7 +94,7 @@ namespace KontrolIslemleri
 
         public int sertifikaOCSPSorgusuYap(X509Certificate sertifika, X509Certificate eshsSertifikasi)
         {
-            return sorgula(sertifika, eshsSertifikasi, DateTime.UtcNow);
+            return sorgula(sertifika, eshsSertifikasi, null);
         }
 
         public int sertifikaOCSPSorgusuYap(X509Certificate sertifika, X509Certificate eshsSertifikasi, DateTime referansZaman)
@@ -107,7 +107,7 @@ namespace KontrolIslemleri
         /// </summary>
         public byte[] sertifikaOCSPSorgusuYapTumCevabiVer(X509Certificate sertifika, X509Certificate eshsSertifikasi)
         {
-            sorgula(sertifika, eshsSertifikasi, DateTime.UtcNow);
+            sorgula(sertifika, eshsSertifikasi, null);
             return sonOcspCevapIcerigi;
         }
 
@@ -145,12 +145,13 @@ namespace KontrolIslemleri
             return sonIslemSonucu = cevabiDenetle(cevap, cevap.Responses[0], null, CRLIslemleri.utc(referansZaman), crls);
         }
 
-        private int sorgula(X509Certificate sertifika, X509Certificate eshsSertifikasi, DateTime referansZaman)
+        /// <summary>referansZaman null ise sertifikanın şimdiki durumu sorulur.</summary>
+        private int sorgula(X509Certificate sertifika, X509Certificate eshsSertifikasi, DateTime? referansZaman)
         {
             sonOcspCevapIcerigi = null;
             sonException = null;
             sonZincirKontrolSonucu = null;
-            referansZaman = CRLIslemleri.utc(referansZaman);
+            if (referansZaman.HasValue) referansZaman = CRLIslemleri.utc(referansZaman.Value);
             if (eshsSertifikasi == null)
                 return sonIslemSonucu = OCSP_KONTROLU_YAPILAMAZ_ESHS_SERTIFIKASI_BULUNAMADI;
 
@@ -233,7 +234,7 @@ namespace KontrolIslemleri
             return sonIslemSonucu = cevabiDenetle(cevap, tekCevap, eshsSertifikasi, referansZaman, null);
         }
 
-        private int cevabiDenetle(BasicOcspResp cevap, SingleResp tekCevap, X509Certificate eshsSertifikasi, DateTime referansZaman, ArrayList crls)
+        private int cevabiDenetle(BasicOcspResp cevap, SingleResp tekCevap, X509Certificate eshsSertifikasi, DateTime? referansZaman, ArrayList crls)
         {
             try
             {
@@ -257,7 +258,7 @@ namespace KontrolIslemleri
                 if (cevapSertifikasiCevrimiciKontrol && !cevapSertifikasi.IsValidNow)
                     return OCSP_YANIT_DOGRULAMA_SERTIFIKASI_SURE_HATASI;
                 // Cevap, referans zamandan (saniye duyarlığında) önce üretilmişse o zamandaki durumu göstermez.
-                if (uretimZamani < referansZaman.AddTicks(-(referansZaman.Ticks % TimeSpan.TicksPerSecond)))
+                if (referansZaman.HasValue && uretimZamani < referansZaman.Value.AddTicks(-(referansZaman.Value.Ticks % TimeSpan.TicksPerSecond)))
                     return OCSP_YANIT_ZAMANI_REFERANS_ZAMAN_ILE_UYUMSUZ;
 
                 // Sertifikayı veren ESHS'nin kendisi imzalamadıysa cevap sertifikası güvenilir listeye zincirlenmelidir.
@@ -296,7 +297,7 @@ namespace KontrolIslemleri
                 RevokedStatus iptal = durum as RevokedStatus;
                 if (iptal != null)
                     // Referans zamandan sonra iptal edilen sertifika o zamanda geçerlidir.
-                    return iptal.RevocationTime > referansZaman ? OCSP_SERTIFIKA_GECERLI : OCSP_SERTIFIKA_IPTAL_EDILMIS;
+                    return referansZaman.HasValue && iptal.RevocationTime > referansZaman.Value ? OCSP_SERTIFIKA_GECERLI : OCSP_SERTIFIKA_IPTAL_EDILMIS;
                 return OCSP_SERTIFIKA_BILINMIYOR;
             }
             catch (Exception e)
