@@ -72,8 +72,9 @@ namespace Telerik.WinControls
             view.Available = host ? visibility == ElementVisibility.Visible : visibility != ElementVisibility.Collapsed;
             view.Enabled = enabled && !hidden;
             if (!host) view.DisplayStyle = hidden ? ToolStripItemDisplayStyle.None : ToolStripItemDisplayStyle.ImageAndText;
-            if (!(view is ToolStripComboBox) && view.Text != text) view.Text = text;
             if (font != null) view.Font = font;
+            string shown = view is ToolStripButton && !autoSize ? Wrap(text, view.Font, bounds.Width - 4) : text;
+            if (!(view is ToolStripComboBox) && view.Text != shown) view.Text = shown;
             if (!host) view.Image = image;
             if (view is ToolStripButton)
             {
@@ -83,11 +84,32 @@ namespace Telerik.WinControls
             if (!autoSize && bounds.Width > 0)
             {
                 Size size = new Size(Math.Max(bounds.Width, minSize.Width), Math.Max(bounds.Height, minSize.Height));
+                if (view is ToolStripButton)
+                    foreach (string word in text.Split(' '))
+                        size.Width = Math.Max(size.Width, TextRenderer.MeasureText(word, view.Font).Width + 6);
                 ToolStripControlHost hosted = view as ToolStripControlHost;
                 if (hosted != null) hosted.Control.Size = size;
                 view.AutoSize = false;
                 view.Size = size;
             }
+        }
+
+        /// <summary>Breaks the text into lines at spaces so that each line fits the button's width (which its longest word may widen).</summary>
+        private static string Wrap(string value, Font font, int width)
+        {
+            if (width <= 0 || TextRenderer.MeasureText(value, font).Width <= width) return value;
+            string result = "", line = "";
+            foreach (string word in value.Split(' '))
+            {
+                string longer = line.Length == 0 ? word : line + " " + word;
+                if (line.Length > 0 && TextRenderer.MeasureText(longer, font).Width > width)
+                {
+                    result += line + "\n";
+                    line = word;
+                }
+                else line = longer;
+            }
+            return result + line;
         }
     }
 
