@@ -82,12 +82,13 @@ namespace Telerik.WinControls.UI
     public class RadListControl : Control, ISupportInitialize
     {
         private readonly ListBox list = new ListBox();
+        private bool rebuilding;
 
         public RadListControl()
         {
             list.Dock = DockStyle.Fill;
             list.IntegralHeight = false;
-            list.SelectedIndexChanged += (s, e) => SelectedValueChanged?.Invoke(this, EventArgs.Empty);
+            list.SelectedIndexChanged += (s, e) => { if (!rebuilding) SelectedValueChanged?.Invoke(this, EventArgs.Empty); };
             list.DoubleClick += (s, e) => OnDoubleClick(e);
             Controls.Add(list);
             Items = new RadListDataItemCollection(ItemsChanged);
@@ -116,12 +117,16 @@ namespace Telerik.WinControls.UI
             }
         }
 
+        /// <summary>Refills the list keeping the selection; SelectedValueChanged comes only if the selection is lost.</summary>
         private void ItemsChanged()
         {
             object selected = list.SelectedItem;
+            rebuilding = true;
             list.Items.Clear();
             foreach (RadListDataItem item in Items) list.Items.Add(item);
             if (selected != null && Items.Contains((RadListDataItem)selected)) list.SelectedItem = selected;
+            rebuilding = false;
+            if (list.SelectedItem != selected) SelectedValueChanged?.Invoke(this, EventArgs.Empty);
         }
 
         void ISupportInitialize.BeginInit() { }
