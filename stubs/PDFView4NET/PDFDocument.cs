@@ -45,9 +45,6 @@ namespace O2S.Components.PDFView4NET
         /// <summary>The file as loaded; saving starts again from it.</summary>
         internal byte[] Bytes { get; private set; }
 
-        /// <summary>The file without the annotations held by the model, which the views draw themselves.</summary>
-        internal byte[] RenderBytes { get; private set; }
-
         /// <summary>Raised when pages, rotations or annotations change, so views redraw.</summary>
         internal event EventHandler Changed;
 
@@ -62,11 +59,10 @@ namespace O2S.Components.PDFView4NET
             var ms = new MemoryStream();
             stream.CopyTo(ms);
             byte[] bytes = ms.ToArray();
-            var pages = PdfFile.Read(bytes, this, out byte[] renderBytes);
+            var pages = PdfFile.Read(bytes, this);
             _textDocument?.Dispose();
             _textDocument = null;
             Bytes = bytes;
-            RenderBytes = renderBytes;
             _pages.Clear();
             _pages.AddRange(pages);
             CurrentPage = 0;

@@ -152,7 +152,6 @@ namespace O2S.Components.PDFView4NET
                 _workMode = value;
                 _creating = false;
                 _dragging = false;
-                if (value != UserInteractiveWorkMode.EditAnnotation) _selected = null;
                 Cursor = IsCreationMode ? Cursors.Cross : Cursors.Default;
                 Invalidate();
             }
@@ -251,10 +250,10 @@ namespace O2S.Components.PDFView4NET
         private void Document_Changed(object sender, EventArgs e)
         {
             if (_selected != null && !(_document?.Pages.Any(p => p.Annotations.Contains(_selected)) ?? false)) _selected = null;
-            if (_document?.RenderBytes != _pictureBytes || PageCount != _pageRects.Count)
+            if (_document?.Bytes != _pictureBytes || PageCount != _pageRects.Count)
             {
                 ClearPictures();
-                _pictureBytes = _document?.RenderBytes;
+                _pictureBytes = _document?.Bytes;
                 _searchResults = null;
                 if (_pageNumber >= PageCount) SetCurrentPage(0);
             }
@@ -416,7 +415,8 @@ namespace O2S.Components.PDFView4NET
                 Matrix m = PageMatrix(i);
                 PDFPageRenderer.DrawAnnotations(g, _document.Pages[i], m, PixelScale, false);
                 DrawSearchResults(g, i, m);
-                if (_selected != null && _document.Pages[i].Annotations.Contains(_selected)) DrawSelection(g, m);
+                if (_workMode == UserInteractiveWorkMode.EditAnnotation && _selected != null && _document.Pages[i].Annotations.Contains(_selected))
+                    DrawSelection(g, m);
             }
             foreach (int stale in _pictures.Keys.Where(k => !shown.Contains(k)).ToList())
             {
@@ -499,8 +499,11 @@ namespace O2S.Components.PDFView4NET
         {
             base.OnMouseDown(e);
             Focus();
-            if (e.Button != MouseButtons.Left || PageCount == 0) return;
+            if (PageCount == 0) return;
             Point p = ToDocument(e.Location);
+            // The page clicked becomes the current page.
+            if (PageAt(p) >= 0) SetCurrentPage(PageAt(p));
+            if (e.Button != MouseButtons.Left) return;
             _downPage = PageAt(p);
             _downPoint = _lastPoint = p;
             _pressed = null;

@@ -19,8 +19,8 @@ namespace O2S.Components.PDFView4NET
         private static readonly string[] ModelSubtypes =
             { "/Text", "/FreeText", "/Square", "/Circle", "/Line", "/Highlight", "/StrikeOut", "/Stamp", "/Ink" };
 
-        /// <summary>Reads the pages and their markup annotations; renderBytes is the file without that markup (null if it cannot be written).</summary>
-        internal static List<PDFPage> Read(byte[] bytes, PDFDocument owner, out byte[] renderBytes)
+        /// <summary>Reads the pages and their markup annotations.</summary>
+        internal static List<PDFPage> Read(byte[] bytes, PDFDocument owner)
         {
             var pages = new List<PDFPage>();
             using (var pdf = PdfReader.Open(new MemoryStream(bytes), PdfDocumentOpenMode.Modify))
@@ -42,16 +42,6 @@ namespace O2S.Components.PDFView4NET
                         page.Annotations.Add(a);
                     }
                     pages.Add(page);
-                }
-                try
-                {
-                    var ms = new MemoryStream();
-                    pdf.Save(ms, false);
-                    renderBytes = ms.ToArray();
-                }
-                catch (Exception)
-                {
-                    renderBytes = null;
                 }
             }
             return pages;

@@ -67,10 +67,8 @@ namespace O2S.Components.PDFView4NET.Rendering
         private static Bitmap Pdfium(PDFPage page, double scale)
         {
             if (_nativeFailed) return null;
-            byte[] bytes = page.Document.RenderBytes ?? page.Document.Bytes;
+            byte[] bytes = page.Document.Bytes;
             if (bytes == null) return null;
-            // Without the stripped copy the file's own markup would show twice, so annotations are then left out.
-            RenderFlags flags = page.Document.RenderBytes != null ? RenderFlags.RenderAnnotations : 0;
             try
             {
                 lock (Sync)
@@ -85,7 +83,9 @@ namespace O2S.Components.PDFView4NET.Rendering
                     using (IPageReader pr = _reader.GetPageReader(page.Index))
                     {
                         int w = pr.GetPageWidth(), h = pr.GetPageHeight();
-                        byte[] bgra = pr.GetImage(flags);
+                        // Without annotations: the model draws its own, and Docnet's annotation rendering hands PDFium
+                        // form-fill data that does not outlive the call (it crashes later under Mono).
+                        byte[] bgra = pr.GetImage();
                         var bmp = new Bitmap(w, h, PixelFormat.Format32bppArgb);
                         BitmapData data = bmp.LockBits(new Rectangle(0, 0, w, h), ImageLockMode.WriteOnly, PixelFormat.Format32bppArgb);
                         for (int y = 0; y < h; y++)
