@@ -232,7 +232,7 @@ namespace Telerik.WinControls.UI
 
     public class RadMenuItem : RadItem
     {
-        public RadMenuItem() { Items = new RadItemCollection(ItemsChanged); TextImageRelation = TextImageRelation.ImageBeforeText; }
+        public RadMenuItem() { Items = new RadItemCollection(ItemsChanged); }
 
         public RadMenuItem(string text, object tag) : this() { Text = text; Tag = tag; }
 

@@ -92,7 +92,6 @@ namespace Telerik.WinControls.UI
     {
         private readonly FlowLayoutPanel flow = new FlowLayoutPanel();
         private bool shown = true;
-        private bool isSelected;
 
         public RibbonTab()
         {
@@ -110,14 +109,11 @@ namespace Telerik.WinControls.UI
         public RadItemCollection Items { get; }
         public string Description { get; set; }
 
+        /// <summary>Whether the ribbon shows this tab; setting it to True brings the tab to the front.</summary>
         public bool IsSelected
         {
-            get { return Owner != null ? Owner.IsSelected(this) : isSelected; }
-            set
-            {
-                isSelected = value;
-                if (value && Owner != null) Owner.Select(this);
-            }
+            get { return Owner != null && Owner.IsSelected(this); }
+            set { if (value && Owner != null) Owner.Select(this); }
         }
 
         private void ItemsChanged()
