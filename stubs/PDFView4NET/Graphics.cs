@@ -22,9 +22,9 @@ namespace O2S.Components.PDFView4NET.Graphics
     /// <summary>An RGB colour with components 0-255.</summary>
     public class PDFRgbColor
     {
-        public byte R { get; }
-        public byte G { get; }
-        public byte B { get; }
+        internal byte R { get; }
+        internal byte G { get; }
+        internal byte B { get; }
 
         public PDFRgbColor(int r, int g, int b)
         {

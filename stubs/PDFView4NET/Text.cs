@@ -39,13 +39,11 @@ namespace O2S.Components.PDFView4NET.Text
 
     public class PDFTextRun
     {
-        internal PDFTextRun(string text, PDFMatrix matrix)
+        internal PDFTextRun(PDFMatrix matrix)
         {
-            Text = text;
             TextMatrix = matrix;
         }
 
-        public string Text { get; }
         public PDFMatrix TextMatrix { get; }
     }
 
@@ -88,7 +86,7 @@ namespace O2S.Components.PDFView4NET.Text
                 if (first >= 0)
                 {
                     PointF origin = pageText.Origins[first];
-                    var run = new PDFTextRun(all.Substring(at, Math.Min(text.Length, all.Length - at)), new PDFMatrix(origin.X, origin.Y));
+                    var run = new PDFTextRun(new PDFMatrix(origin.X, origin.Y));
                     results.Add(new PDFSearchTextResult(page.Index, bounds, run));
                 }
                 start = at + Math.Max(1, text.Length);
