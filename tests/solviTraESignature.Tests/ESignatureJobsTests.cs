@@ -1,0 +1,222 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.IO.Compression;
+using System.Linq;
+using System.Reflection;
+using System.Text;
+using System.Windows.Forms;
+using ESignatureServer;
+using Xunit;
+
+namespace solviTra.ESignature.Tests
+{
+    /// <summary>
+    /// The program's two modes against the solviTra server stand-in: the ini, the policy downloads, the upload,
+    /// the result file and zip mode's packing.
+    /// </summary>
+    public class ESignatureJobsTests
+    {
+        private const BindingFlags Private = BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Static;
+
+        private static SolviTraServer StartServer()
+        {
+            SolviTraServer server = new SolviTraServer(0, SigningPki.NewFolder("sunucu"));
+            server.PrepareFiles(SigningPki.CA);
+            server.Start();
+            return server;
+        }
+
+        private static object Invoke(object target, string method, params object[] args)
+        {
+            try
+            {
+                return typeof(frmSignature).GetMethod(method, Private).Invoke(target, args);
+            }
+            catch (TargetInvocationException ex)
+            {
+                System.Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(ex.InnerException).Throw();
+                throw;
+            }
+        }
+
+        [Fact]
+        public void ParameterInitFillsTheFieldsFromTheIni()
+        {
+            string dir = SigningPki.NewFolder("ini");
+            string ini = Path.Combine(dir, "params.ini");
+            File.WriteAllText(ini, "languageCode=2\r\n"
+                + "url1=http://127.0.0.1:1/file?name=license.xml\r\n"
+                + "url5=http://127.0.0.1:1/file?name=RootCertificates.zip&MD5=ABC\r\n"
+                + "SertDeposuTxtFilePath=deposu.txt\r\n"
+                + "fileDownloadURL=http://127.0.0.1:1/document?name=a.pdf@:@belge.pdf\r\n"
+                + "SOLVERAID=a@:@b.xml\r\n"
+                + "IS_ALREADY_SIGNED=0@:@1\r\n"
+                + "fileUploadURL=http://127.0.0.1:1/upload\r\n");
+            TELRATECUtilities.PARAM_ISFINANCIALSEAL = "true";
+
+            Utilities.parameterInit(false, ini);
+
+            Assert.Equal("2", TELRATECUtilities.PARAM_languageCode);
+            Assert.Equal("http://127.0.0.1:1/file?name=license.xml", TELRATECUtilities.PARAM_url1);
+            Assert.Equal("http://127.0.0.1:1/file?name=RootCertificates.zip&MD5=ABC", TELRATECUtilities.PARAM_url5);
+            Assert.Equal("deposu.txt", TELRATECUtilities.PARAM_Sd_Txt_File_Name);
+            // A URL stays as it is; a zip's file name is taken beside the ini.
+            Assert.Equal(new[] { "http://127.0.0.1:1/document?name=a.pdf", Path.Combine(dir, "belge.pdf") }, TELRATECUtilities.PARAM_fileDownloadURL);
+            Assert.Equal(new[] { "a", "b.xml" }, TELRATECUtilities.PARAM_SOLVERAID);
+            Assert.Equal(new[] { "0", "1" }, TELRATECUtilities.PARAM_IS_ALREADY_SIGNED);
+            Assert.Equal("http://127.0.0.1:1/upload", TELRATECUtilities.PARAM_fileUploadURL);
+            // Keys the ini leaves out take their defaults.
+            Assert.Equal("", TELRATECUtilities.PARAM_url2);
+            Assert.Equal("false", TELRATECUtilities.PARAM_ISFINANCIALSEAL);
+            Assert.Equal("Please select a certificate.", Utilities.GetResourceValueByLanguage("MSG_Select_Certificate", TELRATECUtilities.PARAM_languageCode));
+        }
+
+        [Fact]
+        public void PolicyDownloadsLandWhereTheFormReadsThemAndTheRootZipOnlyWhenItsMd5Differs()
+        {
+            using (SolviTraServer server = StartServer())
+            using (frmSignature form = new frmSignature(new string[0]))
+            {
+                string store = SigningPki.NewFolder("depo");
+                string roots = SigningPki.NewFolder("guvenilir");
+                typeof(frmSignature).GetField("gStorePath", Private).SetValue(form, store);
+                FieldInfo rootsField = typeof(frmSignature).GetField("gTrustedCertificatesFolder", Private);
+                object rootsBefore = rootsField.GetValue(null);
+                rootsField.SetValue(null, roots);
+                try
+                {
+                    Utilities.parameterInit(false, server.WriteSampleIni(Path.Combine(server.DataFolder, "sample.ini")));
+
+                    // The downloads all land before the signer is made, where the ESYA licence is refused.
+                    Exception refused = Assert.ThrowsAny<Exception>(() => Invoke(form, "DownloadAndSetTubitakPolicyFiles"));
+                    Assert.Contains("LicenseUtil.setLicenseXml", refused.StackTrace);
+                    string license = Path.Combine(Application.StartupPath, "license");
+                    Assert.Equal(File.ReadAllBytes(Path.Combine(server.FilesFolder, "license.xml")), File.ReadAllBytes(Path.Combine(license, "license_xml")));
+                    Assert.Equal(File.ReadAllBytes(Path.Combine(server.FilesFolder, "certval-policy.xml")), File.ReadAllBytes(Path.Combine(store, "certval-policy_xml")));
+                    Assert.Equal(File.ReadAllBytes(Path.Combine(server.FilesFolder, "xmlsignature-config.xml")), File.ReadAllBytes(Path.Combine(license, "xmlsignature-config.xml")));
+                    Assert.Equal(File.ReadAllBytes(Path.Combine(server.FilesFolder, "certval-policy-malimuhur.xml")), File.ReadAllBytes(Path.Combine(store, "certval-policy-malimuhur.xml")));
+                    Assert.True(File.Exists(Path.Combine(store, "SertifikaDeposu.svt")));
+                    Assert.Equal(new[] { "root.cer", "subroot.cer" }, Directory.GetFiles(roots).Select(Path.GetFileName).OrderBy(n => n));
+                    Assert.Equal(1, server.Served.Count(n => n == "RootCertificates.zip"));
+
+                    // Same zip on the server: not fetched again; nor is the store, whose marker file now exists.
+                    Assert.ThrowsAny<Exception>(() => Invoke(form, "DownloadAndSetTubitakPolicyFiles"));
+                    Assert.Equal(1, server.Served.Count(n => n == "RootCertificates.zip"));
+                    Assert.Equal(1, server.Served.Count(n => n == "SertifikaDeposu.svt"));
+
+                    // A new zip on the server, so a new MD5 in the ini: fetched and unpacked again.
+                    File.Delete(Path.Combine(server.FilesFolder, "RootCertificates.zip"));
+                    using (ZipArchive zip = ZipFile.Open(Path.Combine(server.FilesFolder, "RootCertificates.zip"), ZipArchiveMode.Create))
+                    using (Stream entry = zip.CreateEntry("yeni.cer").Open())
+                        entry.Write(SigningPki.CA.Root.Certificate.GetEncoded(), 0, SigningPki.CA.Root.Certificate.GetEncoded().Length);
+                    Utilities.parameterInit(false, server.WriteSampleIni(Path.Combine(server.DataFolder, "sample.ini")));
+                    Assert.ThrowsAny<Exception>(() => Invoke(form, "DownloadAndSetTubitakPolicyFiles"));
+                    Assert.Equal(2, server.Served.Count(n => n == "RootCertificates.zip"));
+                    Assert.True(File.Exists(Path.Combine(roots, "yeni.cer")));
+                }
+                finally
+                {
+                    rootsField.SetValue(null, rootsBefore);
+                }
+            }
+        }
+
+        [Fact]
+        public void UploadSendsThePartsInOrderAndTheServerKeepsThem()
+        {
+            using (SolviTraServer server = StartServer())
+            {
+                string dir = SigningPki.NewFolder("gonder");
+                File.WriteAllBytes(Path.Combine(dir, "a.pdf.p7s"), new byte[] { 0x30, 0x82, 0x00, 0x01, 0xFF });
+                File.WriteAllText(Path.Combine(dir, "b.xml_sig.xml"), "<fatura><Signature/></fatura>");
+                TELRATECUtilities.PARAM_fileUploadURL = server.UploadUrl;
+                TELRATECUtilities.PARAM_SID = "oturum-1";
+                TELRATECUtilities.PARAM_Data = "veri";
+                TELRATECUtilities.PARAM_SOLVERAID = new[] { "a", "b.xml" };
+                List<FileStream> files = new List<FileStream>
+                {
+                    new FileStream(Path.Combine(dir, "a.pdf.p7s"), FileMode.Open, FileAccess.Read),
+                    new FileStream(Path.Combine(dir, "b.xml_sig.xml"), FileMode.Open, FileAccess.Read)
+                };
+
+                Assert.True(TELRATECUtilities.uploadFiles(new Uri("http://127.0.0.1:1/unused"), files));
+
+                Upload upload = Assert.Single(server.Uploads);
+                Assert.Equal(new[] { "Source=e-sign-applet", "SID=oturum-1", "Data=veri", "file0=a.pdf.p7s", "file1=b.xml_sig.xml" },
+                    upload.Parts.Select(p => p.Key + "=" + p.Value));
+                Assert.Equal(File.ReadAllBytes(Path.Combine(dir, "a.pdf.p7s")), File.ReadAllBytes(Path.Combine(upload.Folder, "a.pdf.p7s")));
+                Assert.Equal(File.ReadAllBytes(Path.Combine(dir, "b.xml_sig.xml")), File.ReadAllBytes(Path.Combine(upload.Folder, "b.xml_sig.xml")));
+
+                // A server that answers with an error makes the upload throw, which the form turns into RES=0.
+                TELRATECUtilities.PARAM_fileUploadURL = server.BaseUrl + "yok";
+                files = new List<FileStream> { new FileStream(Path.Combine(dir, "a.pdf.p7s"), FileMode.Open, FileAccess.Read) };
+                Assert.Throws<System.Net.WebException>(() => TELRATECUtilities.uploadFiles(null, files));
+            }
+        }
+
+        /// <summary>
+        /// Signing after a start that stopped at the licence refusal (no signer was made) fails, and the
+        /// result file beside the ini says so.
+        /// </summary>
+        [Fact]
+        public void AFailedSigningWritesRes0()
+        {
+            string ini = Path.Combine(SigningPki.NewFolder("sonuc"), "params.ini");
+            FieldInfo paramFile = typeof(frmSignature).GetField("gParamFileName", Private);
+            object before = paramFile.GetValue(null);
+            paramFile.SetValue(null, ini);
+            TELRATECUtilities.PARAM_beklenenTCKN = "";
+            TELRATECUtilities.CERTIFICATE_SIGNERNAME = "Ayse Yilmaz";
+            try
+            {
+                using (frmSignature form = new frmSignature(new[] { ini }))
+                {
+                    ComboBox certificates = (ComboBox)typeof(frmSignature).GetField("cmbCertificate", Private).GetValue(form);
+                    certificates.Items.Add("12345678901 - TR - Ankara - Ayse Yilmaz");
+                    certificates.SelectedIndex = 0;
+                    ((TextBox)typeof(frmSignature).GetField("txtPassword", Private).GetValue(form)).Text = "1234";
+
+                    Invoke(form, "btnSign_Click", form, EventArgs.Empty);
+                }
+                Assert.Equal("RES=0\r\nCERT=Ayse Yilmaz\r\nDATA=SignerName#Ayse Yilmaz\r\n", File.ReadAllText(ini + ".rst"));
+            }
+            finally
+            {
+                paramFile.SetValue(null, before);
+            }
+        }
+
+        [Fact]
+        public void ZipModeUnzipAndZipFilesKeepTheFileNames()
+        {
+            string dir = SigningPki.NewFolder("zip");
+            string chosen = Path.Combine(dir, "Belgeler.zip");
+            string[] names = { "Belgeler.ini", "Sözleşme 1.pdf", "fatura.xml" };
+            using (ZipArchive zip = ZipFile.Open(chosen, ZipArchiveMode.Create))
+                foreach (string name in names)
+                    using (StreamWriter w = new StreamWriter(zip.CreateEntry(name).Open()))
+                        w.Write("icerik " + name);
+
+            string folder = Path.Combine(dir, "Belgeler");
+            bool tooLong = false;
+            Assert.True(TELRATECUtilities.Unzip(chosen, folder, ref tooLong));
+            Assert.Equal(names.OrderBy(n => n, StringComparer.Ordinal), Directory.GetFiles(folder).Select(Path.GetFileName).OrderBy(n => n, StringComparer.Ordinal));
+            Assert.Equal("icerik Sözleşme 1.pdf", File.ReadAllText(Path.Combine(folder, "Sözleşme 1.pdf")));
+
+            string signed = Path.Combine(dir, "Belgeler_Signed.zip");
+            string error = "";
+            Assert.True(TELRATECUtilities.Zip_Files(Directory.GetFiles(folder).ToList(), signed, ref error), error);
+            using (ZipArchive zip = ZipFile.OpenRead(signed))
+                Assert.Equal(names.OrderBy(n => n, StringComparer.Ordinal), zip.Entries.Select(e => e.FullName).OrderBy(n => n, StringComparer.Ordinal));
+
+            // An entry that climbs out of the folder is refused and nothing is written outside it.
+            string evil = Path.Combine(dir, "kotu.zip");
+            using (ZipArchive zip = ZipFile.Open(evil, ZipArchiveMode.Create))
+                using (StreamWriter w = new StreamWriter(zip.CreateEntry("../disari.txt").Open()))
+                    w.Write("x");
+            Assert.False(TELRATECUtilities.Unzip(evil, Path.Combine(dir, "kotu"), ref tooLong));
+            Assert.False(File.Exists(Path.Combine(dir, "disari.txt")));
+        }
+    }
+}
