@@ -349,7 +349,7 @@ Public Class DocumentServer
                                               .PageNumber = lPage, .Xml = pXml})
         End SyncLock
         Say("page " & lPage & " of document " & pSession.DocumentId & " now holds " &
-            If(pDoc.Pages.ContainsKey(lPage), pDoc.Pages(lPage).Count, 0) & " annotation(s)")
+            If(pDoc.Pages.ContainsKey(lPage), pDoc.Pages(lPage).Count, 0) & " annotation(s): " & pXml)
         Return "OK"
     End Function
 

@@ -38,7 +38,9 @@ Module Program
         Dim lTicket As String = Path.GetFullPath(Option_Or(lOptions, "ticket", "sample.envt"))
         Dim lSearch As String = Option_Or(lOptions, "search", "")
 
-        Dim lServer As New DocumentServer(lPort) With {.Verbose = True, .LogFile = ConfigurationManager.AppSettings("LogFile")}
+        ' a relative log file lies beside the program
+        Dim lLogFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigurationManager.AppSettings("LogFile"))
+        Dim lServer As New DocumentServer(lPort) With {.Verbose = True, .LogFile = lLogFile}
         Dim lDocumentId As Integer
         If lOptions.ContainsKey("pdf") Then
             lDocumentId = lServer.RegisterDocument(File.ReadAllBytes(lOptions("pdf")),
