@@ -635,14 +635,14 @@ namespace solviTra.ESignature
                         }
                         else
                         {
-                            if (Path.GetExtension(TELRATECUtilities.PARAM_SOLVERAID[i]) == ".xml" && TELRATECUtilities.GetSignMode(string.Empty).Equals(TELRATECUtilities.SIGN_TYPE_XADES))
+                            if (Path.GetExtension(TELRATECUtilities.PARAM_SOLVERAID[i]) == ".xml" && TELRATECUtilities.GetSignType(string.Empty).Equals(TELRATECUtilities.SIGN_TYPE_XADES))
                                 tempFilePath = CombineInFolder(TELRATECUtilities.TEMP_FOLDER, TELRATECUtilities.PARAM_SOLVERAID[i]);
                             else
                                 tempFilePath = CombineInFolder(TELRATECUtilities.TEMP_FOLDER, TELRATECUtilities.PARAM_SOLVERAID[i] + ".pdf");
                         }
 
                         string signedFilePath = CombineInFolder(TELRATECUtilities.TEMP_FOLDER, TELRATECUtilities.PARAM_SOLVERAID[i] + ".pdf.p7s");
-                        if (Path.GetExtension(TELRATECUtilities.PARAM_SOLVERAID[i]) == ".xml" && TELRATECUtilities.GetSignMode(string.Empty).Equals(TELRATECUtilities.SIGN_TYPE_XADES))
+                        if (Path.GetExtension(TELRATECUtilities.PARAM_SOLVERAID[i]) == ".xml" && TELRATECUtilities.GetSignType(string.Empty).Equals(TELRATECUtilities.SIGN_TYPE_XADES))
                             signedFilePath = CombineInFolder(TELRATECUtilities.TEMP_FOLDER, Path.Combine(Path.GetDirectoryName(TELRATECUtilities.PARAM_SOLVERAID[i]), Path.GetFileNameWithoutExtension(TELRATECUtilities.PARAM_SOLVERAID[i]) + ".xml_sig.xml"));
 
                         if (Utilities.File_Exists(tempFilePath))

@@ -156,6 +156,58 @@ namespace solviTra.ESignature.Tests
         }
 
         /// <summary>
+        /// Args mode behind the licence check: the form lists the card, downloads the server's documents, signs the
+        /// PDF (CAdES, detached) and the XML (XAdES), uploads both, removes its temporary files and writes RES=1.
+        /// </summary>
+        [Fact]
+        public void ArgsModeSignsTheDocumentsUploadsThemAndWritesRes1()
+        {
+            using (SolviTraServer server = StartServer())
+            {
+                string ini = server.WriteSampleIni(Path.Combine(server.DataFolder, "sample.ini"));
+                Utilities.parameterInit(false, ini);
+                string tempBefore = TELRATECUtilities.TEMP_FOLDER;
+                TELRATECUtilities.TEMP_FOLDER = SigningPki.NewFolder("gecici");
+                FieldInfo paramFile = typeof(frmSignature).GetField("gParamFileName", Private);
+                object before = paramFile.GetValue(null);
+                paramFile.SetValue(null, ini);
+                SigningPki.InsertCards(SigningPki.Qualified);
+                try
+                {
+                    using (frmSignature form = new frmSignature(new[] { ini }))
+                    {
+                        typeof(frmSignature).GetField("gcbksigner", Private).SetValue(form, SigningPki.SignerBehindLicence());
+                        typeof(frmSignature).GetField("gcbkxmlsigner", Private).SetValue(form, new CBKXMLSigner("", "SHA1,MD5", "", null));
+                        Invoke(form, "Load_Devices");
+                        ((TextBox)typeof(frmSignature).GetField("txtPassword", Private).GetValue(form)).Text = SigningPki.Pin;
+
+                        Invoke(form, "btnSign_Click", form, EventArgs.Empty);
+                    }
+
+                    Upload upload = Assert.Single(server.Uploads);
+                    Assert.Equal(new[] { "Source", "SID", "Data", "file0", "file1" }, upload.Parts.Select(p => p.Key));
+                    Assert.Equal(new[] { "fatura.xml_sig.xml", "sozlesme.pdf.p7s" }, upload.Parts.Skip(3).Select(p => p.Value));
+                    System.Xml.XmlDocument xml = new System.Xml.XmlDocument { PreserveWhitespace = true };
+                    xml.Load(Path.Combine(upload.Folder, "fatura.xml_sig.xml"));
+                    System.Security.Cryptography.Xml.SignedXml signedXml = new System.Security.Cryptography.Xml.SignedXml(xml);
+                    signedXml.LoadXml((System.Xml.XmlElement)xml.GetElementsByTagName("Signature", System.Security.Cryptography.Xml.SignedXml.XmlDsigNamespaceUrl)[0]);
+                    Assert.True(signedXml.CheckSignature(new System.Security.Cryptography.X509Certificates.X509Certificate2(SigningPki.Qualified.Certificate.GetEncoded()), true));
+                    SigningPki.TrustRootsIn004();
+                    Assert.Equal(ImzaDogrulamaKutuphanesi.DogrulamaNesnesi.IMZA_GECERLI, ImzaDogrulamaKutuphanesi.DogrulamaNesnesi.ayrikImzaDogrula(
+                        File.ReadAllBytes(Path.Combine(upload.Folder, "sozlesme.pdf.p7s")), File.ReadAllBytes(Path.Combine(server.DocumentsFolder, "sozlesme.pdf"))).getImzaDogrulamaSonucu());
+
+                    Assert.Empty(Directory.GetFiles(TELRATECUtilities.TEMP_FOLDER));
+                    Assert.StartsWith("RES=1\r\nCERT=Ayse Yilmaz\r\nDATA=SignerName#Ayse Yilmaz@:@SignDate#", File.ReadAllText(ini + ".rst"));
+                }
+                finally
+                {
+                    TELRATECUtilities.TEMP_FOLDER = tempBefore;
+                    paramFile.SetValue(null, before);
+                }
+            }
+        }
+
+        /// <summary>
         /// Signing after a start that stopped at the licence refusal (no signer was made) fails, and the
         /// result file beside the ini says so.
         /// </summary>
