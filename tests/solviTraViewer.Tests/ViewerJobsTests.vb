@@ -230,6 +230,18 @@ Public Class ViewerJobsTests
     End Sub
 
     <Fact>
+    Public Sub StampIsPlacedAtTheNoteSize()
+        Open()
+        Click("btnAddS_Approved")
+        Mouse("OnMouseDown", MouseButtons.Left, At(1, 0.5, 0.5))
+        Mouse("OnMouseUp", MouseButtons.Left, At(1, 0.5, 0.5))
+        Dim lStamp As PDFAnnotation = Annotations(1).Single
+        Assert.Equal(PDFAnnotationType.Stamp, lStamp.Type)
+        Assert.Equal(48, lStamp.PDFRectangle.Width, 1)
+        Assert.Equal(0, CInt(v.Get("gSelectedStamp")))
+    End Sub
+
+    <Fact>
     Public Sub MarkupIsSelectedMovedAndEditedByDoubleClick()
         Open()
         Dim lNote As PDFStampAnnotation = Annotations(0).Single
@@ -312,6 +324,10 @@ Public Class ViewerJobsTests
         ' without the annotation right the server's note is not drawn; the redaction always is
         Assert.Equal(lHas(128), Annotations(0).Any)
         Assert.Single(Annotations(2))
+        ' the security timer puts the privileges back on the buttons
+        CType(v.Get("btnSave"), RadButtonElement).Enabled = Not lHas(8)
+        GetType(Timer).GetMethod("OnTick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(v.Get("tmrSecurity"), {EventArgs.Empty})
+        Assert.Equal(lHas(8), CType(v.Get("btnSave"), RadButtonElement).Enabled)
         ' the keys go through the same buttons: no save without its right
         If Not lHas(8) Then
             Key(Keys.Control Or Keys.S)
@@ -384,12 +400,12 @@ Public Class ViewerJobsTests
 
     <Fact>
     Public Sub LanguageMenuReappliesTheFormsResourcesAndLogPanelShowsTheLog()
-        Dim lSettings As Object = Viewer_Type("solviTra.Viewer.My.MySettings").GetProperty("Default").GetValue(Nothing)
-        lSettings.VISIBLE_LOGPANEL = True
+        Dim lSettings As System.Configuration.SettingsBase = Viewer_Type("solviTra.Viewer.My.MySettings").GetProperty("Default").GetValue(Nothing)
+        lSettings("VISIBLE_LOGPANEL") = True
         Try
             Open()
         Finally
-            lSettings.VISIBLE_LOGPANEL = False
+            lSettings("VISIBLE_LOGPANEL") = False
         End Try
         Assert.True(CType(v.Get("pnlLog"), Control).Visible)
         Assert.Contains("Ticket File: ", CType(v.Get("txtLog"), Control).Text)

@@ -33,26 +33,20 @@ Namespace My
         ''' <summary>
         ''' Shows the log panel (txtLog) at the bottom of the main form.
         ''' </summary>
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("False")>
-        Public Property VISIBLE_LOGPANEL() As Boolean
+        Public ReadOnly Property VISIBLE_LOGPANEL() As Boolean
             Get
                 Return CType(Me("VISIBLE_LOGPANEL"), Boolean)
             End Get
-            Set(value As Boolean)
-                Me("VISIBLE_LOGPANEL") = value
-            End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("False")>
-        Public Property REGISTER_FROM_SETTINGS() As Boolean
+        Public ReadOnly Property REGISTER_FROM_SETTINGS() As Boolean
             Get
                 Return CType(Me("REGISTER_FROM_SETTINGS"), Boolean)
             End Get
-            Set(value As Boolean)
-                Me("REGISTER_FROM_SETTINGS") = value
-            End Set
         End Property
     End Class
 
