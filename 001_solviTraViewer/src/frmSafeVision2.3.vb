@@ -164,6 +164,8 @@ Partial Public Class frmSafeVision2
     End Sub
 
     Private Sub frmSafeVision2_Shown(sender As Object, e As System.EventArgs) Handles Me.Shown
+        ' Mono raises Shown even after Load closed the form (REGISTER, no ticket); .NET does not.
+        If Me.IsDisposed Then Return
         Try
 
             Dim tickets As List(Of String) = GetArguments()

@@ -132,6 +132,16 @@ Public Class ViewerJobsTests
     End Sub
 
     <Fact>
+    Public Sub RegisterStartClosesInLoadWithoutAWord()
+        Set_Command_Line("REGISTER")
+        v = New ViewerHarness
+        Assert.True(v.Form.IsDisposed)
+        ' Mono still raises Shown after that close
+        v.Call("frmSafeVision2_Shown", v.Form, EventArgs.Empty)
+        Assert.Empty(v.Messages)
+    End Sub
+
+    <Fact>
     Public Sub PageButtonsPageBoxAndKeysMoveThroughThePages()
         Open()
         Click("btnNext")
