@@ -10,4 +10,11 @@ if ! dpkg -s $PACKAGES >/dev/null 2>&1; then
 fi
 export MONO_IOMAP=all
 dotnet build Security.sln
-xvfb-run -a dotnet test Security.sln --no-build
+LOG=$(mktemp)
+status=0
+xvfb-run -a dotnet test Security.sln --no-build 2>&1 | tee "$LOG" || status=$?
+# one closing line for the whole run, summed over the test projects
+sed -n 's/.*Failed: *\([0-9]*\), Passed: *\([0-9]*\), Skipped: *\([0-9]*\).*/\1 \2 \3/p' "$LOG" |
+  awk '{f+=$1; p+=$2; s+=$3} END {printf "tests: %d passed, %d failed, %d skipped\n", p, f, s}'
+rm -f "$LOG"
+exit $status
