@@ -282,6 +282,12 @@ Public Class ViewerJobsTests
         Click("btnRemoveAllAnnotations")
         Assert.Empty(Annotations(1))
         Assert.Single(Annotations(2))
+        ' a redaction goes by the same menu in redaction edit mode
+        Press("btnEditRedaction")
+        Mouse("OnMouseUp", MouseButtons.Right, At(2, 0.3, 0.52))
+        Click("itemDelete")
+        Assert.Empty(Annotations(2))
+        Assert.True(v.Get("gRedactions_Modified"))
     End Sub
 
     <Fact>
