@@ -45,6 +45,14 @@ namespace O2S.Components.PDFView4NET.Printing
             }
             if (pages.Count == 0) return;
 
+            // With no printer installed Mono refuses every PrintDocument: the pages are drawn as for a print, onto no paper.
+            if (!ps.IsValid)
+            {
+                foreach (PDFPage page in pages)
+                    PDFPageRenderer.RenderPage(page, PDFViewerConfiguration.PrintResolution / 72f, true).Dispose();
+                return;
+            }
+
             // The spooler makes the copies that PrinterSettings.Copies asks for.
             using (var job = new PrintDocument { PrinterSettings = ps, DocumentName = settings.DocumentName ?? "" })
             {

@@ -380,6 +380,16 @@ Public Class ViewerJobsTests
         Return pControl.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(All_Controls(c)))
     End Function
 
+    <Fact>
+    Public Sub PrintIsLoggedThenPrinted()
+        Open(128 Or 32)
+        Key(Keys.Control Or Keys.P)
+        Dim lLog As ViewerServer.DocumentServer.ReceivedLog = mServer.Logs.Single
+        Assert.Equal("PR", lLog.LogType)
+        Assert.EndsWith(ViewerHarness.Resource("_Tüm_Sayfalar") & " 1" & ViewerHarness.Resource("_Kopya"), lLog.Message)
+        Assert.Empty(v.Messages.Where(Function(m) m.Contains(ViewerHarness.Resource("Hata"))))
+    End Sub
+
     <Theory>
     <InlineData(DialogResult.Yes, 1, False)>
     <InlineData(DialogResult.No, 0, False)>
