@@ -387,16 +387,24 @@ Partial Public Class frmSafeVision2
     ''' gMostRecentlyFoundAnnotationPageNo.
     ''' </summary>
     Private Sub btnNextAnnotation_Click(sender As Object, e As EventArgs) Handles btnNextAnnotation.Click
+        Go_To_Next_Markup_Page(False, gMostRecentlyFoundAnnotationPageNo)
+    End Sub
+
+    ''' <summary>
+    ''' Goes to the next page holding a markup (pRedaction False) or a redaction (True), other than
+    ''' the page found last time, from the current page to the end, then from the first page.
+    ''' </summary>
+    Private Sub Go_To_Next_Markup_Page(ByVal pRedaction As Boolean, ByRef pMostRecentlyFoundPageNo As Integer)
         Dim curPageNo As Integer = readerPage.PageNumber
         'şu anki sayfadan başla sayfa sonuna kadar bak
         For i As Integer = curPageNo To pdfDocument.Pages.Count - 1
             For Each ann As PDFAnnotation In pdfDocument.Pages(i).Annotations
-                If (gMostRecentlyFoundAnnotationPageNo <> i _
+                If (pMostRecentlyFoundPageNo <> i _
                     AndAlso Is_SafeVision_Markup(ann) _
-                    AndAlso Is_Redaction_Type(ann) = False) Then
+                    AndAlso Is_Redaction_Type(ann) = pRedaction) Then
                     readerPage.PageNumber = i
                     readerPage.Refresh()
-                    gMostRecentlyFoundAnnotationPageNo = i
+                    pMostRecentlyFoundPageNo = i
                     Exit Sub
                 End If
             Next
@@ -404,12 +412,12 @@ Partial Public Class frmSafeVision2
         'sayfa başından başla şu anki sayfaya kadar bak
         For i As Integer = 0 To readerPage.PageNumber - 1
             For Each ann As PDFAnnotation In pdfDocument.Pages(i).Annotations
-                If (gMostRecentlyFoundAnnotationPageNo <> i _
+                If (pMostRecentlyFoundPageNo <> i _
                     AndAlso Is_SafeVision_Markup(ann) _
-                    AndAlso Is_Redaction_Type(ann) = False) Then
+                    AndAlso Is_Redaction_Type(ann) = pRedaction) Then
                     readerPage.PageNumber = i
                     readerPage.Refresh()
-                    gMostRecentlyFoundAnnotationPageNo = i
+                    pMostRecentlyFoundPageNo = i
                     Exit Sub
                 End If
             Next
@@ -606,35 +614,8 @@ Partial Public Class frmSafeVision2
         End If
     End Sub
 
-    ''' <summary>
-    ''' The twin of btnNextAnnotation_Click for pages holding a redaction.
-    ''' </summary>
     Private Sub btnNextRedaction_Click(sender As Object, e As EventArgs) Handles btnNextRedaction.Click
-        Dim curPageNo As Integer = readerPage.PageNumber
-        For i As Integer = curPageNo To pdfDocument.Pages.Count - 1
-            For Each ann As PDFAnnotation In pdfDocument.Pages(i).Annotations
-                If (gMostRecentlyFoundRedactionPageNo <> i _
-                    AndAlso Is_SafeVision_Markup(ann) _
-                    AndAlso Is_Redaction_Type(ann) = True) Then
-                    readerPage.PageNumber = i
-                    readerPage.Refresh()
-                    gMostRecentlyFoundRedactionPageNo = i
-                    Exit Sub
-                End If
-            Next
-        Next
-        For i As Integer = 0 To readerPage.PageNumber - 1
-            For Each ann As PDFAnnotation In pdfDocument.Pages(i).Annotations
-                If (gMostRecentlyFoundRedactionPageNo <> i _
-                    AndAlso Is_SafeVision_Markup(ann) _
-                    AndAlso Is_Redaction_Type(ann) = True) Then
-                    readerPage.PageNumber = i
-                    readerPage.Refresh()
-                    gMostRecentlyFoundRedactionPageNo = i
-                    Exit Sub
-                End If
-            Next
-        Next
+        Go_To_Next_Markup_Page(True, gMostRecentlyFoundRedactionPageNo)
     End Sub
 
     ''' <summary>
