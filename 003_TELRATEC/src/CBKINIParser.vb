@@ -107,13 +107,12 @@ Public Class CBKINIParser
 	End Function
 
 	''' <summary>
-	''' A key not already known is also recorded as new so Save appends it. A second call with the
-	''' same new key finds it in propertyCollection and does not add it again.
+	''' A key not already known is also recorded as new so Save appends it with the last value set.
 	''' </summary>
 	Public Function SetProperty(ByVal key As String, ByVal value As String) As Boolean
 
-		If Not propertyCollection.ContainsKey(key) Then
-			newPropertiesCollection.Add(key, value)
+		If Not propertyCollection.ContainsKey(key) Or newPropertiesCollection.ContainsKey(key) Then
+			newPropertiesCollection(key) = value
 		End If
 		propertyCollection(key) = value
 

@@ -687,12 +687,12 @@ Public Class Utilities
 
         Dim ms As New System.IO.MemoryStream
         Dim sf As New System.Runtime.Serialization.Formatters.Soap.SoapFormatter
-        Dim ue As New System.Text.UnicodeEncoding()
+        Dim ue As New System.Text.UTF8Encoding()
         'serialize the object to stream
         sf.Serialize(ms, obj)
 
         'get the created string equivalent
-        Return ue.GetString(ms.GetBuffer())
+        Return ue.GetString(ms.ToArray())
     End Function
 
     Public Shared Function SerializeASCII(ByVal obj As Object) As String
@@ -837,9 +837,9 @@ Public Class Utilities
                     End If
                 End If
             Next
-            If strs.Length = 2 And i = 0 And strs(i) = "1" Then
+            If strs.Length - i = 2 And Val(strs(i)) = 1 Then
                 oneRes = twos(strs.Length - i - 1)
-            Else
+            ElseIf oneRes <> "" Then
                 oneRes = oneRes & twos(strs.Length - i - 1)
             End If
             If oneRes.Length <> 0 Then
@@ -1780,7 +1780,7 @@ erreur1:
         r = 255 - r
         g = 255 - g
         b = 255 - b
-        Return "#" & Hex(r) & Hex(g) & Hex(b)
+        Return "#" & r.ToString("X2") & g.ToString("X2") & b.ToString("X2")
     End Function
     Public Shared Function ColorDecrease(ByVal hexColor As String, ByVal by As Short) As String
         Dim r, g, b As Integer
@@ -1788,7 +1788,7 @@ erreur1:
         r = Math.Abs(r - by)
         g = Math.Abs(g - by)
         b = Math.Abs(b - by)
-        Return "#" & Hex(r) & Hex(g) & Hex(b)
+        Return "#" & r.ToString("X2") & g.ToString("X2") & b.ToString("X2")
     End Function
 
     Public Shared Function Hex2Int(ByVal hexValue As String) As Integer

@@ -20,8 +20,10 @@ Public Class ParserTests
         Assert.Throws(Of KeyNotFoundException)(Function() lIni.GetProperty("#skip"))
         lIni.SetProperty("name", "Yeni")
         lIni.SetProperty("count", "3")
+        lIni.SetProperty("count", "4")
+        Assert.Equal("4", lIni.GetProperty("count"))
         Assert.True(lIni.Save())
-        Assert.Equal("# settings" & vbCrLf & "url = http://127.0.0.1/a?b=c" & vbCrLf & "name = Yeni" & vbCrLf & "#skip=1" & vbCrLf & "count=3" & vbCrLf, File.ReadAllText(lFile))
+        Assert.Equal("# settings" & vbCrLf & "url = http://127.0.0.1/a?b=c" & vbCrLf & "name = Yeni" & vbCrLf & "#skip=1" & vbCrLf & "count=4" & vbCrLf, File.ReadAllText(lFile))
 
         Assert.True(lIni.Create(lFile))
         lIni.SetProperty("only", "1")

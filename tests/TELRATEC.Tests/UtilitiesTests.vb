@@ -32,9 +32,11 @@ Public Class UtilitiesTests
 
     <Fact>
     Public Sub ObjectsSurviveSoapAsciiAndBinarySerialization()
-        Dim lNote As New Note With {.Text = "imza", .Page = 3}
+        Dim lNote As New Note With {.Text = "plain ascii note", .Page = 3}
         Dim lSoap As Note = Utilities.Deserialize(Utilities.Serialize(lNote))
-        Assert.Equal("imza", lSoap.Text)
+        Assert.Equal("plain ascii note", lSoap.Text)
+        lSoap = Utilities.Deserialize(Utilities.Serialize(New Note With {.Text = "Şişli'de ağaç, İğdır"}))
+        Assert.Equal("Şişli'de ağaç, İğdır", lSoap.Text)
         Dim lAscii As Note = Utilities.DeserializeASCII(Utilities.SerializeASCII(lNote))
         Assert.Equal(3, lAscii.Page)
         Dim lList As New List(Of KeyValuePair(Of String, Integer)) From {New KeyValuePair(Of String, Integer)("not", 2)}
@@ -75,6 +77,9 @@ Public Class UtilitiesTests
         Try
             Assert.Equal("BinIkiyüzotuzdört TL Ellialtı Kuruş", Utilities.ConvertToWrittenFormat(1234.56, "TL", "YTL"))
             Assert.Equal("Yüz USD ", Utilities.ConvertToWrittenFormat(100, "USD", "YTL"))
+            Assert.Equal("Birmilyon TL ", Utilities.ConvertToWrittenFormat(1000000, "TL", "YTL"))
+            Assert.Equal("Ikimilyon TL ", Utilities.ConvertToWrittenFormat(2000000, "TL", "YTL"))
+            Assert.Equal("BirmilyonBin TL ", Utilities.ConvertToWrittenFormat(1001000, "TL", "YTL"))
             Assert.Equal("One Thousand Two Hundred Thirty Four DOLLARS and Twenty One Cents", Utilities.ConvertToWrittenFormat(1234.21, "USD", "ENG"))
             Assert.Equal("One EURO and No Cents", Utilities.ConvertToWrittenFormat(1, "EUR", "ENG"))
             Assert.Equal("Quatre-vingt un", Utilities.ConvertToWrittenFormat(81, "EUR", "FRN").Trim())
@@ -95,7 +100,8 @@ Public Class UtilitiesTests
         Assert.Equal(Color.FromArgb(26, 43, 60), Utilities.HexToColor("#1A2B3C"))
         Assert.Equal("#0A0B0C", Utilities.ColorToRGB(Color.FromArgb(10, 11, 12)))
         Assert.Equal("#E5D4C3", Utilities.Color2OppositeColor("#1A2B3C"))
-        Assert.Equal("#A1B2C", Utilities.ColorDecrease("#1A2B3C", 16))
+        Assert.Equal("#007FFF", Utilities.Color2OppositeColor("#FF8000"))
+        Assert.Equal("#0A1B2C", Utilities.ColorDecrease("#1A2B3C", 16))
     End Sub
 
     <Fact>
