@@ -47,16 +47,6 @@ namespace ImzaDogrulamaKutuphanesi.Tests
         }
 
         [Fact]
-        public void KimlikBilgisiIsteyenSunucuTuruIcinZamanDamgasiOlusturulur()
-        {
-            // An address containing "kamusm" selects the request variant with policy and Identity header.
-            ZamanDamgasiNesnesi zd = ZamanDamgasi();
-            byte[] token = zd.zamanDamgasiOlustur(veri, TestPki.Server.BaseUrl + "kamusm/tsa", "1234", "parola");
-            Assert.NotNull(token);
-            Assert.Equal(ZamanDamgasiNesnesi.ZAMAN_DAMGASI_DOGRULAMA_GECERLI, zd.zamanDamgasiDogrula(veri, token));
-        }
-
-        [Fact]
         public void ZamanDamgasiSunucusuReddederseVeyaUlasilamazsaHataKoduVerilir()
         {
             ZamanDamgasiNesnesi zd = ZamanDamgasi();

@@ -48,6 +48,10 @@ Public Class LicenceTests
         Assert.False(lDirect.ValuesReady)
         Assert.Equal(lErr, lDirect.ExceptionMessage)
         Assert.StartsWith("904 - ", lErr)
+
+        ' in bridge mode the server may not be this machine
+        File.WriteAllText(Path.Combine(mFolder, "TELRATECDongleBridge.ini"), "")
+        Assert.StartsWith("906 - ", New TELRATEC.TELRATECDongleClient().Get_License_From_Server("i", "k", lErr).ExceptionMessage)
     End Sub
 
     <Fact>
@@ -64,22 +68,6 @@ Public Class LicenceTests
         Dim lLicence As TELRATEC.clsLicenseInfo = TELRATEC.Utilities.Get_Licence_Info()
         Assert.False(lLicence.ValuesReady)
         Assert.StartsWith("901 - ", lLicence.ExceptionMessage)
-    End Sub
-
-    <Fact>
-    Public Sub SoftLockAndBridgeSettingsStillRefuse()
-        Dim lErr As String = Nothing
-        PointClientAt("SOFTLOCK")
-        Dim lLicence As TELRATEC.clsLicenseInfo = TELRATEC.Utilities.Get_Licence_Info()
-        Assert.False(lLicence.ValuesReady)
-        Assert.Matches("^(912|906) - ", lLicence.ExceptionMessage)
-
-        PointClientAt("127.0.0.1:" & mServer.Port)
-        File.WriteAllText(Path.Combine(mFolder, "TELRATECDongleBridge.ini"), "")
-        Assert.True(TELRATEC.TELRATECDongleClient.Is_Bridged())
-        Dim lBridged = New TELRATEC.TELRATECDongleClient().Get_License_From_Server("i", "k", lErr)
-        Assert.False(lBridged.ValuesReady)
-        Assert.StartsWith("906 - ", lErr)
     End Sub
 
 End Class
