@@ -4,8 +4,8 @@ Option Explicit On
 Namespace My.Resources
 
     ''' <summary>
-    ''' The strings and images of My.Resources (Resources.resx). Each string holds the words of its
-    ''' name; the images are blank placeholders.
+    ''' The strings and images of My.Resources (Resources.resx). A string's name is the start of its
+    ''' text, cut to 30 characters; the images are blank placeholders.
     ''' </summary>
     Friend Module Resources
 
