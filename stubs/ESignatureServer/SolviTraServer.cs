@@ -10,6 +10,7 @@ using System.IO.Compression;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
+using System.Security;
 using System.Security.Cryptography;
 using System.Text;
 using System.Threading;
@@ -240,13 +241,21 @@ namespace ESignatureServer
         /// Writes the files the server holds, where they are missing: the policies, RootCertificates.zip and the
         /// certificate store from the CA's root and sub-root, the XML signature config, a placeholder licence
         /// (no ESYA licence can be had; the program's licence check refuses it) and two documents to sign.
+        /// The policies trust the CA's root and sub-root, kept in the folder TrustedCertificates of the data folder.
         /// </summary>
         public void PrepareFiles(TestCA ca)
         {
             WriteIfMissing(Path.Combine(FilesFolder, "license.xml"), Encoding.UTF8.GetBytes(
                 "<?xml version=\"1.0\" encoding=\"UTF-8\"?>\n<!-- placeholder: no ESYA licence can be had here, the licence check refuses this file -->\n<license/>\n"));
-            // The program adds its trusted-roots folder (setting TrustedCertificatesFolder) to the policy it reads.
-            byte[] policy = Encoding.UTF8.GetBytes("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\n<policy>\n  <find/>\n</policy>\n");
+            // Signing adds the program's trusted-roots folder (setting TrustedCertificatesFolder) to this policy; the
+            // timestamp and ES-X-Long step validates with this policy alone.
+            string trusted = Path.Combine(DataFolder, "TrustedCertificates");
+            Directory.CreateDirectory(trusted);
+            WriteIfMissing(Path.Combine(trusted, "root.cer"), ca.Root.Certificate.GetEncoded());
+            WriteIfMissing(Path.Combine(trusted, "subroot.cer"), ca.SubRoot.Certificate.GetEncoded());
+            byte[] policy = Encoding.UTF8.GetBytes("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\n<policy>\n  <find>\n"
+                + "    <trustedcertificate class=\"tr.gov.tubitak.uekae.esya.api.certificate.validation.find.certificate.trusted.TrustedCertificateFinderFromFileSystem\">\n"
+                + "      <param name=\"dizin\" value=\"" + SecurityElement.Escape(trusted) + "\"/>\n    </trustedcertificate>\n  </find>\n</policy>\n");
             WriteIfMissing(Path.Combine(FilesFolder, "certval-policy.xml"), policy);
             WriteIfMissing(Path.Combine(FilesFolder, "certval-policy-malimuhur.xml"), policy);
             WriteIfMissing(Path.Combine(FilesFolder, "xmlsignature-config.xml"), Encoding.UTF8.GetBytes(
