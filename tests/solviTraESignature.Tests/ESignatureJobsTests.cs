@@ -7,6 +7,9 @@ using System.Reflection;
 using System.Text;
 using System.Windows.Forms;
 using ESignatureServer;
+using Org.BouncyCastle.Asn1;
+using Org.BouncyCastle.Asn1.Pkcs;
+using Org.BouncyCastle.Cms;
 using Xunit;
 
 namespace solviTra.ESignature.Tests
@@ -205,6 +208,104 @@ namespace solviTra.ESignature.Tests
                     paramFile.SetValue(null, before);
                 }
             }
+        }
+
+        /// <summary>
+        /// Zip mode behind the licence check: the zip chosen in frmAddFile, its ini's files laid out, the card signing the
+        /// zip's PDF (CAdES, detached), addTimeStamp making it ES-X-Long under the server's policy, and the folder saved
+        /// as &lt;name&gt;_Signed.zip.
+        /// </summary>
+        [Fact]
+        public void ZipModeSignsTheZipsFilesAsESXLongAndSavesTheSignedZip()
+        {
+            using (SolviTraServer server = StartServer())
+            using (frmSignature form = new frmSignature())
+            {
+                string dir = SigningPki.NewFolder("zipkip");
+                string zip = server.WriteSampleZip(Path.Combine(dir, "sample.zip"), SigningPki.Server.TsaUrl);
+                string saved = Path.Combine(dir, "sample_Signed.zip");
+                string store = SigningPki.NewFolder("depo");
+                string roots = SigningPki.NewFolder("guvenilir");
+                typeof(frmSignature).GetField("gStorePath", Private).SetValue(form, store);
+                FieldInfo rootsField = typeof(frmSignature).GetField("gTrustedCertificatesFolder", Private);
+                object rootsBefore = rootsField.GetValue(null);
+                rootsField.SetValue(null, roots);
+                string tempBefore = TELRATECUtilities.TEMP_FOLDER;
+                TELRATECUtilities.TEMP_FOLDER = SigningPki.NewFolder("gecici");
+                // The dialogs are answered as a user does: the zip's path in frmAddFile, OK on each message box, the
+                // file name in the save dialog.
+                List<string> messages = new List<string>();
+                Timer answer = new Timer { Interval = 50 };
+                answer.Tick += (s, e) =>
+                {
+                    foreach (Form box in Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToList())
+                    {
+                        ComboBox fileName = AllControls(box).OfType<ComboBox>().FirstOrDefault(c => c.DropDownStyle == ComboBoxStyle.DropDown);
+                        if (box is frmAddFile || fileName != null)
+                        {
+                            (fileName ?? (Control)box.Controls.OfType<TextBox>().First()).Text = box is frmAddFile ? zip : saved;
+                            box.AcceptButton.PerformClick();
+                        }
+                        else
+                        {
+                            messages.Add((string)box.GetType().GetField("msgbox_text", Private).GetValue(box));
+                            box.DialogResult = DialogResult.OK;
+                        }
+                    }
+                };
+                answer.Start();
+                try
+                {
+                    frmAddFile chooser = new frmAddFile();
+                    chooser.ShowDialog();
+                    Assert.Equal(DialogResult.OK, chooser.FileResult);
+                    Utilities.parameterInit(false, TELRATECUtilities.PARAM_Ini_File_Path);
+                    // The ini's licence, policy and roots are laid out, then the signer is made, where the licence is refused.
+                    Assert.Contains("LicenseUtil.setLicenseXml", Assert.ThrowsAny<Exception>(() => Invoke(form, "CopyAndSetTubitakPolicyFiles")).StackTrace);
+                    byte[] policy = File.ReadAllBytes(Path.Combine(store, "certval-policy_xml"));
+                    Assert.Equal(File.ReadAllBytes(Path.Combine(server.FilesFolder, "certval-policy.xml")), policy);
+                    // Behind the check: the signer with the policy read, the policy set as the form sets it next, zip mode.
+                    typeof(frmSignature).GetField("gcbksigner", Private).SetValue(form, SigningPki.SignerBehindLicence(Encoding.UTF8.GetString(policy)));
+                    TELRATECSigner.SetPolicy(false, roots, policy);
+                    typeof(frmSignature).GetField("gIsZip", Private).SetValue(form, true);
+                    SigningPki.InsertCards(SigningPki.Qualified);
+                    Invoke(form, "Load_Devices");
+                    ((TextBox)typeof(frmSignature).GetField("txtPassword", Private).GetValue(form)).Text = SigningPki.Pin;
+
+                    Invoke(form, "btnSign_Click", form, EventArgs.Empty);
+                }
+                finally
+                {
+                    answer.Dispose();
+                    rootsField.SetValue(null, rootsBefore);
+                    TELRATECUtilities.TEMP_FOLDER = tempBefore;
+                }
+
+                Assert.Equal(saved + " yoluna başarılı bir şekilde kaydedilmiştir.", messages.Last());
+                using (ZipArchive signed = ZipFile.OpenRead(saved))
+                {
+                    Assert.Equal(new[] { "sample.ini", "sozlesme.pdf", "sozlesme.pdf.p7s" }, signed.Entries.Select(e => e.FullName).OrderBy(n => n, StringComparer.Ordinal));
+                    byte[] p7s;
+                    using (MemoryStream ms = new MemoryStream())
+                    {
+                        using (Stream entry = signed.GetEntry("sozlesme.pdf.p7s").Open())
+                            entry.CopyTo(ms);
+                        p7s = ms.ToArray();
+                    }
+                    SignerInformation signer = new CmsSignedData(p7s).GetSignerInfos().GetSigners().Cast<SignerInformation>().Single();
+                    foreach (DerObjectIdentifier id in new[] { PkcsObjectIdentifiers.IdAASignatureTimeStampToken, PkcsObjectIdentifiers.IdAAEtsCertificateRefs,
+                        PkcsObjectIdentifiers.IdAAEtsRevocationRefs, PkcsObjectIdentifiers.IdAAEtsCertValues, PkcsObjectIdentifiers.IdAAEtsRevocationValues })
+                        Assert.NotNull(signer.UnsignedAttributes?[id]);
+                    SigningPki.TrustRootsIn004();
+                    Assert.Equal(ImzaDogrulamaKutuphanesi.DogrulamaNesnesi.IMZA_GECERLI, ImzaDogrulamaKutuphanesi.DogrulamaNesnesi.ayrikImzaDogrula(
+                        p7s, File.ReadAllBytes(Path.Combine(server.DocumentsFolder, "sozlesme.pdf"))).getImzaDogrulamaSonucu());
+                }
+            }
+        }
+
+        private static IEnumerable<Control> AllControls(Control control)
+        {
+            return control.Controls.Cast<Control>().SelectMany(c => new[] { c }.Concat(AllControls(c)));
         }
 
         /// <summary>

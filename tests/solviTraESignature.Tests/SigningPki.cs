@@ -103,13 +103,14 @@ namespace solviTra.ESignature.Tests
 
         /// <summary>
         /// A TELRATECSigner behind the licence check: the object is made without running its constructor
-        /// (whose licence step the stand-in always refuses) and given the state the constructor sets.
+        /// (whose licence step the stand-in always refuses) and given the state the constructor sets, with the
+        /// policy text given (default PolicyXml).
         /// </summary>
-        internal static TELRATECSigner SignerBehindLicence()
+        internal static TELRATECSigner SignerBehindLicence(string policy = null)
         {
             string dir = NewFolder("license");
             SetStatic("DIRECTORY", dir);
-            SetStatic("gPolicy", PolicyXml);
+            SetStatic("gPolicy", policy ?? PolicyXml);
             SetStatic("POLICY", null);
             SetStatic("LICENCE_FILE", Path.Combine(dir, "license_xml"));
             SetStatic("PASSWORD_FILE", Path.Combine(dir, "password_txt"));
