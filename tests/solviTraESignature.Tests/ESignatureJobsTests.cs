@@ -194,7 +194,11 @@ namespace solviTra.ESignature.Tests
                     xml.Load(Path.Combine(upload.Folder, "fatura.xml_sig.xml"));
                     System.Security.Cryptography.Xml.SignedXml signedXml = new System.Security.Cryptography.Xml.SignedXml(xml);
                     signedXml.LoadXml((System.Xml.XmlElement)xml.GetElementsByTagName("Signature", System.Security.Cryptography.Xml.SignedXml.XmlDsigNamespaceUrl)[0]);
-                    Assert.True(signedXml.CheckSignature(new System.Security.Cryptography.X509Certificates.X509Certificate2(SigningPki.Qualified.Certificate.GetEncoded()), true));
+                    System.Security.Cryptography.X509Certificates.X509Certificate2 card = new System.Security.Cryptography.X509Certificates.X509Certificate2(SigningPki.Qualified.Certificate.GetEncoded());
+                    Assert.True(signedXml.CheckSignature(card, true));
+                    // The signature covers the document: a changed amount fails the check.
+                    xml.GetElementsByTagName("tutar")[0].InnerText = "9999.00";
+                    Assert.False(signedXml.CheckSignature(card, true));
                     SigningPki.TrustRootsIn004();
                     Assert.Equal(ImzaDogrulamaKutuphanesi.DogrulamaNesnesi.IMZA_GECERLI, ImzaDogrulamaKutuphanesi.DogrulamaNesnesi.ayrikImzaDogrula(
                         File.ReadAllBytes(Path.Combine(upload.Folder, "sozlesme.pdf.p7s")), File.ReadAllBytes(Path.Combine(server.DocumentsFolder, "sozlesme.pdf"))).getImzaDogrulamaSonucu());
