@@ -4,6 +4,7 @@ using System.IO;
 using System.IO.Compression;
 using System.Linq;
 using System.Reflection;
+using System.Runtime.Serialization;
 using System.Text;
 using System.Windows.Forms;
 using ESignatureServer;
@@ -180,7 +181,11 @@ namespace solviTra.ESignature.Tests
                     using (frmSignature form = new frmSignature(new[] { ini }))
                     {
                         typeof(frmSignature).GetField("gcbksigner", Private).SetValue(form, SigningPki.SignerBehindLicence());
-                        typeof(frmSignature).GetField("gcbkxmlsigner", Private).SetValue(form, new CBKXMLSigner("", "SHA1,MD5", "", null));
+                        // The XML signer takes its licence from the folder it is handed, which is refused; it is made behind that check.
+                        string licence = SigningPki.NewFolder("lisans");
+                        File.WriteAllText(Path.Combine(licence, "license_xml"), "<license/>");
+                        Assert.Contains("LicenseUtil.setLicenseXml", Assert.ThrowsAny<Exception>(() => new CBKXMLSigner(licence, "SHA1,MD5", "", null)).StackTrace);
+                        typeof(frmSignature).GetField("gcbkxmlsigner", Private).SetValue(form, FormatterServices.GetUninitializedObject(typeof(CBKXMLSigner)));
                         Invoke(form, "Load_Devices");
                         ((TextBox)typeof(frmSignature).GetField("txtPassword", Private).GetValue(form)).Text = SigningPki.Pin;
 
@@ -281,6 +286,7 @@ namespace solviTra.ESignature.Tests
                 finally
                 {
                     answer.Dispose();
+                    TELRATECUtilities.PARAM_Licence_XML = null;
                     rootsField.SetValue(null, rootsBefore);
                     TELRATECUtilities.TEMP_FOLDER = tempBefore;
                 }
