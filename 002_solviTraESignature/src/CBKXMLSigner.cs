@@ -118,7 +118,9 @@ namespace solviTra.ESignature
             using (SHA256 sha = SHA256.Create())
                 Append(certDigest, "DigestValue", SignedXml.XmlDsigNamespaceUrl).InnerText = Convert.ToBase64String(sha.ComputeHash(cert.RawData));
             XmlElement issuerSerial = Append(certElement, "IssuerSerial", XADES_NS);
-            Append(issuerSerial, "X509IssuerName", SignedXml.XmlDsigNamespaceUrl).InnerText = cert.Issuer;
+            // RFC 2253 (RDN'ler sondan başa, "," ile) her platformda aynı: X509Certificate2.Issuer platformun biçimindedir.
+            Append(issuerSerial, "X509IssuerName", SignedXml.XmlDsigNamespaceUrl).InnerText =
+                new Org.BouncyCastle.X509.X509CertificateParser().ReadCertificate(cert.RawData).IssuerDN.ToString(true, Org.BouncyCastle.Asn1.X509.X509Name.RFC2253Symbols);
             Append(issuerSerial, "X509SerialNumber", SignedXml.XmlDsigNamespaceUrl).InnerText =
                 new System.Numerics.BigInteger(HexToBytesLittleEndian(cert.SerialNumber)).ToString();
             return qualifying;
