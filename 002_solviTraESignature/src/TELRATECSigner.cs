@@ -325,17 +325,10 @@ namespace solviTra.ESignature
         }
 
         /// <summary>
-        /// PolicyBytes verilirse politika bu baytlardan okunur ve PolicyPath klasöründeki güvenilir sertifikalar eklenir;
-        /// verilmezse iki argümanlı SetPolicy gibi davranır.
+        /// Politika PolicyBytes baytlarından okunur ve PolicyPath klasöründeki güvenilir sertifikalar eklenir.
         /// </summary>
         public static void SetPolicy(bool GetPolicyFromXml, string PolicyPath, byte[] PolicyBytes)
         {
-            if (PolicyBytes == null)
-            {
-                SetPolicy(GetPolicyFromXml, PolicyPath);
-                return;
-            }
-
             OwnPolicy = PolicyReader.readValidationPolicy(new MemoryStream(PolicyBytes));
 
             Dictionary<String, Object> parameters = new Dictionary<String, Object>();
