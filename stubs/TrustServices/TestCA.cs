@@ -73,7 +73,8 @@ namespace TrustServices
         private void Create()
         {
             AsymmetricCipherKeyPair rootKeys = NewKeyPair();
-            X509Name rootName = new X509Name("CN=Test Kok ESHS, O=Test ESHS, C=TR");
+            // Names are written CN first (RFC 2253 order) and encoded C first, as certificate authorities encode them.
+            X509Name rootName = new X509Name(true, "CN=Test Kok ESHS, O=Test ESHS, C=TR");
             Root = new IssuedCertificate(Build(rootName, rootName, rootKeys.Public, rootKeys.Private, 20, true, null, null, null), rootKeys.Private);
             SubRoot = Issue(Root, "CN=Test Alt ESHS, O=Test ESHS, C=TR", true, RootCertUrl, RootCrlUrl, null);
             Tsa = Issue(SubRoot, "CN=Test Zaman Damgasi, O=Test ESHS, C=TR", false, SubRootCertUrl, SubRootCrlUrl, g =>
@@ -91,7 +92,7 @@ namespace TrustServices
         private IssuedCertificate IssueResponder(IssuedCertificate ca, string crlUrl)
         {
             AsymmetricCipherKeyPair keys = NewKeyPair();
-            X509Name name = new X509Name("CN=Test OCSP " + ca.Certificate.SubjectDN.GetValueList(X509Name.CN)[0] + ", O=Test ESHS, C=TR");
+            X509Name name = new X509Name(true, "CN=Test OCSP " + ca.Certificate.SubjectDN.GetValueList(X509Name.CN)[0] + ", O=Test ESHS, C=TR");
             return new IssuedCertificate(Build(name, ca.Certificate.SubjectDN, keys.Public, ca.PrivateKey, 5, false, null, crlUrl, g =>
             {
                 g.AddExtension(X509Extensions.ExtendedKeyUsage, true, new ExtendedKeyUsage(KeyPurposeID.IdKPOcspSigning));
@@ -121,7 +122,7 @@ namespace TrustServices
         private IssuedCertificate Issue(IssuedCertificate ca, string subjectDn, bool isCa, string caIssuersUrl, string crlUrl, Action<X509V3CertificateGenerator> extensions)
         {
             AsymmetricCipherKeyPair keys = NewKeyPair();
-            X509Certificate cert = Build(new X509Name(subjectDn), ca.Certificate.SubjectDN, keys.Public, ca.PrivateKey, isCa ? 10 : 2, isCa, caIssuersUrl, crlUrl, extensions);
+            X509Certificate cert = Build(new X509Name(true, subjectDn), ca.Certificate.SubjectDN, keys.Public, ca.PrivateKey, isCa ? 10 : 2, isCa, caIssuersUrl, crlUrl, extensions);
             return new IssuedCertificate(cert, keys.Private);
         }
 

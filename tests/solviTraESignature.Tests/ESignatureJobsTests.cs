@@ -201,8 +201,8 @@ namespace solviTra.ESignature.Tests
                     signedXml.LoadXml((System.Xml.XmlElement)xml.GetElementsByTagName("Signature", System.Security.Cryptography.Xml.SignedXml.XmlDsigNamespaceUrl)[0]);
                     System.Security.Cryptography.X509Certificates.X509Certificate2 card = new System.Security.Cryptography.X509Certificates.X509Certificate2(SigningPki.Qualified.Certificate.GetEncoded());
                     Assert.True(signedXml.CheckSignature(card, true));
-                    // The issuer in RFC 2253 form: its RDNs last to first (the stand-in CA's names are encoded CN first).
-                    Assert.Equal("C=TR,O=Test ESHS,CN=Test Alt ESHS", xml.GetElementsByTagName("X509IssuerName", System.Security.Cryptography.Xml.SignedXml.XmlDsigNamespaceUrl)[0].InnerText);
+                    // The issuer in RFC 2253 form, CN first.
+                    Assert.Equal("CN=Test Alt ESHS,O=Test ESHS,C=TR", xml.GetElementsByTagName("X509IssuerName", System.Security.Cryptography.Xml.SignedXml.XmlDsigNamespaceUrl)[0].InnerText);
                     // The signature covers the document: a changed amount fails the check.
                     xml.GetElementsByTagName("tutar")[0].InnerText = "9999.00";
                     Assert.False(signedXml.CheckSignature(card, true));
