@@ -46,6 +46,7 @@ Partial Public Class frmSafeVision2
             ' nothing is parsed and the status says so.
             read = stream.Read(buffer, 0, bufferSize)
             If read = 4 Then
+                response1.Close()
                 lblStatus.Text = My.Resources.Dökümanda_dipnot_yok
                 Application.DoEvents()
                 Return

@@ -48,6 +48,9 @@ namespace Telerik.WinControls.UI
         protected override void OnTextChanged(EventArgs e)
         {
             title.Text = Text;
+            // the ribbon's text is the caption of the form that holds it
+            Form form = FindForm();
+            if (form != null) form.Text = Text;
             base.OnTextChanged(e);
         }
 

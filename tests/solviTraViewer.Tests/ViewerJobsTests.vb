@@ -47,9 +47,9 @@ Public Class ViewerJobsTests
     End Sub
 
     ''' <summary>Starts the form as MyApplication does, with a fresh ticket on its command line.</summary>
-    Private Sub Open(Optional pPrivileges As Integer = ALL_RIGHTS)
+    Private Sub Open(Optional pPrivileges As Integer = ALL_RIGHTS, Optional pDocumentId As Integer = 0)
         Dim lTicket As String = Path.Combine(mFolder, Guid.NewGuid.ToString("N") & ".envt")
-        mServer.WriteTicket(lTicket, mDocumentId, 42, "Ali Veli", pPrivileges)
+        mServer.WriteTicket(lTicket, If(pDocumentId = 0, mDocumentId, pDocumentId), 42, "Ali Veli", pPrivileges)
         Set_Command_Line(lTicket, "Lang=tr")
         v = New ViewerHarness
         v.Form.Show()
@@ -89,7 +89,7 @@ Public Class ViewerJobsTests
     End Function
 
     Private Sub Click(pName As String)
-        CType(v.Get(pName), Telerik.WinControls.RadItem).PerformClick()
+        v.Get(pName).PerformClick()
         Application.DoEvents()
     End Sub
 
@@ -125,7 +125,7 @@ Public Class ViewerJobsTests
     Public Sub TicketOpensTheDocumentWithTheServersMarkup()
         Open()
         Assert.Empty(v.Messages)
-        Assert.Contains("Jobs", CType(v.Get("ribSafeVision"), RadRibbonBar).Text)
+        Assert.Contains("Jobs", v.Form.Text)
         Assert.Equal("Server note", CType(Annotations(0).Single, PDFStampAnnotation).Contents)
         Assert.Equal("__redaction__", Annotations(2).Single.Contents)
         Assert.Equal("1", CType(v.Get("txtPageNo"), RadTextBoxElement).Text)
@@ -352,8 +352,11 @@ Public Class ViewerJobsTests
     End Sub
 
     <Fact>
-    Public Sub SaveCopyIsLoggedBeforeItIsWritten()
-        Open(128 Or 8)
+    Public Sub SaveCopyAfterReloadsIsLoggedBeforeItIsWritten()
+        ' a document without markup: each load gets NONE from the server
+        Open(128 Or 8, mServer.RegisterDocument(ViewerServer.SamplePdf.Create(3), "Plain"))
+        Click("btnReload")
+        Click("btnReload")
         Dim lCopy As String = Path.Combine(mFolder, "copy")
         Dim lDialog As New System.Windows.Forms.Timer With {.Interval = 20}
         AddHandler lDialog.Tick, Sub()
