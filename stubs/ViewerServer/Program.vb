@@ -6,10 +6,10 @@
 Imports System.Configuration
 Imports System.Threading
 
-Module Program
+Public Module Program
 
     ' the sample document's markup, in the XML the viewer reads (positions in percent of the page)
-    Private Const SAMPLE_ANNOTATIONS As String =
+    Public Const SAMPLE_ANNOTATIONS As String =
         "<annotations>" &
         "<annotation id="""" type=""highlight"" created_by_id=""7"" created_by_username=""Server"" pagenumber=""0"" isredaction=""False"">" &
         "<position rel_pos_x=""10"" rel_pos_y=""12"" rel_width=""60"" rel_height=""5""/>" &

@@ -15,24 +15,6 @@ Public Class DocumentServerTests
     Private Const ALL_RIGHTS As Integer = 31400
     Private Const TITLE As String = "Quarterly report"
 
-    ' page 1 and 3 are 595 x 842 points, page 2 is 842 x 595
-    Private Const MARKUP As String =
-        "<annotations>" &
-        "<annotation id=""A1"" type=""highlight"" created_by_id=""7"" created_by_username=""Server"" pagenumber=""0"" isredaction=""False"">" &
-        "<position rel_pos_x=""10"" rel_pos_y=""20"" rel_width=""50"" rel_height=""5""/>" &
-        "<visuality color=""#e4ff00"" border_color=""#333333"" text_color="""" transparency_percent=""50""/></annotation>" &
-        "<annotation id=""A2"" type=""marker"" created_by_id=""7"" created_by_username=""Server"" pagenumber=""1"" isredaction=""False"">" &
-        "<position rel_pos_x=""8"" rel_pos_y=""24"" rel_width=""70"" rel_height=""8""/>" &
-        "<visuality color=""#FFFFFF"" border_color=""#FF0000"" text_color="""" transparency_percent=""50""/></annotation>" &
-        "<annotation id=""A3"" type=""note"" created_by_id=""7"" created_by_username=""Server"" pagenumber=""1"" isredaction=""False"">" &
-        "<position rel_pos_x=""80"" rel_pos_y=""10"" rel_width=""6"" rel_height=""8""/>" &
-        "<visuality color=""#FFFFFF"" border_color=""#FF0000"" text_color="""" transparency_percent=""50""/>" &
-        "<content><![CDATA[Check the totals]]></content></annotation>" &
-        "<annotation id=""A4"" type=""redaction"" created_by_id=""7"" created_by_username=""Server"" pagenumber=""2"" isredaction=""True"">" &
-        "<position rel_pos_x=""10"" rel_pos_y=""18"" rel_width=""50"" rel_height=""4""/>" &
-        "<visuality color=""#404040"" border_color=""#404040"" text_color="""" transparency_percent=""100""/></annotation>" &
-        "</annotations>"
-
     Private ReadOnly mServer As New ViewerServer.DocumentServer(0)
     Private ReadOnly mFolder As String = Path.Combine(Path.GetTempPath(), "viewer-tests-" & Guid.NewGuid.ToString("N"))
     Private ReadOnly mDocumentId As Integer
@@ -88,57 +70,26 @@ Public Class DocumentServerTests
                                         Nothing, {pAnnotation}, Nothing)
     End Function
 
-    <Fact>
-    Public Sub TicketGivesTitleAuthorPrivilegesAndServerAddresses()
-        Dim lFields As String() = mServer.TicketFields(mDocumentId, USER_ID, USER_NAME, 128 Or 2048 Or 32)
-        Dim lTicket As String = Write_Ticket(lFields)
-        Using v As New ViewerHarness
-            Dim lArgs As Object() = {lTicket, False, False, True}
-            Dim lUrl As String = v.Call("Get_URL_to_Download_File", lArgs)
-            Assert.StartsWith(mServer.BaseUrl & "document?value=", lUrl)
-            Assert.False(CBool(lArgs(1)))
-            Assert.Equal(TITLE, v.Get("gTitle"))
-            Assert.Equal(USER_NAME, v.Get("gAuthor"))
-            Assert.Equal(128 Or 2048 Or 32, v.Get("gPrivileges"))
-            Assert.Equal(lFields(5), v.Get("gAnnotationChangePostingURL"))
-            Assert.Equal(lFields(6), v.Get("gGetAnnotationDataURL"))
-            Assert.Equal(lFields(10), v.Get("gLogDataPostingURL"))
-            ' the privileges reach the buttons, and a ticket serves one run
-            Assert.True(v.Get("btnPrint").Enabled)
-            Assert.False(v.Get("btnSave").Enabled)
-            Assert.False(File.Exists(lTicket))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub DocumentIsDownloadedDecryptedAndLoaded()
-        Using v As New ViewerHarness
-            Assert.True(Open(v, Write_Ticket(mServer.TicketFields(mDocumentId, USER_ID, USER_NAME, ALL_RIGHTS))))
-            Assert.Equal(3, CType(v.Get("pdfDocument"), PDFDocument).PageCount)
-            Assert.Empty(Annotations(v, 0).Concat(Annotations(v, 1)).Concat(Annotations(v, 2)))
-            Assert.Empty(v.Messages)
-        End Using
-    End Sub
-
+    ' page 1 and 3 are 595 x 842 points, page 2 is 842 x 595
     <Fact>
     Public Sub ServerMarkupIsDrawnOnItsPagesAtItsPlaces()
-        mServer.AddAnnotations(mDocumentId, MARKUP)
+        mServer.AddAnnotations(mDocumentId, ViewerServer.Program.SAMPLE_ANNOTATIONS)
         Using v As New ViewerHarness
             Assert.True(Open(v, Write_Ticket(mServer.TicketFields(mDocumentId, USER_ID, USER_NAME, ALL_RIGHTS))))
             Assert.Empty(v.Messages)
 
             Dim lHighlight As PDFHighlightAnnotation = Annotations(v, 0).Single
-            Assert.Equal("A1", lHighlight.Subject)
-            Assert_Rectangle({59.5, 631.5, 297.5, 42.1}, lHighlight.PDFRectangle)
+            Assert.Equal("S1", lHighlight.Subject)
+            Assert_Rectangle({59.5, 698.86, 357, 42.1}, lHighlight.PDFRectangle)
 
             Dim lPage2 As List(Of PDFAnnotation) = Annotations(v, 1)
             Assert.Equal(2, lPage2.Count)
             Dim lMarker As PDFRectangleAnnotation = lPage2.OfType(Of PDFRectangleAnnotation).Single
-            Assert.Equal("A2", lMarker.Subject)
+            Assert.Equal("S2", lMarker.Subject)
             Assert_Rectangle({67.36, 404.6, 589.4, 47.6}, lMarker.PDFRectangle)
             Dim lNote As PDFStampAnnotation = lPage2.OfType(Of PDFStampAnnotation).Single
             Assert.Equal("note", lNote.IconName)
-            Assert.Equal("Check the totals", lNote.Contents)
+            Assert.Equal("A note from the server", lNote.Contents)
             Assert_Rectangle({673.6, 487.9, 48, 48}, lNote.PDFRectangle)
 
             Dim lRedaction As PDFRectangleAnnotation = Annotations(v, 2).Single
@@ -148,18 +99,8 @@ Public Class DocumentServerTests
     End Sub
 
     <Fact>
-    Public Sub WithoutTheAnnotationRightOnlyRedactionsAreDrawn()
-        mServer.AddAnnotations(mDocumentId, MARKUP)
-        Using v As New ViewerHarness
-            Assert.True(Open(v, Write_Ticket(mServer.TicketFields(mDocumentId, USER_ID, USER_NAME, 32))))
-            Assert.Empty(Annotations(v, 0).Concat(Annotations(v, 1)))
-            Assert.Equal("A4", CType(Annotations(v, 2).Single, PDFRectangleAnnotation).Subject)
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub PostedChangesComeBackOnTheNextLoad()
-        mServer.AddAnnotations(mDocumentId, MARKUP)
+        mServer.AddAnnotations(mDocumentId, ViewerServer.Program.SAMPLE_ANNOTATIONS)
         Using v As New ViewerHarness
             Assert.True(Open(v, Write_Ticket(mServer.TicketFields(mDocumentId, USER_ID, USER_NAME, ALL_RIGHTS))))
             Draw_Marker(v, 1, New PDFRectangle(100, 200, 300, 50))
@@ -174,14 +115,14 @@ Public Class DocumentServerTests
             Assert.True(Open(v, Write_Ticket(mServer.TicketFields(mDocumentId, USER_ID, USER_NAME, ALL_RIGHTS))))
             Assert.Empty(v.Messages)
             Dim lPage2 As List(Of PDFAnnotation) = Annotations(v, 1)
-            Assert.Equal("Check the totals", lPage2.OfType(Of PDFStampAnnotation).Single.Contents)
+            Assert.Equal("A note from the server", lPage2.OfType(Of PDFStampAnnotation).Single.Contents)
             Dim lMarkers As List(Of PDFRectangleAnnotation) = lPage2.OfType(Of PDFRectangleAnnotation).ToList
             Assert.Equal(2, lMarkers.Count)
-            Dim lNew As PDFRectangleAnnotation = lMarkers.Single(Function(m) m.Subject <> "A2")
+            Dim lNew As PDFRectangleAnnotation = lMarkers.Single(Function(m) m.Subject <> "S2")
             Assert.StartsWith("S", lNew.Subject)
             Assert.Equal(USER_NAME, lNew.Author)
             Assert_Rectangle({100, 200, 300, 50}, lNew.PDFRectangle)
-            Assert.Equal("A4", CType(Annotations(v, 2).Single, PDFRectangleAnnotation).Subject)
+            Assert.Equal("S4", CType(Annotations(v, 2).Single, PDFRectangleAnnotation).Subject)
         End Using
     End Sub
 

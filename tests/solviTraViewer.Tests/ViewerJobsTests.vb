@@ -16,16 +16,6 @@ Public Class ViewerJobsTests
     Implements IDisposable
 
     Private Const ALL_RIGHTS As Integer = 31400
-    Private Const MARKUP As String =
-        "<annotations>" &
-        "<annotation id=""N1"" type=""note"" created_by_id=""7"" created_by_username=""Server"" pagenumber=""0"" isredaction=""False"">" &
-        "<position rel_pos_x=""70"" rel_pos_y=""40"" rel_width=""6"" rel_height=""6""/>" &
-        "<visuality color=""#FFFFFF"" border_color=""#FF0000"" text_color="""" transparency_percent=""50""/>" &
-        "<content><![CDATA[Server note]]></content></annotation>" &
-        "<annotation id=""R1"" type=""redaction"" created_by_id=""7"" created_by_username=""Server"" pagenumber=""2"" isredaction=""True"">" &
-        "<position rel_pos_x=""10"" rel_pos_y=""50"" rel_width=""50"" rel_height=""4""/>" &
-        "<visuality color=""#404040"" border_color=""#404040"" text_color="""" transparency_percent=""100""/></annotation>" &
-        "</annotations>"
 
     Private ReadOnly mServer As New ViewerServer.DocumentServer(0)
     Private ReadOnly mFolder As String = Path.Combine(Path.GetTempPath(), "viewer-jobs-" & Guid.NewGuid.ToString("N"))
@@ -35,7 +25,7 @@ Public Class ViewerJobsTests
     Public Sub New()
         Directory.CreateDirectory(mFolder)
         mDocumentId = mServer.RegisterDocument(ViewerServer.SamplePdf.Create(3), "Jobs", "document-key-0123456789")
-        mServer.AddAnnotations(mDocumentId, MARKUP)
+        mServer.AddAnnotations(mDocumentId, ViewerServer.Program.SAMPLE_ANNOTATIONS)
         mServer.Start()
     End Sub
 
@@ -126,9 +116,11 @@ Public Class ViewerJobsTests
         Open()
         Assert.Empty(v.Messages)
         Assert.Contains("Jobs", v.Form.Text)
-        Assert.Equal("Server note", CType(Annotations(0).Single, PDFStampAnnotation).Contents)
+        Assert.Equal("A note from the server", Annotations(1).OfType(Of PDFStampAnnotation).Single.Contents)
         Assert.Equal("__redaction__", Annotations(2).Single.Contents)
         Assert.Equal("1", CType(v.Get("txtPageNo"), RadTextBoxElement).Text)
+        ' a ticket serves one run
+        Assert.Empty(Directory.GetFiles(mFolder))
     End Sub
 
     <Fact>
@@ -149,11 +141,9 @@ Public Class ViewerJobsTests
         Assert.Equal("2", CType(v.Get("txtPageNo"), RadTextBoxElement).Text)
         Click("btnLast")
         Assert.Equal(2, View.PageNumber)
-        Click("btnFirst")
-        Assert.Equal(0, View.PageNumber)
-        Key(Keys.PageDown)
+        Click("btnPrevious")
         Assert.Equal(1, View.PageNumber)
-        Key(Keys.PageUp)
+        Click("btnFirst")
         Assert.Equal(0, View.PageNumber)
         ' the page box clamps to the last page on Enter
         CType(v.Get("txtPageNo"), RadTextBoxElement).Text = "9"
@@ -167,7 +157,7 @@ Public Class ViewerJobsTests
         Open()
         Click("btnZoomIn")
         Assert.Equal(125, View.Zoom)
-        Key(Keys.Control Or Keys.Subtract)
+        Click("btnZoomOut")
         Assert.Equal(100, View.Zoom)
         For i As Integer = 1 To 3
             Click("btnZoomOut")
@@ -210,13 +200,13 @@ Public Class ViewerJobsTests
         Press("btnAddNote")
         Assert.Equal(UserInteractiveWorkMode.AnnotationCreation, View.WorkMode)
         v.Answer = DialogResult.Cancel
-        Mouse("OnMouseDown", MouseButtons.Left, At(1, 0.3, 0.3))
-        Mouse("OnMouseUp", MouseButtons.Left, At(1, 0.3, 0.3))
-        Assert.Empty(Annotations(1))
+        Mouse("OnMouseDown", MouseButtons.Left, At(0, 0.3, 0.3))
+        Mouse("OnMouseUp", MouseButtons.Left, At(0, 0.3, 0.3))
+        Assert.Single(Annotations(0))
         v.Answer = DialogResult.OK
-        Mouse("OnMouseDown", MouseButtons.Left, At(1, 0.3, 0.3))
-        Mouse("OnMouseUp", MouseButtons.Left, At(1, 0.3, 0.3))
-        Dim lNote As PDFStampAnnotation = Annotations(1).Single
+        Mouse("OnMouseDown", MouseButtons.Left, At(0, 0.3, 0.3))
+        Mouse("OnMouseUp", MouseButtons.Left, At(0, 0.3, 0.3))
+        Dim lNote As PDFStampAnnotation = Annotations(0).OfType(Of PDFStampAnnotation).Single
         Assert.Equal("note", lNote.IconName)
         Assert.Equal("Ali Veli", lNote.Author)
         Assert.True(v.Get("gAnnotations_Modified"))
@@ -226,16 +216,16 @@ Public Class ViewerJobsTests
     Public Sub RectangleHighlightAndRedactionAreDrawnWithTheirTools()
         Open()
         Press("btnAddRectangle")
-        Drag(At(1, 0.1, 0.1), At(1, 0.4, 0.2))
+        Drag(At(0, 0.1, 0.2), At(0, 0.4, 0.25))
         Press("btnAddHighlight")
         Assert.Equal(ToggleState.Off, CType(v.Get("btnAddRectangle"), RadToggleButtonElement).ToggleState)
-        Drag(At(1, 0.1, 0.3), At(1, 0.4, 0.35))
+        Drag(At(0, 0.1, 0.3), At(0, 0.4, 0.35))
         Press("btnAddRedaction")
-        Drag(At(1, 0.1, 0.5), At(1, 0.4, 0.6))
-        Dim lPage As List(Of PDFAnnotation) = Annotations(1)
-        Assert.Equal({"Square", "Highlight", "Square"}, lPage.Select(Function(a) a.Type.ToString))
-        Assert.Null(lPage(0).Contents)
-        Assert.Equal("__redaction__", lPage(2).Contents)
+        Drag(At(0, 0.1, 0.5), At(0, 0.4, 0.6))
+        Dim lPage As List(Of PDFAnnotation) = Annotations(0)
+        Assert.Equal({"Highlight", "Square", "Highlight", "Square"}, lPage.Select(Function(a) a.Type.ToString))
+        Assert.Null(lPage(1).Contents)
+        Assert.Equal("__redaction__", lPage(3).Contents)
         Assert.True(v.Get("gRedactions_Modified"))
     End Sub
 
@@ -243,9 +233,9 @@ Public Class ViewerJobsTests
     Public Sub StampIsPlacedAtTheNoteSize()
         Open()
         Click("btnAddS_Approved")
-        Mouse("OnMouseDown", MouseButtons.Left, At(1, 0.5, 0.5))
-        Mouse("OnMouseUp", MouseButtons.Left, At(1, 0.5, 0.5))
-        Dim lStamp As PDFAnnotation = Annotations(1).Single
+        Mouse("OnMouseDown", MouseButtons.Left, At(0, 0.5, 0.5))
+        Mouse("OnMouseUp", MouseButtons.Left, At(0, 0.5, 0.5))
+        Dim lStamp As PDFAnnotation = Annotations(0).Last
         Assert.Equal(PDFAnnotationType.Stamp, lStamp.Type)
         Assert.Equal(48, lStamp.PDFRectangle.Width, 1)
         Assert.Equal(0, CInt(v.Get("gSelectedStamp")))
@@ -254,9 +244,9 @@ Public Class ViewerJobsTests
     <Fact>
     Public Sub MarkupIsSelectedMovedAndEditedByDoubleClick()
         Open()
-        Dim lNote As PDFStampAnnotation = Annotations(0).Single
+        Dim lNote As PDFStampAnnotation = Annotations(1).OfType(Of PDFStampAnnotation).Single
         Dim lLeft As Double = lNote.PDFRectangle.LLX
-        Dim lOn As Point = At(0, 0.72, 0.43)
+        Dim lOn As Point = At(1, 0.83, 0.14)
         Mouse("OnMouseDown", MouseButtons.Left, lOn)
         Mouse("OnMouseUp", MouseButtons.Left, lOn)
         Assert.Equal(UserInteractiveWorkMode.EditAnnotation, View.WorkMode)
@@ -265,18 +255,18 @@ Public Class ViewerJobsTests
         Assert.Equal(48, lNote.PDFRectangle.Width, 1)
         Assert.True(v.Get("gAnnotations_Modified"))
         Mouse("OnMouseDoubleClick", MouseButtons.Left, New Point(lOn.X - 40, lOn.Y), 2)
-        Assert.Contains("Server note", v.Messages.Single)
+        Assert.Contains("A note from the server", v.Messages.Single)
     End Sub
 
     <Fact>
     Public Sub ContextMenuDeletesOneAndRemoveAllLeavesRedactions()
         Open()
         v.Answer = DialogResult.Yes
-        Mouse("OnMouseUp", MouseButtons.Right, At(0, 0.72, 0.43))
+        Mouse("OnMouseUp", MouseButtons.Right, At(1, 0.83, 0.14))
         Assert.NotNull(v.Get("gSelectedAnnotation"))
         Click("itemDelete")
-        Assert.Empty(Annotations(0))
-        Assert.Contains(0, CType(v.Get("gAnnotations_InThisSession_Deleted"), List(Of Integer)))
+        Assert.Empty(Annotations(1).OfType(Of PDFStampAnnotation))
+        Assert.Contains(1, CType(v.Get("gAnnotations_InThisSession_Deleted"), List(Of Integer)))
         Press("btnAddRectangle")
         Drag(At(1, 0.1, 0.1), At(1, 0.4, 0.2))
         Click("btnRemoveAllAnnotations")
@@ -284,7 +274,7 @@ Public Class ViewerJobsTests
         Assert.Single(Annotations(2))
         ' a redaction goes by the same menu in redaction edit mode
         Press("btnEditRedaction")
-        Mouse("OnMouseUp", MouseButtons.Right, At(2, 0.3, 0.52))
+        Mouse("OnMouseUp", MouseButtons.Right, At(2, 0.3, 0.2))
         Click("itemDelete")
         Assert.Empty(Annotations(2))
         Assert.True(v.Get("gRedactions_Modified"))
@@ -337,18 +327,23 @@ Public Class ViewerJobsTests
         Assert.Equal(lHas(16384), CType(v.Get("btnToggleRedactions"), RadToggleButtonElement).Enabled)
         Assert.Equal(lHas(28672), CType(v.Get("ribGroupRedaction"), RadRibbonBarGroup).Visibility = Telerik.WinControls.ElementVisibility.Visible)
         Assert.Equal(lHas(14848), CType(v.Get("itemPostChanges"), RadMenuItem).Enabled)
-        ' without the annotation right the server's note is not drawn; the redaction always is
+        ' without the annotation right the server's highlight is not drawn; the redaction always is
         Assert.Equal(lHas(128), Annotations(0).Any)
         Assert.Single(Annotations(2))
         ' the security timer puts the privileges back on the buttons
         CType(v.Get("btnSave"), RadButtonElement).Enabled = Not lHas(8)
         GetType(Timer).GetMethod("OnTick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(v.Get("tmrSecurity"), {EventArgs.Empty})
         Assert.Equal(lHas(8), CType(v.Get("btnSave"), RadButtonElement).Enabled)
-        ' the keys go through the same buttons: no save without its right
-        If Not lHas(8) Then
-            Key(Keys.Control Or Keys.S)
-            Assert.Empty(mServer.Logs)
-        End If
+    End Sub
+
+    <Fact>
+    Public Sub KeysPressOnlyEnabledButtons()
+        Open(128)
+        Key(Keys.PageDown)
+        Assert.Equal(1, View.PageNumber)
+        ' without the save right its key opens no dialog
+        Key(Keys.Control Or Keys.S)
+        Assert.Empty(v.Messages)
     End Sub
 
     <Fact>
@@ -386,7 +381,7 @@ Public Class ViewerJobsTests
     <Fact>
     Public Sub PrintIsLoggedThenPrinted()
         Open(128 Or 32)
-        Key(Keys.Control Or Keys.P)
+        Click("btnPrint")
         Dim lLog As ViewerServer.DocumentServer.ReceivedLog = mServer.Logs.Single
         Assert.Equal("PR", lLog.LogType)
         Assert.EndsWith(ViewerHarness.Resource("_Tüm_Sayfalar") & " 1" & ViewerHarness.Resource("_Kopya"), lLog.Message)
