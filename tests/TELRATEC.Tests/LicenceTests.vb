@@ -36,28 +36,28 @@ Public Class LicenceTests
 
     <Fact>
     Public Sub RefusedLicenceIsInvalidWithErrorCodeAndMessage()
-        Dim lLicence As TELRATEC.clsLicenseInfo = TELRATEC.Utilities.Get_Licence_Info()
+        Dim lLicence As clsLicenseInfo = Utilities.Get_Licence_Info()
         Assert.False(lLicence.ValuesReady)
         Assert.StartsWith("904 - ", lLicence.ExceptionMessage)
         Assert.Equal("", lLicence.ClientID)
         Assert.Equal("", lLicence.KeyValue)
 
         Dim lErr As String = Nothing
-        Dim lDirect = New TELRATEC.TELRATECDongleClient().Get_License_From_Server(
-            TELRATEC.Utilities.Get_Active_DB_Identifier(), TELRATEC.Utilities.Encrypt_Global_Key(TELRATEC.Utilities.CreateGUID()), lErr)
+        Dim lDirect = New TELRATECDongleClient().Get_License_From_Server(
+            Utilities.Get_Active_DB_Identifier(), Utilities.Encrypt_Global_Key(Utilities.CreateGUID()), lErr)
         Assert.False(lDirect.ValuesReady)
         Assert.Equal(lErr, lDirect.ExceptionMessage)
         Assert.StartsWith("904 - ", lErr)
 
         ' in bridge mode the server may not be this machine
         File.WriteAllText(Path.Combine(mFolder, "TELRATECDongleBridge.ini"), "")
-        Assert.StartsWith("906 - ", New TELRATEC.TELRATECDongleClient().Get_License_From_Server("i", "k", lErr).ExceptionMessage)
+        Assert.StartsWith("906 - ", New TELRATECDongleClient().Get_License_From_Server("i", "k", lErr).ExceptionMessage)
     End Sub
 
     <Fact>
     Public Sub ClientRefusesWithoutServerOrValues()
         Dim lErr As String = Nothing
-        Dim lClient As New TELRATEC.TELRATECDongleClient()
+        Dim lClient As New TELRATECDongleClient()
         Assert.StartsWith("101 - ", lClient.Get_License_From_Server("", "k", lErr).ExceptionMessage)
         Assert.StartsWith("102 - ", lClient.Get_License_From_Server("i", Nothing, lErr).ExceptionMessage)
 
@@ -65,7 +65,7 @@ Public Class LicenceTests
         Assert.StartsWith("103 - ", lClient.Get_License_From_Server("i", "k", lErr).ExceptionMessage)
 
         PointClientAt("127.0.0.1:" & FreePort())
-        Dim lLicence As TELRATEC.clsLicenseInfo = TELRATEC.Utilities.Get_Licence_Info()
+        Dim lLicence As clsLicenseInfo = Utilities.Get_Licence_Info()
         Assert.False(lLicence.ValuesReady)
         Assert.StartsWith("901 - ", lLicence.ExceptionMessage)
     End Sub

@@ -31,7 +31,7 @@ Public Class MailTests
             Dim lErr As String = Nothing
             Dim lAttachment As String = Path.GetTempFileName()
             File.WriteAllText(lAttachment, "ek dosya")
-            Assert.True(TELRATEC.Utilities.SendMail("sender@example.com", "a@example.com;b@example.com", "c@example.com", "Belge hazır",
+            Assert.True(Utilities.SendMail("sender@example.com", "a@example.com;b@example.com", "c@example.com", "Belge hazır",
                 "<p>Merhaba</p>", "127.0.0.1", lPort, "", "", "0", False, pAttachment_Path:=lAttachment, prefErrorMessage:=lErr), lErr)
             File.Delete(lAttachment)
 
@@ -42,9 +42,9 @@ Public Class MailTests
             Assert.Contains(Path.GetFileName(lAttachment), lMessage)
 
             ' no recipient or no sender: nothing is sent; a bad address reports its error
-            Assert.False(TELRATEC.Utilities.SendMail("sender@example.com", "", "", "s", "b", "127.0.0.1", lPort, "", "", "0", False))
-            Assert.False(TELRATEC.Utilities.SendMail("", "a@example.com", "", "s", "b", "127.0.0.1", lPort, "", "", "0", False))
-            Assert.False(TELRATEC.Utilities.SendMail("sender@example.com", "not an address", "", "s", "b", "127.0.0.1", lPort, "", "", "0", False, prefErrorMessage:=lErr))
+            Assert.False(Utilities.SendMail("sender@example.com", "", "", "s", "b", "127.0.0.1", lPort, "", "", "0", False))
+            Assert.False(Utilities.SendMail("", "a@example.com", "", "s", "b", "127.0.0.1", lPort, "", "", "0", False))
+            Assert.False(Utilities.SendMail("sender@example.com", "not an address", "", "s", "b", "127.0.0.1", lPort, "", "", "0", False, prefErrorMessage:=lErr))
             Assert.NotEqual("", lErr)
             Assert.Single(Directory.GetFiles(Path.Combine(lDir, "new")))
         Finally

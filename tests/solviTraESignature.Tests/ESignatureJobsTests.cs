@@ -5,9 +5,13 @@ using System.IO.Compression;
 using System.Linq;
 using System.Reflection;
 using System.Runtime.Serialization;
+using System.Security.Cryptography.X509Certificates;
+using System.Security.Cryptography.Xml;
 using System.Text;
 using System.Windows.Forms;
+using System.Xml;
 using ESignatureServer;
+using ImzaDogrulamaKutuphanesi;
 using Org.BouncyCastle.Asn1;
 using Org.BouncyCastle.Asn1.Pkcs;
 using Org.BouncyCastle.Cms;
@@ -15,10 +19,7 @@ using Xunit;
 
 namespace solviTra.ESignature.Tests
 {
-    /// <summary>
-    /// The program's two modes against the solviTra server stand-in: the ini, the policy downloads, the upload,
-    /// the result file and zip mode's packing.
-    /// </summary>
+    /// <summary>The program's two modes against the solviTra server stand-in.</summary>
     public class ESignatureJobsTests
     {
         private const BindingFlags Private = BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Static;
@@ -42,6 +43,18 @@ namespace solviTra.ESignature.Tests
                 System.Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(ex.InnerException).Throw();
                 throw;
             }
+        }
+
+        private static readonly FieldInfo RootsField = typeof(frmSignature).GetField("gTrustedCertificatesFolder", Private);
+
+        private static object UseNewFolders(frmSignature form, out string store, out string roots)
+        {
+            store = SigningPki.NewFolder("depo");
+            roots = SigningPki.NewFolder("guvenilir");
+            typeof(frmSignature).GetField("gStorePath", Private).SetValue(form, store);
+            object before = RootsField.GetValue(null);
+            RootsField.SetValue(null, roots);
+            return before;
         }
 
         [Fact]
@@ -82,12 +95,7 @@ namespace solviTra.ESignature.Tests
             using (SolviTraServer server = StartServer())
             using (frmSignature form = new frmSignature(new string[0]))
             {
-                string store = SigningPki.NewFolder("depo");
-                string roots = SigningPki.NewFolder("guvenilir");
-                typeof(frmSignature).GetField("gStorePath", Private).SetValue(form, store);
-                FieldInfo rootsField = typeof(frmSignature).GetField("gTrustedCertificatesFolder", Private);
-                object rootsBefore = rootsField.GetValue(null);
-                rootsField.SetValue(null, roots);
+                object rootsBefore = UseNewFolders(form, out string store, out string roots);
                 try
                 {
                     Utilities.parameterInit(false, server.WriteSampleIni(Path.Combine(server.DataFolder, "sample.ini")));
@@ -121,7 +129,7 @@ namespace solviTra.ESignature.Tests
                 }
                 finally
                 {
-                    rootsField.SetValue(null, rootsBefore);
+                    RootsField.SetValue(null, rootsBefore);
                 }
             }
         }
@@ -159,10 +167,7 @@ namespace solviTra.ESignature.Tests
             }
         }
 
-        /// <summary>
-        /// Args mode behind the licence check: the form lists the card, downloads the server's documents, signs the
-        /// PDF (CAdES, detached) and the XML (XAdES), uploads both, removes its temporary files and writes RES=1.
-        /// </summary>
+        /// <summary>Args mode behind the licence check: the PDF signed CAdES (detached), the XML XAdES; no temporary files left.</summary>
         [Fact]
         public void ArgsModeSignsTheDocumentsUploadsThemAndWritesRes1()
         {
@@ -195,19 +200,19 @@ namespace solviTra.ESignature.Tests
                     Upload upload = Assert.Single(server.Uploads);
                     Assert.Equal(new[] { "Source", "SID", "Data", "file0", "file1" }, upload.Parts.Select(p => p.Key));
                     Assert.Equal(new[] { "fatura.xml_sig.xml", "sozlesme.pdf.p7s" }, upload.Parts.Skip(3).Select(p => p.Value));
-                    System.Xml.XmlDocument xml = new System.Xml.XmlDocument { PreserveWhitespace = true };
+                    XmlDocument xml = new XmlDocument { PreserveWhitespace = true };
                     xml.Load(Path.Combine(upload.Folder, "fatura.xml_sig.xml"));
-                    System.Security.Cryptography.Xml.SignedXml signedXml = new System.Security.Cryptography.Xml.SignedXml(xml);
-                    signedXml.LoadXml((System.Xml.XmlElement)xml.GetElementsByTagName("Signature", System.Security.Cryptography.Xml.SignedXml.XmlDsigNamespaceUrl)[0]);
-                    System.Security.Cryptography.X509Certificates.X509Certificate2 card = new System.Security.Cryptography.X509Certificates.X509Certificate2(SigningPki.Qualified.Certificate.GetEncoded());
+                    SignedXml signedXml = new SignedXml(xml);
+                    signedXml.LoadXml((XmlElement)xml.GetElementsByTagName("Signature", SignedXml.XmlDsigNamespaceUrl)[0]);
+                    X509Certificate2 card = new X509Certificate2(SigningPki.Qualified.Certificate.GetEncoded());
                     Assert.True(signedXml.CheckSignature(card, true));
                     // The issuer in RFC 2253 form, CN first.
-                    Assert.Equal("CN=Test Alt ESHS,O=Test ESHS,C=TR", xml.GetElementsByTagName("X509IssuerName", System.Security.Cryptography.Xml.SignedXml.XmlDsigNamespaceUrl)[0].InnerText);
+                    Assert.Equal("CN=Test Alt ESHS,O=Test ESHS,C=TR", xml.GetElementsByTagName("X509IssuerName", SignedXml.XmlDsigNamespaceUrl)[0].InnerText);
                     // The signature covers the document: a changed amount fails the check.
                     xml.GetElementsByTagName("tutar")[0].InnerText = "9999.00";
                     Assert.False(signedXml.CheckSignature(card, true));
                     SigningPki.TrustRootsIn004();
-                    Assert.Equal(ImzaDogrulamaKutuphanesi.DogrulamaNesnesi.IMZA_GECERLI, ImzaDogrulamaKutuphanesi.DogrulamaNesnesi.ayrikImzaDogrula(
+                    Assert.Equal(DogrulamaNesnesi.IMZA_GECERLI, DogrulamaNesnesi.ayrikImzaDogrula(
                         File.ReadAllBytes(Path.Combine(upload.Folder, "sozlesme.pdf.p7s")), File.ReadAllBytes(Path.Combine(server.DocumentsFolder, "sozlesme.pdf"))).getImzaDogrulamaSonucu());
 
                     Assert.Empty(Directory.GetFiles(TELRATECUtilities.TEMP_FOLDER));
@@ -221,11 +226,7 @@ namespace solviTra.ESignature.Tests
             }
         }
 
-        /// <summary>
-        /// Zip mode behind the licence check: the zip chosen in frmAddFile, its ini's files laid out, the card signing the
-        /// zip's PDF (CAdES, detached), addTimeStamp making it ES-X-Long under the server's policy, and the folder saved
-        /// as &lt;name&gt;_Signed.zip.
-        /// </summary>
+        /// <summary>Zip mode behind the licence check: the PDF signed CAdES (detached), made ES-X-Long under the server's policy.</summary>
         [Fact]
         public void ZipModeSignsTheZipsFilesAsESXLongAndSavesTheSignedZip()
         {
@@ -235,16 +236,10 @@ namespace solviTra.ESignature.Tests
                 string dir = SigningPki.NewFolder("zipkip");
                 string zip = server.WriteSampleZip(Path.Combine(dir, "sample.zip"), SigningPki.Server.TsaUrl);
                 string saved = Path.Combine(dir, "sample_Signed.zip");
-                string store = SigningPki.NewFolder("depo");
-                string roots = SigningPki.NewFolder("guvenilir");
-                typeof(frmSignature).GetField("gStorePath", Private).SetValue(form, store);
-                FieldInfo rootsField = typeof(frmSignature).GetField("gTrustedCertificatesFolder", Private);
-                object rootsBefore = rootsField.GetValue(null);
-                rootsField.SetValue(null, roots);
+                object rootsBefore = UseNewFolders(form, out string store, out string roots);
                 string tempBefore = TELRATECUtilities.TEMP_FOLDER;
                 TELRATECUtilities.TEMP_FOLDER = SigningPki.NewFolder("gecici");
-                // The dialogs are answered as a user does: the zip's path in frmAddFile, OK on each message box, the
-                // file name in the save dialog.
+                // The dialogs are answered as a user does.
                 List<string> messages = new List<string>();
                 Timer answer = new Timer { Interval = 50 };
                 answer.Tick += (s, e) =>
@@ -289,7 +284,7 @@ namespace solviTra.ESignature.Tests
                 {
                     answer.Dispose();
                     TELRATECUtilities.PARAM_Licence_XML = null;
-                    rootsField.SetValue(null, rootsBefore);
+                    RootsField.SetValue(null, rootsBefore);
                     TELRATECUtilities.TEMP_FOLDER = tempBefore;
                 }
 
@@ -309,7 +304,7 @@ namespace solviTra.ESignature.Tests
                         PkcsObjectIdentifiers.IdAAEtsRevocationRefs, PkcsObjectIdentifiers.IdAAEtsCertValues, PkcsObjectIdentifiers.IdAAEtsRevocationValues })
                         Assert.NotNull(signer.UnsignedAttributes?[id]);
                     SigningPki.TrustRootsIn004();
-                    Assert.Equal(ImzaDogrulamaKutuphanesi.DogrulamaNesnesi.IMZA_GECERLI, ImzaDogrulamaKutuphanesi.DogrulamaNesnesi.ayrikImzaDogrula(
+                    Assert.Equal(DogrulamaNesnesi.IMZA_GECERLI, DogrulamaNesnesi.ayrikImzaDogrula(
                         p7s, File.ReadAllBytes(Path.Combine(server.DocumentsFolder, "sozlesme.pdf"))).getImzaDogrulamaSonucu());
                 }
             }
@@ -320,10 +315,7 @@ namespace solviTra.ESignature.Tests
             return control.Controls.Cast<Control>().SelectMany(c => new[] { c }.Concat(AllControls(c)));
         }
 
-        /// <summary>
-        /// Signing after a start that stopped at the licence refusal (no signer was made) fails, and the
-        /// result file beside the ini says so.
-        /// </summary>
+        /// <summary>After a start stopped by the licence refusal no signer was made, so signing fails.</summary>
         [Fact]
         public void AFailedSigningWritesRes0()
         {

@@ -4,6 +4,7 @@ using System.Globalization;
 using System.IO;
 using System.Reflection;
 using System.Runtime.Serialization;
+using ImzaDogrulamaKutuphanesi;
 using Org.BouncyCastle.Asn1;
 using Org.BouncyCastle.Asn1.X509;
 using Org.BouncyCastle.Asn1.X509.Qualified;
@@ -128,9 +129,9 @@ namespace solviTra.ESignature.Tests
 
         internal static void TrustRootsIn004()
         {
-            ImzaDogrulamaKutuphanesi.DogrulamaNesnesi.yuklenmisKokleriTemizle();
-            ImzaDogrulamaKutuphanesi.DogrulamaNesnesi.kokAltKokSertifikaYukle(CA.Root.Certificate);
-            ImzaDogrulamaKutuphanesi.DogrulamaNesnesi.kokAltKokSertifikaYukle(CA.SubRoot.Certificate);
+            DogrulamaNesnesi.yuklenmisKokleriTemizle();
+            DogrulamaNesnesi.kokAltKokSertifikaYukle(CA.Root.Certificate);
+            DogrulamaNesnesi.kokAltKokSertifikaYukle(CA.SubRoot.Certificate);
         }
     }
 }

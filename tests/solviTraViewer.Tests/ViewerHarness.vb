@@ -16,7 +16,7 @@ Public Class ViewerHarness
     Private Const ALL As BindingFlags = BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic
     Private ReadOnly mTimer As New System.Windows.Forms.Timer With {.Interval = 100}
 
-    Public ReadOnly Form As solviTra.Viewer.frmSafeVision2
+    Public ReadOnly Form As frmSafeVision2
     ''' <summary>Texts of the message boxes shown so far (caption, a line break, then the text).</summary>
     Public ReadOnly Messages As New List(Of String)
     ''' <summary>The button each message box is answered with.</summary>
@@ -29,8 +29,8 @@ Public Class ViewerHarness
         [Call]("frmSafeVision2_Load", Form, EventArgs.Empty)
     End Sub
 
-    Private Shared Function Default_Instance() As solviTra.Viewer.frmSafeVision2
-        Dim lMyProject As Type = GetType(solviTra.Viewer.frmSafeVision2).Assembly.GetType("solviTra.Viewer.My.MyProject")
+    Private Shared Function Default_Instance() As frmSafeVision2
+        Dim lMyProject As Type = GetType(frmSafeVision2).Assembly.GetType("solviTra.Viewer.My.MyProject")
         Dim lForms As Object = lMyProject.GetProperty("Forms", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing)
         Return lForms.GetType.GetProperty("frmSafeVision2").GetValue(lForms)
     End Function
@@ -51,20 +51,20 @@ Public Class ViewerHarness
 
     ''' <summary>A field or property of the form, whatever its access.</summary>
     Public Function [Get](pName As String) As Object
-        Dim lField As FieldInfo = GetType(solviTra.Viewer.frmSafeVision2).GetField(pName, ALL)
+        Dim lField As FieldInfo = GetType(frmSafeVision2).GetField(pName, ALL)
         If lField IsNot Nothing Then Return lField.GetValue(Form)
-        Return GetType(solviTra.Viewer.frmSafeVision2).GetProperty(pName, ALL).GetValue(Form)
+        Return GetType(frmSafeVision2).GetProperty(pName, ALL).GetValue(Form)
     End Function
 
     Public Sub [Set](pName As String, pValue As Object)
-        Dim lField As FieldInfo = GetType(solviTra.Viewer.frmSafeVision2).GetField(pName, ALL)
-        If lField IsNot Nothing Then lField.SetValue(Form, pValue) Else GetType(solviTra.Viewer.frmSafeVision2).GetProperty(pName, ALL).SetValue(Form, pValue)
+        Dim lField As FieldInfo = GetType(frmSafeVision2).GetField(pName, ALL)
+        If lField IsNot Nothing Then lField.SetValue(Form, pValue) Else GetType(frmSafeVision2).GetProperty(pName, ALL).SetValue(Form, pValue)
     End Sub
 
     ''' <summary>Calls a method of the form by name; ByRef arguments come back in pArgs.</summary>
     Public Function [Call](pName As String, ParamArray pArgs As Object()) As Object
         Try
-            Return GetType(solviTra.Viewer.frmSafeVision2).GetMethod(pName, ALL).Invoke(Form, pArgs)
+            Return GetType(frmSafeVision2).GetMethod(pName, ALL).Invoke(Form, pArgs)
         Catch ex As TargetInvocationException
             Throw ex.InnerException
         End Try
@@ -72,7 +72,7 @@ Public Class ViewerHarness
 
     ''' <summary>A text of the viewer's own resources.</summary>
     Public Shared Function Resource(pName As String) As String
-        Dim lResources As Type = GetType(solviTra.Viewer.frmSafeVision2).Assembly.GetType("solviTra.Viewer.My.Resources.Resources")
+        Dim lResources As Type = GetType(frmSafeVision2).Assembly.GetType("solviTra.Viewer.My.Resources.Resources")
         Return CStr(lResources.GetProperty(pName, BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic).GetValue(Nothing))
     End Function
 

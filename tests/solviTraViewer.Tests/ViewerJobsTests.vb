@@ -48,7 +48,7 @@ Public Class ViewerJobsTests
     End Sub
 
     Private Shared Sub Set_Command_Line(ParamArray pArgs As String())
-        Dim lMyProject As Type = GetType(solviTra.Viewer.frmSafeVision2).Assembly.GetType("solviTra.Viewer.My.MyProject")
+        Dim lMyProject As Type = GetType(frmSafeVision2).Assembly.GetType("solviTra.Viewer.My.MyProject")
         Dim lApplication As Object = lMyProject.GetProperty("Application", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing)
         GetType(ApplicationServices.ConsoleApplicationBase).GetProperty("InternalCommandLine", BindingFlags.Instance Or BindingFlags.NonPublic).
             SetValue(lApplication, If(pArgs.Length = 0, Nothing, New ReadOnlyCollection(Of String)(pArgs)))
@@ -353,7 +353,7 @@ Public Class ViewerJobsTests
         Click("btnReload")
         Click("btnReload")
         Dim lCopy As String = Path.Combine(mFolder, "copy")
-        Dim lDialog As New System.Windows.Forms.Timer With {.Interval = 20}
+        Dim lDialog As New Timer With {.Interval = 20}
         AddHandler lDialog.Tick, Sub()
                                      Dim lBox As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal)
                                      If lBox Is Nothing Then Return
@@ -364,7 +364,7 @@ Public Class ViewerJobsTests
                                      lBox.AcceptButton.PerformClick()
                                  End Sub
         ' the file dialog is answered here, not by the harness
-        Dim lHarnessTimer As System.Windows.Forms.Timer = GetType(ViewerHarness).GetField("mTimer", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(v)
+        Dim lHarnessTimer As Timer = GetType(ViewerHarness).GetField("mTimer", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(v)
         lHarnessTimer.Stop()
         lDialog.Start()
         Click("btnSave")
@@ -406,7 +406,7 @@ Public Class ViewerJobsTests
     End Sub
 
     Private Shared Function Viewer_Type(pName As String) As Type
-        Return GetType(solviTra.Viewer.frmSafeVision2).Assembly.GetType(pName)
+        Return GetType(frmSafeVision2).Assembly.GetType(pName)
     End Function
 
     <Fact>
