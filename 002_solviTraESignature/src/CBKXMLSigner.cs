@@ -8,7 +8,6 @@ using System.Text;
 using System.Xml;
 using tr.gov.tubitak.uekae.esya.api.asn.x509;
 using tr.gov.tubitak.uekae.esya.api.common.crypto;
-using tr.gov.tubitak.uekae.esya.api.common.util;
 
 namespace solviTra.ESignature
 {
@@ -35,15 +34,7 @@ namespace solviTra.ESignature
             gCulture = pCulture;
 
             // Lisans TELRATECSigner'daki gibi: zip'in ini'sindeki lisans ya da pBasePath'teki license_xml (ve varsa password_txt).
-            if (TELRATECUtilities.PARAM_Licence_XML != null)
-                LicenseUtil.setLicenseXml(new MemoryStream(TELRATECUtilities.PARAM_Licence_XML));
-            else
-            {
-                using (Stream fis = new FileStream(Path.Combine(pBasePath, "license_xml"), FileMode.Open, FileAccess.Read))
-                    LicenseUtil.setLicenseXml(fis);
-                if (File.Exists(Path.Combine(pBasePath, "password_txt")))
-                    LicenseUtil.setLicensePassword(File.ReadAllText(Path.Combine(pBasePath, "password_txt")));
-            }
+            TELRATECSigner.setLicence(pBasePath);
         }
 
         /// <summary>

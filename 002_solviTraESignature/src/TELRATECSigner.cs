@@ -85,18 +85,11 @@ namespace solviTra.ESignature
         /// </summary>
         private static void init(CultureInfo pCulture)
         {
-            LICENCE_FILE = Path.Combine(DIRECTORY, "license_xml");
-            PASSWORD_FILE = Path.Combine(DIRECTORY, "password_txt");
             CONFIG_FILE_ADDRESS = Path.Combine(DIRECTORY, "log4j_xml");
 
             tr.gov.tubitak.uekae.esya.api.common.bundle.I18nSettings.setLocale(pCulture);
 
-            // A licence supplied as bytes in TELRATECUtilities takes precedence. Otherwise license_xml
-            // must exist in DIRECTORY, or FileStream throws a FileNotFoundException.
-            if (TELRATECUtilities.PARAM_Licence_XML == null)
-                setLicence();
-            else
-                setLicence_byte();
+            setLicence(DIRECTORY);
 
 
 
@@ -335,6 +328,21 @@ namespace solviTra.ESignature
             parameters.Add("dizin", PolicyPath);
             OwnPolicy.bulmaPolitikasiAl().addTrustedCertificateFinder(
                 "tr.gov.tubitak.uekae.esya.api.certificate.validation.find.certificate.trusted.TrustedCertificateFinderFromFileSystem", parameters);
+        }
+
+        /// <summary>
+        /// Sets the licence of the files in pBasePath (CBKXMLSigner, handed the same folder, takes it here too).
+        /// A licence supplied as bytes in TELRATECUtilities takes precedence. Otherwise license_xml
+        /// must exist in pBasePath, or FileStream throws a FileNotFoundException.
+        /// </summary>
+        internal static void setLicence(string pBasePath)
+        {
+            LICENCE_FILE = Path.Combine(pBasePath, "license_xml");
+            PASSWORD_FILE = Path.Combine(pBasePath, "password_txt");
+            if (TELRATECUtilities.PARAM_Licence_XML == null)
+                setLicence();
+            else
+                setLicence_byte();
         }
 
         private static void setLicence()
