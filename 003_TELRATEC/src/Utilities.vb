@@ -1044,7 +1044,7 @@ Public Class Utilities
                     Hundreds = False
 
                     If i = 1 Then
-                        If Count > 1 Then ResultTemp = Units(Count) & " " Else ResultTemp = ""
+                        If Count > 1 Or (Count = 1 And Sep(CInt(Position / 3)) <> "mille") Then ResultTemp = Units(Count) & " " Else ResultTemp = ""
                     Else
                         If Mid(Decimals, i - 1, 1) = "1" Then
                             ResultTemp = Tens(Count) & " "
@@ -1686,7 +1686,7 @@ erreur1:
     ''' <remarks></remarks>
     Public Shared Function CreateObjectArray(ByVal ParamArray Args() As Object) As Object()
         If Args.Length <= 0 Then Return Nothing
-        Dim xRes(Args.Length) As Object
+        Dim xRes(Args.Length - 1) As Object
         For i As Integer = 0 To Args.Length - 1
             xRes(i) = Args(i)
         Next

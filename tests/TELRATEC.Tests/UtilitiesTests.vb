@@ -68,6 +68,7 @@ Public Class UtilitiesTests
         Assert.Equal("<b>yeni</b> son", Utilities.ReplaceTagValue("<b>eski</b> son", "yeni", "<b>", "</b>"))
         Assert.Equal("[Ab] [AB]", Utilities.ReplaceCaseInsensitive("Ab AB", "ab", "[ab]"))
         Assert.Equal("No ٢٠٢٤", Utilities.ConvertToEasternArabicNumerals("No 2024"))
+        Assert.Equal(New Object() {1, "a"}, Utilities.CreateObjectArray(1, "a"))
     End Sub
 
     <Fact>
@@ -83,6 +84,8 @@ Public Class UtilitiesTests
             Assert.Equal("One Thousand Two Hundred Thirty Four DOLLARS and Twenty One Cents", Utilities.ConvertToWrittenFormat(1234.21, "USD", "ENG"))
             Assert.Equal("One EURO and No Cents", Utilities.ConvertToWrittenFormat(1, "EUR", "ENG"))
             Assert.Equal("Quatre-vingt un", Utilities.ConvertToWrittenFormat(81, "EUR", "FRN").Trim())
+            Assert.Equal("Un", Utilities.ConvertToWrittenFormat(1, "EUR", "FRN").Trim())
+            Assert.Equal("Un million", Utilities.ConvertToWrittenFormat(1000000, "EUR", "FRN").Trim())
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = lCulture
         End Try
