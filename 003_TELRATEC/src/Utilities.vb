@@ -703,7 +703,7 @@ Public Class Utilities
         sf.Serialize(ms, obj)
 
         'get the created string equivalent
-        Return ue.GetString(ms.GetBuffer())
+        Return ue.GetString(ms.ToArray())
     End Function
 
     Public Shared Function SerializeBinary(ByVal obj As Object) As Byte()
@@ -712,7 +712,7 @@ Public Class Utilities
         'serialize the object to stream
         sf.Serialize(ms, obj)
 
-        Return ms.GetBuffer()
+        Return ms.ToArray()
     End Function
 
     Public Shared Function DeserializeBinary(ByVal fc As Byte()) As Object

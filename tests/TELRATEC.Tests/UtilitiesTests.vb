@@ -37,6 +37,7 @@ Public Class UtilitiesTests
         Assert.Equal("plain ascii note", lSoap.Text)
         lSoap = Utilities.Deserialize(Utilities.Serialize(New Note With {.Text = "Şişli'de ağaç, İğdır"}))
         Assert.Equal("Şişli'de ağaç, İğdır", lSoap.Text)
+        Assert.DoesNotContain(vbNullChar, Utilities.SerializeASCII(New Note With {.Text = New String("x"c, 5000)}), StringComparison.Ordinal)
         Dim lAscii As Note = Utilities.DeserializeASCII(Utilities.SerializeASCII(lNote))
         Assert.Equal(3, lAscii.Page)
         Dim lList As New List(Of KeyValuePair(Of String, Integer)) From {New KeyValuePair(Of String, Integer)("not", 2)}
