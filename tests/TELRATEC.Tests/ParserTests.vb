@@ -104,6 +104,7 @@ Public Class ParserTests
         Assert.Equal("A9993E364706816ABA3E25717850C26C9CD0D89D", TELRATECHashing.CBKMD5.GetSHA1Hash(lFile))
         File.Delete(lFile)
         Assert.Equal("90-01-50-98-3C-D2-4F-B0-D6-96-3F-7D-28-E1-7F-72", TELRATECHashing.CBKMD5.GetMD5HashFromString("abc"))
+        Assert.NotEqual(TELRATECHashing.CBKMD5.GetMD5HashFromString("a?a?"), TELRATECHashing.CBKMD5.GetMD5HashFromString("ağaç"))
         Assert.Equal("90-01-50-98-3C-D2-4F-B0-D6-96-3F-7D-28-E1-7F-72", TELRATECHashing.CBKMD5.GetMD5HashFromByteArray(Encoding.ASCII.GetBytes("abc")))
         Assert.StartsWith("Error (", TELRATECHashing.CBKMD5.GetMD5Hash(lFile))
         Assert.StartsWith("Error (", TELRATECHashing.CBKMD5.GetSHA1Hash(lFile))

@@ -47,6 +47,8 @@ Public NotInheritable Class CBKMD5
 
         Catch ex As Exception
             Return "Error (" & ex.Message & ")"
+        Finally
+            If Not IsNothing(stream) Then stream.Close()
         End Try
 
         Return sretval
@@ -72,6 +74,8 @@ Public NotInheritable Class CBKMD5
 
         Catch ex As Exception
             Return "Error (" & ex.Message & ")"
+        Finally
+            If Not IsNothing(stream) Then stream.Close()
         End Try
 
         Return sretval
@@ -86,7 +90,7 @@ Public NotInheritable Class CBKMD5
         Dim sHash As String = ""
 
         Try
-            Dim encoder As ASCIIEncoding = New ASCIIEncoding
+            Dim encoder As UTF8Encoding = New UTF8Encoding
             hash = objMD5.ComputeHash(encoder.GetBytes(content))
             sHash = BitConverter.ToString(hash)
             sretval = sHash
