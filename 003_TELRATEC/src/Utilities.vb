@@ -402,9 +402,10 @@ Public Class Utilities
             Dim xRes As String = ""
             Dim myRequest As WebRequest = WebRequest.Create(Url)
             Dim myResponse As WebResponse = myRequest.GetResponse()
-            Dim imageStream As System.IO.Stream = myResponse.GetResponseStream()
+            Dim imageStream As New MemoryStream()
             Dim img As System.Drawing.Image
             Try
+                myResponse.GetResponseStream().CopyTo(imageStream)
                 img = System.Drawing.Image.FromStream(imageStream)
             Catch ex As Exception
                 img = Nothing
