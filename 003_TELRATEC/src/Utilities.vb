@@ -43,7 +43,7 @@ Public Class Utilities
     Private Shared gSecondarySetting As System.Configuration.Configuration
 
     'Logging Flags
-    Private Shared objLock As Object = Nothing
+    Private Shared objLock As Object = New Object()
     Private Shared APPNAME_FOR_LOG As String = ""
     Private Shared LOG_CALLED_FOR_WEBSERVICE As Boolean = False
 
