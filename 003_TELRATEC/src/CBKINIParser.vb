@@ -36,7 +36,7 @@ Public Class CBKINIParser
 		fileSize = sFileContents.Length
 
 		'Split the file into lines
-		Dim linesArr As String() = sFileContents.Split(Chr(13) + Chr(10))
+		Dim linesArr As String() = sFileContents.Split(Chr(10))
 
 		Dim s As String
 
@@ -57,7 +57,7 @@ Public Class CBKINIParser
 
 
 		For Each s In linesArr
-			If s.IndexOf("#") <> 1 And s.Length > 1 Then
+			If s.IndexOf("#") <> 0 And s.Length > 1 Then
 				'Return the position of the first equals sign
 				' - Any further = are a part of the VALUE
 				iNameValSep = s.IndexOf("=")
