@@ -98,7 +98,7 @@ Public Class CBKRSSFeed
 
 	Private Function getRSSVersion() As RSSVersion
 
-		' Only the exact strings "0.91", "0.92" and "2.00" are recognised; any other version text,
+		' Only the exact strings "0.91", "0.92", "2.00" and "2.0" are recognised; any other version text,
 		' or a missing attribute, gives version_Unknown.
 		Dim myVersion As RSSVersion = RSSVersion.version_Unknown
 		Dim rssNode As XmlNode = FetchNode(Document.ChildNodes, "rss")
@@ -114,7 +114,7 @@ Public Class CBKRSSFeed
 			myVersion = RSSVersion.version_0_91
 		ElseIf ver = "0.92" Then
 			myVersion = RSSVersion.version_0_92
-		ElseIf ver = "2.00" Then
+		ElseIf ver = "2.00" Or ver = "2.0" Then
 			myVersion = RSSVersion.version_2_00
 		End If
 
@@ -132,6 +132,7 @@ Public Class CBKRSSFeed
 		Try
 
 			myRSSHeader.Copyright = ""
+			myRSSHeader.Link = Nothing
 			myRSSHeader.Description = ""
 			myRSSHeader.Language = ""
 			myRSSHeader.Title = ""
@@ -297,9 +298,10 @@ Public Class CBKRSSFeed
 		Return dr
 	End Function
 	''' <summary>
-	''' Example: "Tue, 10 Jun 2003 04:00:00 GMT" loses "Tue," and then the three-letter "GMT", and
-	''' "10 Jun 2003 04:00:00" is parsed. Numeric offsets such as "+0000" are not three characters
-	''' long and are left in. Any failure returns DateTime.MinValue.
+	''' Example: "Tue, 10 Jun 2003 04:00:00 GMT" loses "Tue,", and "10 Jun 2003 04:00:00 GMT" is
+	''' parsed into local time. Any other three-letter zone is taken out and the time read as local.
+	''' Numeric offsets such as "+0000" are not three characters long and are left in. Any failure
+	''' returns DateTime.MinValue.
 	''' </summary>
 	Private Function FormatDateTime(ByVal strDate As String) As DateTime
 		Try
@@ -315,7 +317,7 @@ Public Class CBKRSSFeed
 			' Catch.
 			Dim strEnd As String = strDate.Substring(iLoc)
 			strEnd = strEnd.Trim()
-			If strEnd.Length = 3 Then
+			If strEnd.Length = 3 And strEnd <> "GMT" Then
 				strDate = strDate.Replace(strEnd, "")
 				strDate = strDate.Trim()
 			End If
