@@ -55,11 +55,11 @@ Public Class CBKXMLParser
 	End Function
 
 	Public Function LoadFromUrl(ByVal pUrl As String, ByVal pEncoding As String) As Boolean
+		Dim MyWebResponse As WebResponse = Nothing
 		Try
 			Dim strXml As String = ""
 			Dim streamResponse As Stream
 			Dim MyWebRequest As WebRequest
-			Dim MyWebResponse As WebResponse
 			Dim streamread As StreamReader
 
 			MyWebRequest = WebRequest.Create(pUrl)
@@ -87,6 +87,7 @@ Public Class CBKXMLParser
 			Return True
 
 		Catch ex As Exception
+			If Not IsNothing(MyWebResponse) Then MyWebResponse.Close()
 			Return False
 		End Try
 	End Function
