@@ -43,7 +43,7 @@ Public Class Utilities
     Private Shared gSecondarySetting As System.Configuration.Configuration
 
     'Logging Flags
-    Private Shared objLock As Object = New Object()
+    Private Shared objLock As Object = Nothing
     Private Shared APPNAME_FOR_LOG As String = ""
     Private Shared LOG_CALLED_FOR_WEBSERVICE As Boolean = False
 
@@ -1030,7 +1030,7 @@ Public Class Utilities
         Sep(0) = ""
         Sep(1) = "mille"
         Sep(2) = "million"
-        Sep(3) = "millard"
+        Sep(3) = "milliard"
         Sep(4) = "mille"
 
         On Error GoTo erreur1

@@ -87,6 +87,7 @@ Public Class UtilitiesTests
             Assert.Equal("Quatre-vingt un", Utilities.ConvertToWrittenFormat(81, "EUR", "FRN").Trim())
             Assert.Equal("Un", Utilities.ConvertToWrittenFormat(1, "EUR", "FRN").Trim())
             Assert.Equal("Un million", Utilities.ConvertToWrittenFormat(1000000, "EUR", "FRN").Trim())
+            Assert.Equal("Deux milliard", Utilities.ConvertToWrittenFormat(2000000000, "EUR", "FRN").Trim())
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = lCulture
         End Try
