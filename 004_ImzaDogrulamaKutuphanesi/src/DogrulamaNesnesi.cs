@@ -1043,7 +1043,7 @@ namespace ImzaDogrulamaKutuphanesi
                 if (crlAddress == null) return CRL_KONTROLU_YAPILAMAZ_SERTIFIKADA_ADRES_BULUNAMADI;
 
                 //dosya adı url'den çıkarılıyor
-                int slashIndex = crlAddress.LastIndexOf('/');
+                int slashIndex = crlAddress.LastIndexOfAny(new char[] { '/', '\\' });
                 String crlDosyaAdi = crlAddress.Substring(slashIndex + 1);
 
                 //Dizinde CRL dosyası var mı bak
@@ -1293,7 +1293,7 @@ namespace ImzaDogrulamaKutuphanesi
                 return null;
             X509CertificateParser certParser = new X509CertificateParser();
             Org.BouncyCastle.X509.X509Certificate currentCert = certParser.ReadCertificate((Byte[])chainUntilNow[chainUntilNow.Count - 1]);
-            if (isDirectIssuer(currentCert, currentCert))
+            if (isDirectIssuer(currentCert, currentCert) && (chainUntilNow.Count > 1 || kokler.Contains(currentCert)))
             {
                 return chainUntilNow;
             }
@@ -1312,7 +1312,7 @@ namespace ImzaDogrulamaKutuphanesi
             if (chainUntilNow == null || chainUntilNow.Count == 0)
                 return null;
             Org.BouncyCastle.X509.X509Certificate currentCert = (Org.BouncyCastle.X509.X509Certificate)chainUntilNow[chainUntilNow.Count - 1];
-            if (isDirectIssuer(currentCert, currentCert))
+            if (isDirectIssuer(currentCert, currentCert) && (chainUntilNow.Count > 1 || kokler.Contains(currentCert)))
             {
                 return chainUntilNow;
             }

@@ -1382,6 +1382,18 @@ namespace ImzaDogrulamaKutuphanesi
                     return ZAMAN_DAMGASI_DOGRULAMA_KRIPTOGRAFIK_GECERSIZ;
                 }
 
+                //imzali ozelliklerdeki message digest tokenin icerigiyle eslesiyor mu diye bakalim
+                byte[] signedMessageDigest = ((DerOctetString)signer.SignedAttributes[CmsAttributes.MessageDigest].AttrValues[0]).GetOctets();
+                Org.BouncyCastle.Crypto.IDigest contentDigest = DogrulamaNesnesi.getDigestObjectForObjectId(signer.DigestAlgOid);
+                byte[] tstInfoBytes = (byte[])cms.SignedContent.GetContent();
+                contentDigest.BlockUpdate(tstInfoBytes, 0, tstInfoBytes.Length);
+                byte[] tstInfoDigest = new byte[contentDigest.GetDigestSize()];
+                contentDigest.DoFinal(tstInfoDigest, 0);
+                if (!DogrulamaNesnesi.areByteArraysEqual(signedMessageDigest, tstInfoDigest))
+                {
+                    return ZAMAN_DAMGASI_DOGRULAMA_KRIPTOGRAFIK_GECERSIZ;
+                }
+
                 byte[] tsSigValueDigestTokenFromTSACert = tst.TimeStampInfo.GetMessageImprintDigest();
 
                 //hash1 = sunulan ve hash2 = bizim hesapladigimiz
@@ -1463,6 +1475,18 @@ namespace ImzaDogrulamaKutuphanesi
 
 
                 if (!rsaDigest.VerifySignature(sig))
+                {
+                    return ZAMAN_DAMGASI_DOGRULAMA_KRIPTOGRAFIK_GECERSIZ;
+                }
+
+                //imzali ozelliklerdeki message digest tokenin icerigiyle eslesiyor mu diye bakalim
+                byte[] signedMessageDigest = ((DerOctetString)signer.SignedAttributes[CmsAttributes.MessageDigest].AttrValues[0]).GetOctets();
+                Org.BouncyCastle.Crypto.IDigest contentDigest = DogrulamaNesnesi.getDigestObjectForObjectId(signer.DigestAlgOid);
+                byte[] tstInfoBytes = (byte[])cms.SignedContent.GetContent();
+                contentDigest.BlockUpdate(tstInfoBytes, 0, tstInfoBytes.Length);
+                byte[] tstInfoDigest = new byte[contentDigest.GetDigestSize()];
+                contentDigest.DoFinal(tstInfoDigest, 0);
+                if (!DogrulamaNesnesi.areByteArraysEqual(signedMessageDigest, tstInfoDigest))
                 {
                     return ZAMAN_DAMGASI_DOGRULAMA_KRIPTOGRAFIK_GECERSIZ;
                 }

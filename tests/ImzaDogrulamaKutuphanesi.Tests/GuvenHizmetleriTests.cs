@@ -1,7 +1,13 @@
 using System;
+using System.Collections;
 using System.IO;
+using System.Linq;
 using System.Text;
+using Org.BouncyCastle.Cms;
+using Org.BouncyCastle.Security;
+using Org.BouncyCastle.Tsp;
 using Org.BouncyCastle.X509;
+using Org.BouncyCastle.X509.Store;
 using TrustServices;
 using Xunit;
 
@@ -43,6 +49,12 @@ namespace ImzaDogrulamaKutuphanesi.Tests
             Assert.NotNull(token);
             Assert.Equal(ZamanDamgasiNesnesi.ZAMAN_DAMGASI_DOGRULAMA_GECERLI, zd.zamanDamgasiDogrula(veri, token));
             Assert.Equal(ZamanDamgasiNesnesi.ZAMAN_DAMGASI_DOGRULAMA_KRIPTOGRAFIK_GECERSIZ, zd.zamanDamgasiDogrula(Encoding.UTF8.GetBytes("baska veri"), token));
+            // A token whose time-stamp info (here its nonce) changed no longer matches its signed message digest.
+            byte[] nonce = new TimeStampToken(new CmsSignedData(token)).TimeStampInfo.Nonce.ToByteArrayUnsigned();
+            byte[] degisik = (byte[])token.Clone();
+            degisik[ImzaDogrulamaTests.IndexOf(degisik, nonce) + nonce.Length - 1] ^= 0x01;
+            Assert.Equal(ZamanDamgasiNesnesi.ZAMAN_DAMGASI_DOGRULAMA_KRIPTOGRAFIK_GECERSIZ, zd.zamanDamgasiDogrula(veri, degisik));
+            Assert.Equal(ZamanDamgasiNesnesi.ZAMAN_DAMGASI_DOGRULAMA_KRIPTOGRAFIK_GECERSIZ, zd.zamanDamgasiDogrulaHazirOzetKullan(DigestUtilities.CalculateDigest("SHA256", veri), degisik));
             Assert.Equal(TestPki.CA.Tsa.Certificate, zd.zamanDamgasiBilgileriniAl(token).getZamanDamgasiSertifikasi());
         }
 
@@ -126,6 +138,10 @@ namespace ImzaDogrulamaKutuphanesi.Tests
             SonucBilgileri s2 = DogrulamaNesnesi.imzaDogrula(TestPki.Sign(iptal, veri, true));
             Assert.Equal(DogrulamaNesnesi.CRL_KONTROLUNE_GORE_SERTIFIKA_GECERLI, DogrulamaNesnesi.dizindenCRLKontroluYap(dizin, s1));
             Assert.Equal(DogrulamaNesnesi.CRL_KONTROLUNE_GORE_SERTIFIKA_IPTAL_EDILMIS, DogrulamaNesnesi.dizindenCRLKontroluYap(dizin, s2));
+            // A distribution point written with a backslash before the file name names the same file in the folder.
+            IssuedCertificate tersBolu = TestPki.Sertifika("CN=Ters Bolu Crl, C=TR", "RSA", TestPki.CA.SubRoot, TestPki.CA.SubRootCrlUrl.Replace("/crl/", "/crl\\"));
+            SonucBilgileri s3 = DogrulamaNesnesi.imzaDogrula(TestPki.Sign(tersBolu, veri, true));
+            Assert.Equal(DogrulamaNesnesi.CRL_KONTROLUNE_GORE_SERTIFIKA_GECERLI, DogrulamaNesnesi.dizindenCRLKontroluYap(dizin, s3));
         }
 
         [Fact]

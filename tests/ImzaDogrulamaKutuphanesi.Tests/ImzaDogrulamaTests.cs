@@ -42,7 +42,7 @@ namespace ImzaDogrulamaKutuphanesi.Tests
             return degisik;
         }
 
-        private static int IndexOf(byte[] dizi, byte[] aranan)
+        internal static int IndexOf(byte[] dizi, byte[] aranan)
         {
             for (int i = 0; i + aranan.Length <= dizi.Length; i++)
             {
@@ -79,6 +79,13 @@ namespace ImzaDogrulamaKutuphanesi.Tests
             KokleriYukle(TestPki.CA.Tsa.Certificate);
             byte[] imza = TestPki.Sign(Imzaci, veri, true);
             Assert.Equal(DogrulamaNesnesi.IMZA_SAHIBI_SERTIFIKA_DOGRULANAMADI, DogrulamaNesnesi.imzaDogrula(imza).getImzaDogrulamaSonucu());
+
+            // A self-signed signer is trusted only when it is among the loaded roots.
+            IssuedCertificate kendinden = TestPki.Sertifika("CN=Kendinden Imzali, C=TR", "RSA", null, null);
+            byte[] kendindenImza = TestPki.Sign(kendinden, veri, true);
+            Assert.Equal(DogrulamaNesnesi.IMZA_SAHIBI_SERTIFIKA_DOGRULANAMADI, DogrulamaNesnesi.imzaDogrula(kendindenImza).getImzaDogrulamaSonucu());
+            KokleriYukle(kendinden.Certificate);
+            Assert.Equal(DogrulamaNesnesi.IMZA_GECERLI, DogrulamaNesnesi.imzaDogrula(kendindenImza).getImzaDogrulamaSonucu());
         }
 
         [Fact]

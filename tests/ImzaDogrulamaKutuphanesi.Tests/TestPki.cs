@@ -5,6 +5,9 @@ using Org.BouncyCastle.Asn1;
 using Org.BouncyCastle.Asn1.Ess;
 using Org.BouncyCastle.Asn1.X509;
 using Org.BouncyCastle.Cms;
+using Org.BouncyCastle.Crypto;
+using Org.BouncyCastle.Crypto.Operators;
+using Org.BouncyCastle.Math;
 using Org.BouncyCastle.Security;
 using Org.BouncyCastle.X509;
 using Org.BouncyCastle.X509.Store;
@@ -95,6 +98,27 @@ namespace ImzaDogrulamaKutuphanesi.Tests
             IX509Store certs = X509StoreFactory.Create("Certificate/Collection", new X509CollectionStoreParameters(
                 new ArrayList(sd.GetCertificates("Collection").GetMatches(null)) { counterSigner.Certificate }));
             return CmsSignedData.ReplaceCertificatesAndCrls(replaced, certs, null, null).GetEncoded();
+        }
+
+        /// <summary>A certificate for keys ("RSA" or "EC") issued by issuer, or self-signed when issuer is null,
+        /// with a CRL distribution point when crlUrl is given.</summary>
+        internal static IssuedCertificate Sertifika(string subjectDn, string algoritma, IssuedCertificate issuer, string crlUrl)
+        {
+            IAsymmetricCipherKeyPairGenerator kg = GeneratorUtilities.GetKeyPairGenerator(algoritma);
+            kg.Init(new KeyGenerationParameters(new SecureRandom(), algoritma == "RSA" ? 2048 : 256));
+            AsymmetricCipherKeyPair keys = kg.GenerateKeyPair();
+            X509V3CertificateGenerator g = new X509V3CertificateGenerator();
+            g.SetSerialNumber(new BigInteger(63, new SecureRandom()).Add(BigInteger.One));
+            g.SetSubjectDN(new X509Name(subjectDn));
+            g.SetIssuerDN(issuer == null ? new X509Name(subjectDn) : issuer.Certificate.SubjectDN);
+            g.SetNotBefore(DateTime.UtcNow.AddDays(-1));
+            g.SetNotAfter(DateTime.UtcNow.AddYears(1));
+            g.SetPublicKey(keys.Public);
+            if (crlUrl != null)
+                g.AddExtension(X509Extensions.CrlDistributionPoints, false, new CrlDistPoint(new[] { new DistributionPoint(
+                    new DistributionPointName(new GeneralNames(new GeneralName(GeneralName.UniformResourceIdentifier, crlUrl))), null, null) }));
+            X509Certificate c = g.Generate(new Asn1SignatureFactory("SHA256WITHRSA", issuer == null ? keys.Private : issuer.PrivateKey));
+            return new IssuedCertificate(c, keys.Private);
         }
 
         internal static CmsSignedDataGenerator Generator(IssuedCertificate signer, params X509Certificate[] certs)
