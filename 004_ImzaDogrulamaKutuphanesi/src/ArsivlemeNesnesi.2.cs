@@ -417,7 +417,7 @@ namespace ImzaDogrulamaKutuphanesi
                 {
                     //add the content to be signed
                     byte[] buffer1 = new byte[10 * 1024];
-                    FileStream fs = new FileStream(ayrikImzaOrijinalVeriDosyasi, FileMode.Open);
+                    FileStream fs = new FileStream(ayrikImzaOrijinalVeriDosyasi, FileMode.Open, FileAccess.Read);
                     int len = fs.Read(buffer1, 0, buffer1.Length);
                     while (len > 0)
                     {

@@ -208,7 +208,7 @@ namespace ImzaDogrulamaKutuphanesi
                 {
                     byte[] buffer = new byte[1024 * 10];
                     FileStream fs;
-                    fs = new FileStream(ayrikImzaOrijinalVeriDosyasi, FileMode.Open);
+                    fs = new FileStream(ayrikImzaOrijinalVeriDosyasi, FileMode.Open, FileAccess.Read);
                     int readlength = fs.Read(buffer, 0, buffer.Length);
                     while (readlength > 0)
                     {
@@ -626,6 +626,7 @@ namespace ImzaDogrulamaKutuphanesi
                 {
                     IEnumerator en = tempCrls.GetEnumerator();
                     CertificateList crl = null;
+                    CertificateList matchedCrl = null;
                     bool flag = false;
                     while (en.MoveNext())
                     {
@@ -633,11 +634,12 @@ namespace ImzaDogrulamaKutuphanesi
                         if (cert.IssuerDN.Equivalent(crl.Issuer))
                         {
                             sortedCrls.Add(crl);
+                            matchedCrl = crl;
                             flag = true;
                         }
                     }
                     if (flag)
-                        tempCrls.Remove(crl);               
+                        tempCrls.Remove(matchedCrl);
                 }
                 return sortedCrls;
             }

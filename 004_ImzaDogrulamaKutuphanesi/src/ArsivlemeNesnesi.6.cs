@@ -339,9 +339,10 @@ namespace ImzaDogrulamaKutuphanesi
         /// <returns>Sayac imza ile iliskilendirilmis parent imza</returns>
         private SignerInfo updateCounterSignatureOnSignerInfo(SignerInfo parentSignerInfo, SignerInfo counterSignerInfo)
         {
-            // Rebuilds the parent's unsigned attributes. Every counter-signature attribute (OID
-            // 1.2.840.113549.1.9.6) is replaced by one that holds only counterSignerInfo, and all
-            // other attributes are kept in their original order.
+            // Rebuilds the parent's unsigned attributes. In every counter-signature attribute (OID
+            // 1.2.840.113549.1.9.6) the counter-signer with counterSignerInfo's signature value is
+            // replaced by counterSignerInfo, and all other values and attributes are kept in their
+            // original order.
             DerSet unsignedAttributes = (DerSet)parentSignerInfo.UnauthenticatedAttributes;
             ArrayList derSequenceList = new ArrayList();
             IEnumerator uEnums = ((Asn1Set)unsignedAttributes).GetEnumerator();
@@ -351,10 +352,12 @@ namespace ImzaDogrulamaKutuphanesi
                 Org.BouncyCastle.Asn1.Cms.Attribute att = new Org.BouncyCastle.Asn1.Cms.Attribute(seq);
                 if (att.AttrType.Id.Equals("1.2.840.113549.1.9.6"))
                 {
-                    // The new attribute value set has exactly one element, so any other
-                    // counter-signers that were in the replaced attribute are dropped.
-                    Asn1Encodable[] newArrs = new Asn1Encodable[1];
-                    newArrs[0] = counterSignerInfo;
+                    Asn1Encodable[] newArrs = new Asn1Encodable[att.AttrValues.Count];
+                    for (int j = 0; j < newArrs.Length; j++)
+                    {
+                        SignerInfo csInfo = SignerInfo.GetInstance(att.AttrValues[j]);
+                        newArrs[j] = csInfo.EncryptedDigest.Equals(counterSignerInfo.EncryptedDigest) ? counterSignerInfo : csInfo;
+                    }
                     DerSet newSet = new DerSet(newArrs);
                     Org.BouncyCastle.Asn1.Cms.Attribute newAttr = 
                         new Org.BouncyCastle.Asn1.Cms.Attribute(att.AttrType, newSet);

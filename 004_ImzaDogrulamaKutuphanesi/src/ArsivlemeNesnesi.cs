@@ -736,6 +736,7 @@ namespace ImzaDogrulamaKutuphanesi
             {
                 Console.WriteLine(ex.Message);
                 Console.WriteLine(ex.StackTrace);
+                escxLongHataKodu = ESCXLONG_OLUSTURULMADI_ISLEM_SIRASINDA_HATA;
             }
             return null;
         }

@@ -351,6 +351,10 @@ namespace ImzaDogrulamaKutuphanesi
                 Org.BouncyCastle.Asn1.X509.TbsCertificateStructure tbsCert =
                     Org.BouncyCastle.Asn1.X509.TbsCertificateStructure.GetInstance(seq);
 
+                // An elliptic-curve key gives the bit length of its curve order (256 for P-256).
+                if (sertifika.GetPublicKey() is Org.BouncyCastle.Crypto.Parameters.ECPublicKeyParameters)
+                    return ((Org.BouncyCastle.Crypto.Parameters.ECPublicKeyParameters)sertifika.GetPublicKey()).Parameters.N.BitLength;
+
                 // GetPublicKey decodes the subjectPublicKey bit string. The cast to a sequence and
                 // the RSA parse below assume an RSA key.
                 Org.BouncyCastle.Asn1.Asn1Sequence seq2 =
@@ -372,8 +376,11 @@ namespace ImzaDogrulamaKutuphanesi
             {
                 // 1.3.6.1.5.5.7.1.3 is the qcStatements extension. GetOctets gives the DER of its
                 // value, which is a SEQUENCE of QCStatement entries.
-                byte[] bytesSeq =
-                   sertifika.GetExtensionValue(new Org.BouncyCastle.Asn1.DerObjectIdentifier("1.3.6.1.5.5.7.1.3")).GetOctets();
+                Org.BouncyCastle.Asn1.Asn1OctetString qcStatements =
+                   sertifika.GetExtensionValue(new Org.BouncyCastle.Asn1.DerObjectIdentifier("1.3.6.1.5.5.7.1.3"));
+                if (qcStatements == null)
+                    return false;
+                byte[] bytesSeq = qcStatements.GetOctets();
 
 
                 Org.BouncyCastle.Asn1.Asn1InputStream ASNstream = new Org.BouncyCastle.Asn1.Asn1InputStream(bytesSeq);

@@ -1845,8 +1845,12 @@ namespace ImzaDogrulamaKutuphanesi
 
                 if (parSignerAttribs.AttrType.Id.Equals("1.2.840.113549.1.9.6"))
                 {
-                    Asn1Encodable[] csarrayValues = new Asn1Encodable[1];
-                    csarrayValues[0] = counterSignerInfo;
+                    Asn1Encodable[] csarrayValues = new Asn1Encodable[parSignerAttribs.AttrValues.Count];
+                    for (int j = 0; j < csarrayValues.Length; j++)
+                    {
+                        SignerInfo csInfo = SignerInfo.GetInstance(parSignerAttribs.AttrValues[j]);
+                        csarrayValues[j] = csInfo.EncryptedDigest.Equals(counterSignerInfo.EncryptedDigest) ? counterSignerInfo : csInfo;
+                    }
                     DerSet counterSigSetVal = new DerSet(csarrayValues);
                     Org.BouncyCastle.Asn1.Cms.Attribute newParSignerAttribs = new Org.BouncyCastle.Asn1.Cms.Attribute(parSignerAttribs.AttrType, counterSigSetVal);
                     existingValues.Add(newParSignerAttribs);

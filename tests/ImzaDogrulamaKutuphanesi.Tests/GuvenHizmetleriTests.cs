@@ -110,6 +110,15 @@ namespace ImzaDogrulamaKutuphanesi.Tests
             byte[][] seri = DogrulamaNesnesi.imzadanSeriImzalariAl(damgali);
             Assert.Single(seri);
             Assert.Equal(ZamanDamgasiNesnesi.ZAMAN_DAMGASI_DOGRULAMA_GECERLI, zd.imzaZamanDamgasiDogrula(seri[0]));
+
+            // Counter-signatures from two signers on one signature both stay.
+            IssuedCertificate ikinci = YeniImzaci("Ikinci"), ucuncu = YeniImzaci("Ucuncu");
+            byte[] ikiSayacli = zd.tumSeriImzalaraZamanDamgasiEkle(TestPki.CounterSign(TestPki.CounterSign(TestPki.Sign(YeniImzaci("Birinci"), veri, true), ikinci), ucuncu), Tsa, "", "");
+            Assert.NotNull(ikiSayacli);
+            var sayaclar = new CmsSignedData(ikiSayacli).GetSignerInfos().GetSigners().Cast<SignerInformation>().Single()
+                .GetCounterSignatures().GetSigners().Cast<SignerInformation>().Select(s => s.SignerID.SerialNumber).ToList();
+            Assert.Contains(ikinci.Certificate.SerialNumber, sayaclar);
+            Assert.Contains(ucuncu.Certificate.SerialNumber, sayaclar);
         }
 
         [Fact]
@@ -191,6 +200,11 @@ namespace ImzaDogrulamaKutuphanesi.Tests
             TestPki.CA.Revoke(iptal.Certificate, DateTime.UtcNow);
             Assert.Null(an.sonImzaIcinESCXLongYapisiOlustur(damgali));
             Assert.Equal(ArsivlemeNesnesi.ESCXLONG_OLUSTURULMADI_OCSP_SORGU_SONUCU_OLUMSUZ, an.escxLongOlusturmaHataKoduAl());
+            // A signature that does not carry its signer's certificate
+            byte[] sertifikasiz = CmsSignedData.ReplaceCertificatesAndCrls(new CmsSignedData(DamgaliImza(YeniImzaci("Sertifikasiz"))),
+                X509StoreFactory.Create("Certificate/Collection", new X509CollectionStoreParameters(new ArrayList())), null, null).GetEncoded();
+            Assert.Null(an.sonImzaIcinESCXLongYapisiOlustur(sertifikasiz));
+            Assert.Equal(ArsivlemeNesnesi.ESCXLONG_OLUSTURULMADI_ISLEM_SIRASINDA_HATA, an.escxLongOlusturmaHataKoduAl());
         }
 
         [Fact]
@@ -207,6 +221,17 @@ namespace ImzaDogrulamaKutuphanesi.Tests
             Assert.Equal(ArsivlemeNesnesi.ARSIV_DOGRULAMA_GECERLI, an.arsivZamanDamgasiDogrula(arsiv, 0, false, null));
             Assert.Null(an.imzaArsivYapisiOlustur(esxl, false, null, TestPki.KapaliAdres, "", ""));
             Assert.Equal(ArsivlemeNesnesi.ARSIV_OLUSTURULMADI_ISLEM_SIRASINDA_HATA, an.arsivOlusturmaHataKoduAl());
+
+            // A detached signature whose data file another program holds open for reading
+            string dosya = Path.GetTempFileName();
+            File.WriteAllBytes(dosya, veri);
+            byte[] ayrikEsxl = an.sonImzaIcinESCXLongYapisiOlustur(ZamanDamgasi().imzayaZamanDamgasiEkle(TestPki.Sign(YeniImzaci("Ayrik Arsiv"), veri, false), Tsa, "", ""));
+            using (new FileStream(dosya, FileMode.Open, FileAccess.Read, FileShare.Read))
+            {
+                byte[] ayrikArsiv = an.imzaArsivYapisiOlustur(ayrikEsxl, true, dosya, Tsa, "", "");
+                Assert.True(ayrikArsiv != null, "hata kodu " + an.arsivOlusturmaHataKoduAl());
+                Assert.Equal(ArsivlemeNesnesi.ARSIV_DOGRULAMA_GECERLI, an.arsivZamanDamgasiDogrula(ayrikArsiv, 0, true, dosya));
+            }
         }
     }
 }

@@ -101,6 +101,9 @@ namespace ImzaDogrulamaKutuphanesi.Tests
             Assert.Equal("Test Kurum", DogrulamaNesnesi.sertifikadanKurumAl(sonuc));
             Assert.Equal("Test Birim", DogrulamaNesnesi.sertifikadanKurumsalBirimAl(sonuc));
             Assert.Equal(TestPki.CA.SubRoot.Certificate, sonuc.getESHSSertifikasi());
+            Assert.False(DogrulamaNesnesi.imzaSahibiSertifikaBilgileriniAl(imza).sertifikaNitelikKontroluYap());
+            IssuedCertificate ec = TestPki.Sertifika("CN=Ec Imzaci, C=TR", "EC", TestPki.CA.SubRoot, null);
+            Assert.Equal(256, new SertifikaBilgileri(ec.Certificate.GetEncoded()).sertifikaAnahtarUzunluguAl());
             Assert.Null(DogrulamaNesnesi.imzaSahibiSertifikaBilgileriniAl(Encoding.UTF8.GetBytes("imza degil")));
         }
 
