@@ -111,6 +111,8 @@ namespace ImzaDogrulamaKutuphanesi
 
             // Only the last, newest archive token is judged; earlier ones are not looked at.
             ZamanDamgasiBilgileri zdBilgileri = arsivZamanDamgasiBilgileriAl(imzaByteDizisi, arsivTokenList.Count - 1);
+            if (zdBilgileri == null)
+                return true;
 
             SertifikaBilgileri sb = new SertifikaBilgileri();
             sb.sertifikaYukle(zdBilgileri.getZamanDamgasiSertifikasi().GetEncoded());

@@ -372,11 +372,12 @@ namespace ImzaDogrulamaKutuphanesi
             }
             catch (Exception e)
             {
-                // Every failure, parse or cast alike, ends here as a null return, and no error
-                // code is set. Callers cannot tell this case apart from the invalid-chain case
-                // except through escxLongHataKodu.
+                // Every failure, parse or cast alike, ends here as a null return with the
+                // processing-error code. Callers tell this case apart from the invalid-chain case
+                // through escxLongHataKodu.
                 Console.WriteLine(e.Message);
                 Console.WriteLine(e.StackTrace);
+                escxLongHataKodu = ESCXLONG_OLUSTURULMADI_ISLEM_SIRASINDA_HATA;
                 return null;
             }
         }

@@ -292,10 +292,11 @@ namespace ImzaDogrulamaKutuphanesi
             }
             catch (System.Exception ex)
             {
-                // Any exception is reduced to console output and a null return. escxLongHataKodu
-                // is not set on this path.
+                // Any exception is reduced to console output, the processing-error code and a
+                // null return.
                 System.Console.WriteLine(ex.Message);
                 System.Console.WriteLine(ex.StackTrace);
+                escxLongHataKodu = ESCXLONG_OLUSTURULMADI_ISLEM_SIRASINDA_HATA;
                 return null;
             }
         }

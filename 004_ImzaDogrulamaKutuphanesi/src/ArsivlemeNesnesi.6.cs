@@ -425,7 +425,7 @@ namespace ImzaDogrulamaKutuphanesi
                 SignerInfo sinfo = new SignerInfo(signerInfoss);
 
                 ArrayList archiveTsTokens = new ArrayList();
-                for (int i = 0; i < sinfo.UnauthenticatedAttributes.Count; i++)
+                for (int i = 0; sinfo.UnauthenticatedAttributes != null && i < sinfo.UnauthenticatedAttributes.Count; i++)
                 {
                     DerSequence derSeq = (DerSequence)sinfo.UnauthenticatedAttributes[i];
                     Org.BouncyCastle.Asn1.Cms.Attribute att = new Org.BouncyCastle.Asn1.Cms.Attribute(derSeq);

@@ -1056,9 +1056,8 @@ namespace ImzaDogrulamaKutuphanesi
                 if (System.IO.File.Exists(crlDosyaPathAdi))
                 {
                     //CRL dosyası dizinde var
-                    FileStream fis = new FileStream(crlDosyaPathAdi, FileMode.Open);
-                    crl = crlReader.ReadCrl(fis);
-                    fis.Close();
+                    using (FileStream fis = new FileStream(crlDosyaPathAdi, FileMode.Open))
+                        crl = crlReader.ReadCrl(fis);
                     if (crl == null) yeniCRLyiIndir = true;
                     else
                     {
@@ -1076,9 +1075,8 @@ namespace ImzaDogrulamaKutuphanesi
                     {
                         WebClient wc = new WebClient();
                         wc.DownloadFile(crlAddress, crlDosyaPathAdi);
-                        FileStream fis = new FileStream(crlDosyaPathAdi, FileMode.Open);
-                        crl = crlReader.ReadCrl(fis);
-                        fis.Close();
+                        using (FileStream fis = new FileStream(crlDosyaPathAdi, FileMode.Open))
+                            crl = crlReader.ReadCrl(fis);
                         if (crl == null) return CRL_DOSYA_OKUNAMADI;
                         else
                         {

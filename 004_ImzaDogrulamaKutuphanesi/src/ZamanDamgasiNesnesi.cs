@@ -1023,6 +1023,7 @@ namespace ImzaDogrulamaKutuphanesi
                 if (tsrResponse.Status == STATUS_GRANTED || tsrResponse.Status == STATUS_GRANTED_WITH_MODS)
                 {
                     Console.WriteLine("Timestamp received OK");
+                    zdHataKodu = ZAMAN_DAMGASI_EKLENDI;
                 }
                 else if (tsrResponse.Status == STATUS_REJECTION || tsrResponse.Status == STATUS_WAITING || tsrResponse.Status == STATUS_REVOCATION_WARNING || tsrResponse.Status == STATUS_REVOCATION_NOTIFICATION)
                 {
@@ -1094,6 +1095,7 @@ namespace ImzaDogrulamaKutuphanesi
                 if (tsrResponse.Status == STATUS_GRANTED || tsrResponse.Status == STATUS_GRANTED_WITH_MODS)
                 {
                     Console.WriteLine("Timestamp received OK");
+                    zdHataKodu = ZAMAN_DAMGASI_EKLENDI;
                 }
                 else if (tsrResponse.Status == STATUS_REJECTION || tsrResponse.Status == STATUS_WAITING || tsrResponse.Status == STATUS_REVOCATION_WARNING || tsrResponse.Status == STATUS_REVOCATION_NOTIFICATION)
                 {
@@ -1590,6 +1592,7 @@ namespace ImzaDogrulamaKutuphanesi
                 if (tsrResponse.Status == STATUS_GRANTED || tsrResponse.Status == STATUS_GRANTED_WITH_MODS)
                 {
                     Console.WriteLine("Timestamp received OK");
+                    zdHataKodu = ZAMAN_DAMGASI_EKLENDI;
                 }
                 else if (tsrResponse.Status == STATUS_REJECTION || tsrResponse.Status == STATUS_WAITING || tsrResponse.Status == STATUS_REVOCATION_WARNING || tsrResponse.Status == STATUS_REVOCATION_NOTIFICATION)
                 {
