@@ -802,7 +802,7 @@ Public Class frmSafeVision
 
     Private Sub btnZoomOut_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnZoomOut.Click
         If readerPage.Zoom > 10 Then
-            readerPage.Zoom = readerPage.Zoom - 25
+            readerPage.Zoom = Math.Max(readerPage.Zoom - 25, 10)
             view_mode = enViewModes.NONE
             Handle_Multiple_Page_Showing()
         End If

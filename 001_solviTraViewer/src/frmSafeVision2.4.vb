@@ -93,12 +93,12 @@ Partial Public Class frmSafeVision2
         End If
     End Sub
     ''' <summary>
-    ''' Steps down by 25 only while the zoom is above 10; for example 35 becomes 10, and the next
-    ''' click does nothing.
+    ''' Steps down by 25 only while the zoom is above 10, and never below 10; for example 35 and 20
+    ''' both become 10, and the next click does nothing.
     ''' </summary>
     Private Sub btnZoomOut_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnZoomOut.Click
         If readerPage.Zoom > 10 Then
-            readerPage.Zoom -= 25
+            readerPage.Zoom = Math.Max(readerPage.Zoom - 25, 10)
             view_mode = enViewModes.NONE
 
             Call Handle_Multiple_Page_Showing()
