@@ -829,7 +829,7 @@ Public Class frmSafeVision
         If asciicode < 48 OrElse asciicode > 57 Then
             If asciicode = 13 Then
                 txtPageNo_LostFocus(Me, Nothing)
-            Else
+            ElseIf asciicode <> 8 Then ' BACKSPACE
                 e.Handled = True
             End If
         End If

@@ -141,15 +141,15 @@ Partial Public Class frmSafeVision2
     End Sub
 
     ''' <summary>
-    ''' Digits (48 to 57) pass through. Any other character except Enter is discarded by setting
-    ''' Handled; Enter calls the KeyDown handler directly.
+    ''' Digits (48 to 57) and Backspace pass through. Any other character except Enter is discarded
+    ''' by setting Handled; Enter calls the KeyDown handler directly, as an Enter key.
     ''' </summary>
     Private Sub txtPageNo_KeyPress(sender As Object, e As System.Windows.Forms.KeyPressEventArgs) Handles txtPageNo.KeyPress
         Select Case Asc(e.KeyChar)
             Case Is < 48, Is > 57
                 If Asc(e.KeyChar) = 13 Then
-                    txtPageNo_KeyDown(Me, Nothing)
-                Else
+                    txtPageNo_KeyDown(Me, New System.Windows.Forms.KeyEventArgs(Keys.Enter))
+                ElseIf Asc(e.KeyChar) <> 8 Then ' BACKSPACE
                     e.Handled = True
                 End If
         End Select

@@ -14,4 +14,16 @@ Partial Public Class ViewerJobsTests
         Assert.Equal(10, View.Zoom)
     End Sub
 
+    <Fact>
+    Public Sub PageBoxTakesBackspaceAndGoesToThePageOnEnter()
+        Open()
+        Dim lPageNo As RadTextBoxElement = v.Get("txtPageNo")
+        Dim lBackspace As New KeyPressEventArgs(ChrW(8))
+        v.Call("txtPageNo_KeyPress", lPageNo, lBackspace)
+        Assert.False(lBackspace.Handled)
+        lPageNo.Text = "2"
+        v.Call("txtPageNo_KeyPress", lPageNo, New KeyPressEventArgs(ChrW(13)))
+        Assert.Equal(1, View.PageNumber)
+    End Sub
+
 End Class
