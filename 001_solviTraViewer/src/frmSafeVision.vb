@@ -944,6 +944,9 @@ Public Class frmSafeVision
                 Add_to_Visited_Results(lVal)
             End If
             gIncrementalSearchStarted = True
+            If lFound = False Then
+                Return False
+            End If
         Else
             Dim lResult As PDFSearchTextResult = Nothing
             Dim lFound As Boolean = False

@@ -302,6 +302,7 @@ Partial Public Class frmSafeVision2
             ' Set even when no page matched, so the next call with the same term goes to the
             ' stepping phase.
             gIncrementalSearchStarted = True
+            If searchResultsFound = False Then Return False
         Else
 
             ' In the stepping phase, searchResultsFound True means "this page is used up, move

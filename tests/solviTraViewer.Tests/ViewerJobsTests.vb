@@ -190,7 +190,6 @@ Public Class ViewerJobsTests
         ' a term found nowhere says so
         lSearch.Text = "nowhere-to-be-found"
         Click("btnSearch")
-        Click("btnSearch")
         Assert.Contains("nowhere-to-be-found", v.Messages.Single)
     End Sub
 
