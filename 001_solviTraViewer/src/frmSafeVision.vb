@@ -493,12 +493,13 @@ Public Class frmSafeVision
             Dim lStr As String = ""
             Dim lAtom As String
             Dim lString As String
-            For Each lAtom In arr
+            ' The build number, a fourth segment, is left out, as ExcludeBuildNumber leaves it out of the program's own version
+            For Each lAtom In arr.Take(3)
                 lString = lAtom
                 If lString.Length = 1 Then
-                    lString += "00"
+                    lString = "00" + lString
                 ElseIf lString.Length = 2 Then
-                    lString += "0"
+                    lString = "0" + lString
                 ElseIf lString.Length = 0 Then
                     lString = "000"
                 End If

@@ -499,12 +499,13 @@ Partial Public Class frmSafeVision2
             Dim items As String() = pVersion.Split(".".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
 
             Dim numericString As String = ""
-            For Each item In items
+            ' The build number, a fourth segment, is left out, as ExcludeBuildNumber leaves it out of the program's own version
+            For Each item In items.Take(3)
                 Dim toAdd As String = item
                 If toAdd.Length = 1 Then 'Pad to three digits
-                    toAdd = toAdd & "00"
+                    toAdd = "00" & toAdd
                 ElseIf toAdd.Length = 2 Then
-                    toAdd = toAdd & "0"
+                    toAdd = "0" & toAdd
                 ElseIf toAdd.Length = 0 Then
                     toAdd = "000"
                 End If

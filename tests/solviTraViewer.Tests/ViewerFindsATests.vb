@@ -26,4 +26,14 @@ Partial Public Class ViewerJobsTests
         Assert.Equal(1, View.PageNumber)
     End Sub
 
+    <Fact>
+    Public Sub VersionsCompareSegmentBySegmentWithoutTheBuildNumber()
+        v = New ViewerHarness With {.Answer = DialogResult.No}
+        Assert.True(v.Call("Get_Numeric_Version_Info", "2.1.0") < v.Call("Get_Numeric_Version_Info", "2.10.0"))
+        Assert.True(v.Call("Get_Numeric_Version_Info", "2.10.0") < v.Call("Get_Numeric_Version_Info", "2.100.0"))
+        ' a newer version with its build number, as the server writes it, is offered
+        Assert.True(v.Call("Validate_Version", "999.0.0.14470|999.0.0.14470|2012.11.15|setup^|||", False))
+        Assert.Single(v.Messages)
+    End Sub
+
 End Class
