@@ -389,7 +389,7 @@ Partial Public Class frmSafeVision2
             Handle_Privileges(False)
             Return encryptData
         Catch ex As Exception
-
+            Log("Get_URL_to_Download_File: " & ex.Message)
         End Try
 
         Return ""

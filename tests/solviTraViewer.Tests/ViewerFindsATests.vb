@@ -27,6 +27,17 @@ Partial Public Class ViewerJobsTests
     End Sub
 
     <Fact>
+    Public Sub MissingTicketIsLoggedWithItsCause()
+        Set_Command_Line(Path.Combine(mFolder, "gone.envt"), "Lang=tr")
+        v = New ViewerHarness
+        v.Form.Show()
+        Pump(Function() v.Messages.Any)
+        Assert.EndsWith(ViewerHarness.Resource("solviTra_SafeVision_Ticket_dos"), v.Messages.Single)
+        ' the log keeps the cause under the generic message
+        Assert.Matches("Get_URL_to_Download_File: .*gone\.envt", CType(v.Get("txtLog"), Control).Text)
+    End Sub
+
+    <Fact>
     Public Sub VersionsCompareSegmentBySegmentWithoutTheBuildNumber()
         v = New ViewerHarness With {.Answer = DialogResult.No}
         Assert.True(v.Call("Get_Numeric_Version_Info", "2.1.0") < v.Call("Get_Numeric_Version_Info", "2.10.0"))
