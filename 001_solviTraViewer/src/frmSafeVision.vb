@@ -638,55 +638,60 @@ Public Class frmSafeVision
         Const PACKET_SIZE As Integer = 16384
 
         Dim lStrm As System.IO.MemoryStream = Nothing
-        Dim lbyBuffer() As Byte = New Byte(PACKET_SIZE) {}
+        Try
+            Dim lbyBuffer() As Byte = New Byte(PACKET_SIZE) {}
 
-
-        lReadBytes = lStream.Read(lbyBuffer, 0, PACKET_SIZE)
-
-        lStrm = New System.IO.MemoryStream
-
-        Dim lStart As Decimal = Now.Ticks
-        Dim lAvg As Decimal
-
-        Dim lKBytesRead As Decimal
-        Dim iSpinner As Integer = 0
-        Dim lLabel As String
-        Dim lTotal As Decimal
-
-        While lReadBytes > 0
-
-            lStrm.Write(lbyBuffer, 0, lReadBytes)
 
             lReadBytes = lStream.Read(lbyBuffer, 0, PACKET_SIZE)
-            iSpinner = iSpinner + 1
-            If iSpinner > 50 Then
-                lAvg = (Now.Ticks - lStart) / 10000000
-                If lAvg > 0 Then
-                    lKBytesRead = CDec(CDec(CDec(CDec(lStrm.Length) / 1024) / 1024) / CDec(lAvg))
-                    lKBytesRead = Math.Round(lKBytesRead, 2)
+
+            lStrm = New System.IO.MemoryStream
+
+            Dim lStart As Decimal = Now.Ticks
+            Dim lAvg As Decimal
+
+            Dim lKBytesRead As Decimal
+            Dim iSpinner As Integer = 0
+            Dim lLabel As String
+            Dim lTotal As Decimal
+
+            While lReadBytes > 0
+
+                lStrm.Write(lbyBuffer, 0, lReadBytes)
+
+                lReadBytes = lStream.Read(lbyBuffer, 0, PACKET_SIZE)
+                iSpinner = iSpinner + 1
+                If iSpinner > 50 Then
+                    lAvg = (Now.Ticks - lStart) / 10000000
+                    If lAvg > 0 Then
+                        lKBytesRead = CDec(CDec(CDec(CDec(lStrm.Length) / 1024) / 1024) / CDec(lAvg))
+                        lKBytesRead = Math.Round(lKBytesRead, 2)
+                    End If
+                    lTotal = CDec(CDec(lStrm.Length) / 1024)
+
+                    If lTotal > 10 * 1024 Then
+                        lTotal = CDec(CDec(lTotal) / 1024)
+                        lLabel = lTotal.ToString("#,###.00") + " MB"
+                    Else
+                        lLabel = lTotal.ToString("#,###") + " KB"
+                    End If
+
+                    lblStatus.Text = My.Resources.Doküman_sunucudan_alınıyor + lLabel + ") - " + lKBytesRead.ToString + " " + My.Resources.MB_saniye
+                    Application.DoEvents()
+                    iSpinner = 0
                 End If
-                lTotal = CDec(CDec(lStrm.Length) / 1024)
 
-                If lTotal > 10 * 1024 Then
-                    lTotal = CDec(CDec(lTotal) / 1024)
-                    lLabel = lTotal.ToString("#,###.00") + " MB"
-                Else
-                    lLabel = lTotal.ToString("#,###") + " KB"
-                End If
+            End While
 
-                lblStatus.Text = My.Resources.Doküman_sunucudan_alınıyor + lLabel + ") - " + lKBytesRead.ToString + " " + My.Resources.MB_saniye
-                Application.DoEvents()
-                iSpinner = 0
-            End If
-
-        End While
-
-        lStrm.Position = 0
-        lStream.Close()
-        lStream.Dispose()
-        lResponse.Close()
-        lStream = Nothing
-        lResponse = Nothing
+            lStrm.Position = 0
+            lStream.Close()
+            lStream.Dispose()
+            lResponse.Close()
+            lStream = Nothing
+            lResponse = Nothing
+        Finally
+            ' A failed read leaves the response open; closing it closes its stream too
+            If lResponse IsNot Nothing Then lResponse.Close()
+        End Try
 
         lblStatus.Text = My.Resources.Doküman_şifresi_çözülüyor
         Application.DoEvents()

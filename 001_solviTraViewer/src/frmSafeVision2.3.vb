@@ -667,55 +667,60 @@ Partial Public Class frmSafeVision2
 
         Dim bufferSize As Integer = 16384
         Dim fs As MemoryStream = Nothing
+        Try
 
-        Dim buffer As Byte() = New Byte(bufferSize) {}
-        Dim size As Integer = Stream.Read(buffer, 0, bufferSize)
-        fs = New MemoryStream
-        Dim firstTicks As Long = Now.Ticks
-        Dim cycleCount As Integer = 0
-        Dim bytesReceivedPerSecond As Decimal = 0
-        Dim downloadSpeed As String = ""
-        Dim totalLengthinKBs As Decimal
-        Dim totalTimeElapsed As Decimal
+            Dim buffer As Byte() = New Byte(bufferSize) {}
+            Dim size As Integer = Stream.Read(buffer, 0, bufferSize)
+            fs = New MemoryStream
+            Dim firstTicks As Long = Now.Ticks
+            Dim cycleCount As Integer = 0
+            Dim bytesReceivedPerSecond As Decimal = 0
+            Dim downloadSpeed As String = ""
+            Dim totalLengthinKBs As Decimal
+            Dim totalTimeElapsed As Decimal
 
-        While (size > 0)
-            fs.Write(buffer, 0, size)
+            While (size > 0)
+                fs.Write(buffer, 0, size)
 
-            size = Stream.Read(buffer, 0, bufferSize)
+                size = Stream.Read(buffer, 0, bufferSize)
 
-            cycleCount += 1
+                cycleCount += 1
 
-            If cycleCount > 50 Then
-                totalTimeElapsed = System.Convert.ToDecimal(Now.Ticks - firstTicks) / 10000000
-                If totalTimeElapsed > 0 Then
-                    bytesReceivedPerSecond = System.Math.Round(System.Convert.ToDecimal(fs.Length) / 1024 / 1024 / totalTimeElapsed, 2)
+                If cycleCount > 50 Then
+                    totalTimeElapsed = System.Convert.ToDecimal(Now.Ticks - firstTicks) / 10000000
+                    If totalTimeElapsed > 0 Then
+                        bytesReceivedPerSecond = System.Math.Round(System.Convert.ToDecimal(fs.Length) / 1024 / 1024 / totalTimeElapsed, 2)
+                    End If
+
+                    totalLengthinKBs = System.Convert.ToDecimal(fs.Length) / 1024
+                    If totalLengthinKBs > 10240 Then
+                        totalLengthinKBs = totalLengthinKBs / 1024
+                        downloadSpeed = totalLengthinKBs.ToString("#,###.00") & " MB"
+                    Else
+                        downloadSpeed = totalLengthinKBs.ToString("#,###") & " KB"
+
+                    End If
+
+                    lblStatus.Text = My.Resources.Doküman_sunucudan_alınıyor & downloadSpeed & ") - " &
+                        bytesReceivedPerSecond.ToString & My.Resources.MB_saniye
+                    Application.DoEvents()
+                    cycleCount = 0
                 End If
 
-                totalLengthinKBs = System.Convert.ToDecimal(fs.Length) / 1024
-                If totalLengthinKBs > 10240 Then
-                    totalLengthinKBs = totalLengthinKBs / 1024
-                    downloadSpeed = totalLengthinKBs.ToString("#,###.00") & " MB"
-                Else
-                    downloadSpeed = totalLengthinKBs.ToString("#,###") & " KB"
-
-                End If
-
-                lblStatus.Text = My.Resources.Doküman_sunucudan_alınıyor & downloadSpeed & ") - " &
-                    bytesReceivedPerSecond.ToString & My.Resources.MB_saniye
-                Application.DoEvents()
-                cycleCount = 0
-            End If
-
-        End While
+            End While
 
 
-        fs.Position = 0
+            fs.Position = 0
 
-        Stream.Close()
-        Stream.Dispose()
-        myResponse.Close()
-        Stream = Nothing
-        myResponse = Nothing
+            Stream.Close()
+            Stream.Dispose()
+            myResponse.Close()
+            Stream = Nothing
+            myResponse = Nothing
+        Finally
+            ' A failed read leaves the response open; closing it closes its stream too
+            If myResponse IsNot Nothing Then myResponse.Close()
+        End Try
 
         lblStatus.Text = My.Resources.Doküman_şifresi_çözülüyor
         Application.DoEvents()
