@@ -481,7 +481,11 @@ Public Class frmSafeVision
     End Function
 
     Private Sub OpenURL(ByVal url As String)
-        System.Diagnostics.Process.Start(url)
+        Dim lTarget As Uri = Nothing
+        If Uri.TryCreate(url, UriKind.Absolute, lTarget) AndAlso
+            (lTarget.Scheme = Uri.UriSchemeHttp OrElse lTarget.Scheme = Uri.UriSchemeHttps) Then
+            System.Diagnostics.Process.Start(url)
+        End If
     End Sub
 
     Private Function Get_Numeric_Version_Info(ByVal pVersion As String) As Integer
