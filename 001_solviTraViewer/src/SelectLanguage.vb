@@ -56,6 +56,9 @@ Public Class SelectLanguage
 
         Dim mostMatch As enumCultureMatch = enumCultureMatch.None
         Dim match As enumCultureMatch
+        ' The list handler overwrites mSettings.SelectedCulture while the list fills, so the saved
+        ' culture is compared from this copy.
+        Dim savedCulture As CultureInfo = mSettings.SelectedCulture
         ' A code that CultureInfo cannot parse throws, and the Catch below skips it, so the list
         ' holds only valid cultures.
         For Each cultureCode As String In mSettings.SupportedCultures
@@ -70,14 +73,14 @@ Public Class SelectLanguage
                 ' SelectedValue back to it.
                 lstCultures.Items.Add(item)
                 ' Work out if this is the selected language
-                If mSettings.SelectedCulture.Equals(culture) Then
+                If savedCulture.Equals(culture) Then
 
                     ' Exact match
                     match = enumCultureMatch.Region
                 Else
 
                     ' Same language, different region.  Is one a neutral match?
-                    If culture.TwoLetterISOLanguageName = mSettings.SelectedCulture.TwoLetterISOLanguageName Then
+                    If culture.TwoLetterISOLanguageName = savedCulture.TwoLetterISOLanguageName Then
                         If culture.IsNeutralCulture Then
                             match = enumCultureMatch.Neutral
                         Else
