@@ -277,11 +277,17 @@ Partial Public Class frmSafeVision2
         Dim msgDelete As DialogResult
         msgDelete = MessageBox.Show(My.Resources.Seçilen & strGizielmeObjesi & Environment.NewLine & My.Resources._silmek_istediğinizden_emin_mi, My.Resources.Onay, RadMessageIcon.Exclamation, False)
         If msgDelete = Windows.Forms.DialogResult.Yes Then
-            pdfDocument.Pages(readerPage.PageNumber).Annotations.Remove(gSelectedAnnotation)
+            ' The annotation's own page: in the two-page layout it may be the one beside the
+            ' current page.
+            Dim vPage As Integer = readerPage.PageNumber
+            For j As Integer = 0 To pdfDocument.Pages.Count - 1
+                If pdfDocument.Pages(j).Annotations.Contains(gSelectedAnnotation) Then vPage = j
+            Next
+            pdfDocument.Pages(vPage).Annotations.Remove(gSelectedAnnotation)
             ' Records the page so the next upload can report it even if no markup is left on it.
             ' The Contains check keeps each page in the list once.
-            If Is_SafeVision_Markup(gSelectedAnnotation) AndAlso Not gAnnotations_InThisSession_Deleted.Contains(readerPage.PageNumber) Then
-                gAnnotations_InThisSession_Deleted.Add(readerPage.PageNumber)
+            If Is_SafeVision_Markup(gSelectedAnnotation) AndAlso Not gAnnotations_InThisSession_Deleted.Contains(vPage) Then
+                gAnnotations_InThisSession_Deleted.Add(vPage)
             End If
             ' Drops the annotation from the session list, so it no longer counts toward the
             ' created-this-session rule.
@@ -351,6 +357,7 @@ Partial Public Class frmSafeVision2
         prefError = ""
         If Not Can_Post_Changes() Then
             prefError = My.Resources.Değişiklikleri_kaydetme_hakkın
+            Me.Cursor = Cursors.Default
             Return False
         End If
         lblStatus.Text = My.Resources.Doküman_dipnot_bilgileri_gönde
@@ -379,11 +386,10 @@ Partial Public Class frmSafeVision2
                 ' A page that lost its last markup in this session is posted as one bare
                 ' annotation element with only its page number. For example, for page index 2 the
                 ' body is <annotations><annotation pagenumber="2"/></annotations>. The index is
-                ' then removed so that it is sent only once.
+                ' removed once the server has taken the page, so that it is sent only once.
                 If String.IsNullOrEmpty(vStringData) And gAnnotations_InThisSession_Deleted.Contains(j) Then
                     vStringData = "<annotation pagenumber=" & """" & (j).ToString & """/>"
                     vStringData_One_Annot &= vStringData
-                    gAnnotations_InThisSession_Deleted.Remove(j)
                 End If
 
                 vStringData_One_Annot &= "</annotations>"
@@ -399,8 +405,10 @@ Partial Public Class frmSafeVision2
                     vRecievedResult = System.Text.Encoding.Default.GetString(resbytes)
                     If vRecievedResult <> "OK" Then
                         prefError = My.Resources.Değişiklikler_kaydedilemedi_Ha & vRecievedResult & My.Resources.res
+                        Me.Cursor = Cursors.Default
                         Return False
                     End If
+                    gAnnotations_InThisSession_Deleted.Remove(j)
                 End If
             Next
         End If

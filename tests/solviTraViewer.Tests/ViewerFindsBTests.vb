@@ -28,4 +28,39 @@ Partial Public Class ViewerJobsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub PageEmptiedBeforeAFailedPostIsPostedByTheNextOne()
+        Open()
+        v.Answer = DialogResult.Yes
+        ' the highlight is the only markup of the first page
+        Mouse("OnMouseUp", MouseButtons.Right, At(0, 0.3, 0.14))
+        Click("itemDelete")
+        Assert.Empty(Annotations(0))
+        ' a post without a session: the server replies "Session not found"
+        Dim lUrl As String = v.Get("gAnnotationChangePostingURL")
+        v.Set("gAnnotationChangePostingURL", mServer.BaseUrl & "annotations")
+        Click("itemPostChanges")
+        Assert.Contains("Session not found", v.Messages.Last)
+        v.Set("gAnnotationChangePostingURL", lUrl)
+        Click("itemPostChanges")
+        Assert.Contains(0, mServer.Posts.Select(Function(p) p.PageNumber))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteInTheTwoPageLayoutTakesTheNoteOffThePageBeside()
+        Open()
+        For i As Integer = 1 To 3
+            Click("btnZoomOut")
+        Next
+        Assert.Equal(PDFPageDisplayLayout.TwoPageLeft, View.PageDisplayLayout)
+        ' the second page's note while the first page is the current one
+        Dim lNote As Point = At(1, 0.83, 0.14)
+        View.PageNumber = 0
+        v.Answer = DialogResult.Yes
+        Mouse("OnMouseUp", MouseButtons.Right, lNote)
+        Click("itemDelete")
+        Assert.Empty(Annotations(1).OfType(Of PDFStampAnnotation))
+        Assert.Contains(1, CType(v.Get("gAnnotations_InThisSession_Deleted"), List(Of Integer)))
+    End Sub
+
 End Class
