@@ -28,6 +28,7 @@ Partial Public Class frmSafeVision2
     ''' </summary>
     Private Sub Get_Annotations_From_Server_Flash(pIsAnnotations As Boolean)
         Dim read As Integer
+        Dim response1 As System.Net.HttpWebResponse = Nothing
         Try
             If pIsAnnotations = True AndAlso gGetAnnotationDataURL = "" Then Return
             lblStatus.Text = My.Resources.Doküman_dipnot_bilgileri_sunuc 'Doküman dipnot bilgileri sunucudan alınıyor
@@ -36,7 +37,7 @@ Partial Public Class frmSafeVision2
             Application.DoEvents()
             Dim request1 As System.Net.HttpWebRequest = Nothing
             request1 = System.Net.WebRequest.Create(gGetAnnotationDataURL)
-            Dim response1 As System.Net.HttpWebResponse = request1.GetResponse
+            response1 = request1.GetResponse
             Dim stream As IO.Stream = response1.GetResponseStream
             Application.DoEvents()
             Const bufferSize = 1024 * 16
@@ -121,6 +122,8 @@ Partial Public Class frmSafeVision2
             Application.DoEvents()
         Catch ex As Exception
             MessageBox.Show(My.Resources.Dipnot_bilgileri_sunucudan_alı, My.Resources.Hata, RadMessageIcon.Error)
+        Finally
+            If response1 IsNot Nothing Then response1.Close()
         End Try
 
     End Sub
@@ -142,9 +145,8 @@ Partial Public Class frmSafeVision2
             rectangleAnnotation.Subject = annotation.id
             rectangleAnnotation.Color = New PDFRgbColor(64, 64, 64)
             rectangleAnnotation.InteriorColor = rectangleAnnotation.Color
-            ' Parsed with the current culture, unlike the position values, which
-            ' AnnotationParamaters normalises.
-            rectangleAnnotation.Opacity = Single.Parse(annotation.visuality.transparency_percent)
+            ' Read as the position values are, whatever the current culture's separators.
+            rectangleAnnotation.Opacity = Single.Parse(annotation.visuality.transparency_percent.Replace(",", "."), _gCulture_English)
             rectangleAnnotation.Flags = gDefaultRedactionFlags
             ' Pages are indexed by the pagenumber attribute as given, so that value must be a
             ' valid page index.
