@@ -1501,7 +1501,9 @@ Public Class frmSafeVision
         End If
 
         If MsgBox(My.Resources.Bu + lName + My.Resources._silmek_istediğinizden_emin_mi, MsgBoxStyle.YesNo, My.Resources.SafeVision) = MsgBoxResult.Yes Then
-            pdfDocument.Pages.Item(readerPage.PageNumber).Annotations.Remove(gSelectedAnnotation)
+            For Each lPage As PDFPage In pdfDocument.Pages
+                lPage.Annotations.Remove(gSelectedAnnotation)
+            Next
             If gAnnotationsCreatedInThisSession.Contains(gSelectedAnnotation) = True Then
                 gAnnotationsCreatedInThisSession.Remove(gSelectedAnnotation)
             End If
@@ -1599,7 +1601,7 @@ Public Class frmSafeVision
             Dim lClient2 As New System.Net.WebClient
             lClient2.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             Dim lResponse2() As Byte = lClient2.UploadData(gRedactionChangePostingURL, "POST", lData2)
-            lVal = System.Text.Encoding.Default.GetString(lResponse2)
+            If lVal = "" OrElse lVal = My.Resources.OK Then lVal = System.Text.Encoding.Default.GetString(lResponse2)
         End If
 
         lblStatus.Text = My.Resources.Hazır
@@ -1666,6 +1668,7 @@ Public Class frmSafeVision
     End Function
 
     Private Sub Get_Markup_Data(ByVal pIsAnnotations As Boolean)
+        Dim lResponse As System.Net.HttpWebResponse = Nothing
         Try
             If pIsAnnotations = True AndAlso gGetAnnotationDataURL = "" Then
                 Exit Sub
@@ -1686,7 +1689,7 @@ Public Class frmSafeVision
             End If
 
 
-            Dim lResponse As System.Net.HttpWebResponse = DirectCast(lRequest.GetResponse(), Net.HttpWebResponse)
+            lResponse = DirectCast(lRequest.GetResponse(), Net.HttpWebResponse)
             Dim lStream As Stream = lResponse.GetResponseStream()
 
             Application.DoEvents()
@@ -1783,6 +1786,8 @@ Public Class frmSafeVision
 
         Catch ex As Exception
             MsgBox(My.Resources.Dipnot_bilgileri_sunucudan_alı)
+        Finally
+            If lResponse IsNot Nothing Then lResponse.Close()
         End Try
     End Sub
 
