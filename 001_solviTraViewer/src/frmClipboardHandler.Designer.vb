@@ -8,9 +8,8 @@ Partial Class frmClipboardHandler
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         If disposing Then
             ChangeClipboardChain(Me.Handle, mNextClipBoardViewerHWnd)
-            MyBase.Dispose(disposing)
-
         End If
+        MyBase.Dispose(disposing)
     End Sub
 
     'Required by the Windows Form Designer

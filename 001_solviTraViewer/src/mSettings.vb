@@ -54,43 +54,46 @@ Module mSettings
             SelectedCulture = Thread.CurrentThread.CurrentUICulture
 
             'Open the IsolatedStorage
-            Dim ISF As IsolatedStorageFile = IsolatedStorageFile.GetUserStoreForDomain
+            Using ISF As IsolatedStorageFile = IsolatedStorageFile.GetUserStoreForDomain
 
-            ' An empty result means nothing has been saved yet, and the defaults stand.
-            If ISF.GetFileNames("CultureSettings.xml").Length > 0 Then
-                'The file has been found, so load it
-                Dim FS As New IsolatedStorageFileStream( _
-                   "CultureSettings.xml", FileMode.Open, ISF)
-                Dim SR As New StreamReader(FS)
-                Dim XTR As New XmlTextReader(SR)
+                ' An empty result means nothing has been saved yet, and the defaults stand.
+                If ISF.GetFileNames("CultureSettings.xml").Length > 0 Then
+                    'The file has been found, so load it
+                    Using FS As New IsolatedStorageFileStream( _
+                       "CultureSettings.xml", FileMode.Open, ISF)
+                        Dim SR As New StreamReader(FS)
+                        Dim XTR As New XmlTextReader(SR)
 
-                While (XTR.Read)
-                    ' Matching is on the element name alone, and ReadString takes that
-                    ' element's text. Int32.Parse throws on non-numeric text, while an unknown
-                    ' number is still cast into the enum.
-                    Select Case XTR.Name
-                        Case "StartupMode"
-                            StartupMode = CType(Int32.Parse(XTR.ReadString), enumStartupMode)
+                        While (XTR.Read)
+                            ' Matching is on the element name alone, and ReadString takes
+                            ' that element's text. Int32.Parse throws on non-numeric text,
+                            ' while an unknown number is still cast into the enum.
+                            Select Case XTR.Name
+                                Case "StartupMode"
+                                    StartupMode = CType(Int32.Parse(XTR.ReadString), enumStartupMode)
 
-                        Case "Culture"
-                            Dim strCulture As String = XTR.ReadString
-                            ' An unrecognised culture name throws here; values already read
-                            ' stay set, and the catch below reports the error.
-                            Dim MyCultureInfo As New CultureInfo(strCulture)
-                            SelectedCulture = MyCultureInfo
+                                Case "Culture"
+                                    Dim strCulture As String = XTR.ReadString
+                                    ' An unrecognised culture name throws here; values already
+                                    ' read stay set, the file is closed, and the catch below
+                                    ' reports the error.
+                                    Dim MyCultureInfo As New CultureInfo(strCulture)
+                                    SelectedCulture = MyCultureInfo
 
-                        Case "Theme"
-                            SelectedTheme = XTR.ReadString
+                                Case "Theme"
+                                    SelectedTheme = XTR.ReadString
 
-                    End Select
-                End While
+                            End Select
+                        End While
 
-                XTR.Close()
-                SR.Close()
+                        XTR.Close()
+                        SR.Close()
+                    End Using
 
-            End If
+                End If
 
-            ISF.Close()
+                ISF.Close()
+            End Using
 
         Catch ex As Exception
             MessageBox.Show(ex.Message)
