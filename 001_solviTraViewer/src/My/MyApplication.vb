@@ -15,21 +15,19 @@ Partial Class MyApplication
         Try
             Dim ci As ReadOnlyCollection(Of String) = My.Application.CommandLineArgs
 
-            ' With no command-line arguments ci(0) throws, and the empty Catch below ends startup
-            ' handling, so neither the language screen nor the splash screen runs here.
-            If ci(0) = "REGISTER" Then
+            ' With no command-line arguments (a start through ClickOnce activation data) the
+            ' language screen and the splash screen run as for a ticket.
+            If ci.Count > 0 AndAlso ci(0) = "REGISTER" Then
                 solviTra.Viewer.frmSafeVision2.gRegisterOnly = True
             Else
                 Dim gLang As String
                 ' The language comes only from the second argument, e.g. "Lang=TR" becomes "tr"
-                ' and sets the UI culture; "Lang=none", or a missing or different second argument,
-                ' shows the selection screen.
+                ' and sets the UI culture; "Lang=none", a culture name that does not exist, or a
+                ' missing or different second argument, shows the selection screen.
                 If ci.Count > 1 AndAlso ci(1).StartsWith("Lang=") Then
                     gLang = ci(1).ToString.Replace("Lang=", "")
                     gLang = gLang.ToString.ToLower
-                    If (gLang <> "none") Then
-                        ' An unknown culture name throws here and lands in the empty Catch, which
-                        ' also skips the splash screen.
+                    If gLang <> "none" AndAlso CultureInfo.GetCultures(CultureTypes.AllCultures).Any(Function(c) c.Name.ToLower = gLang) Then
                         Dim newCulture As New CultureInfo(gLang)
                         Thread.CurrentThread.CurrentUICulture = newCulture
                     Else
@@ -112,19 +110,21 @@ Partial Class MyApplication
                 If File.Exists(iconSourcePath) = False Then Return
 
                 Const uninstallRegistryPath As String = "Software\Microsoft\Windows\CurrentVersion\Uninstall"
-                Dim myUninstallKey As Microsoft.Win32.RegistryKey = Registry.CurrentUser.OpenSubKey(uninstallRegistryPath)
-                Dim mySubKeyNames() As String = myUninstallKey.GetSubKeyNames()
+                Using myUninstallKey As Microsoft.Win32.RegistryKey = Registry.CurrentUser.OpenSubKey(uninstallRegistryPath)
+                    Dim mySubKeyNames() As String = myUninstallKey.GetSubKeyNames()
 
-                For i As Integer = 0 To mySubKeyNames.Length - 1
-                    ' Opened writable so SetValue can store the icon; the loop stops at the first
-                    ' match, and any registry error is swallowed by the empty Catch.
-                    Dim myKey As Microsoft.Win32.RegistryKey = myUninstallKey.OpenSubKey(mySubKeyNames(i), True)
-                    Dim myValue As Object = myKey.GetValue("DisplayName")
-                    If (myValue IsNot Nothing AndAlso myValue.ToString() = "solviTra.SafeVision") Then
-                        myKey.SetValue("DisplayIcon", iconSourcePath)
-                        Exit For
-                    End If
-                Next
+                    For i As Integer = 0 To mySubKeyNames.Length - 1
+                        ' Opened writable so SetValue can store the icon; the loop stops at the first
+                        ' match, and any registry error is swallowed by the empty Catch.
+                        Using myKey As Microsoft.Win32.RegistryKey = myUninstallKey.OpenSubKey(mySubKeyNames(i), True)
+                            Dim myValue As Object = myKey.GetValue("DisplayName")
+                            If (myValue IsNot Nothing AndAlso myValue.ToString() = "solviTra.SafeVision") Then
+                                myKey.SetValue("DisplayIcon", iconSourcePath)
+                                Exit For
+                            End If
+                        End Using
+                    Next
+                End Using
             Catch ex As Exception
             End Try
         End If
