@@ -253,11 +253,15 @@ namespace solviTra.ESignature
             }
             catch (Exception ex)
             {
-                // Any failure in the first attempt, including a certificate validation failure
-                // thrown by addCounterSigner, is retried once. The retry passes true to
-                // getInstance and always adds a plain signer, even when bsd already had signers.
+                // Any failure in the first attempt but a wrong PIN, including a certificate
+                // validation failure thrown by addCounterSigner, is retried once. The retry passes
+                // true to getInstance and, like the first attempt, counter-signs when bsd already
+                // had signers.
                 try
                 {
+                    // The card counts every wrong PIN, so the same PIN is not sent again.
+                    if (ex.Message == "Hatalı PIN.")
+                        throw;
                     // Passing true as the second argument to getInstance differs from the first
                     // attempt, which passed false.
                     SmartCardManager manager = SmartCardManager.getInstance(pindex, true);
@@ -265,7 +269,16 @@ namespace solviTra.ESignature
                     baseSigner = manager.getSigner(pPassword, signerCert);
                     List<IAttribute> signedAttributes = new List<IAttribute>();
                     signedAttributes.Add(new SigningTimeAttr(DateTime.UtcNow));
-                    bsd.addSigner(ESignatureType.TYPE_BES, signerCert, baseSigner, signedAttributes, parameters);
+                    List<Signer> sigList = bsd.getSignerList();
+                    if (sigList != null && sigList.Count() > 0)
+                    {
+                        Signer latestSigner = sigList[sigList.Count - 1];
+                        while (latestSigner.getCounterSigners().Count > 0)
+                            latestSigner = latestSigner.getCounterSigners()[latestSigner.getCounterSigners().Count - 1];
+                        latestSigner.addCounterSigner(ESignatureType.TYPE_BES, signerCert, baseSigner, signedAttributes, parameters);
+                    }
+                    else
+                        bsd.addSigner(ESignatureType.TYPE_BES, signerCert, baseSigner, signedAttributes, parameters);
                     manager.logout();
                     return bsd.getEncoded();
                 }
@@ -299,8 +312,8 @@ namespace solviTra.ESignature
 
             if (GetPolicyFromXml)
             {
-                // The policy file stream is not disposed.
-                OwnPolicy = PolicyReader.readValidationPolicy(new FileStream(PolicyPath, FileMode.Open));
+                using (FileStream policyStream = new FileStream(PolicyPath, FileMode.Open))
+                    OwnPolicy = PolicyReader.readValidationPolicy(policyStream);
             }
             else
             {

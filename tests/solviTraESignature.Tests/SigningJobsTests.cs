@@ -101,6 +101,26 @@ namespace solviTra.ESignature.Tests
             Assert.Single(serial);
             Assert.Equal(DogrulamaNesnesi.IMZA_GECERLI, DogrulamaNesnesi.imzaDogrula(serial[0]).getImzaDogrulamaSonucu());
             Assert.Equal(DogrulamaNesnesi.IMZA_GECERLI, DogrulamaNesnesi.imzaDogrula(second).getImzaDogrulamaSonucu());
+
+            // The card moved to another reader: the first attempt fails, the retry on the card opened anew still counter-signs.
+            File.Move(Directory.GetFiles(SmartCard.CardTerminals.CardFolder).Single(), Path.Combine(SmartCard.CardTerminals.CardFolder, "kart9.p12"));
+            byte[] retried = Sign(signer, first, "1", ref err);
+            Assert.True(retried != null, err);
+            Assert.Single(OnlySigner(retried).GetCounterSignatures().GetSigners());
+        }
+
+        [Fact]
+        public void AWrongPinIsNotSentToTheCardAgain()
+        {
+            SigningPki.InsertCards(SigningPki.Qualified);
+            SmartCardManager card = SmartCardManager.getInstance(0, false);
+            string err = "";
+            TELRATECUtilities.PARAM_signMode = "1";
+
+            Assert.Null(SigningPki.SignerBehindLicence().Sign(pdf, "0000", 0, "belge.pdf", ref err));
+            Assert.Equal("Hatalı PIN girdiniz.Lütfen geçerli bir PIN giriniz ve tekrar deneyiniz!", err);
+            // No retry: the card is not opened anew for a second login with the same PIN.
+            Assert.Same(card, SmartCardManager.getInstance(0, false));
         }
 
         [Fact]
