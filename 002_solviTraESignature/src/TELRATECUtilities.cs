@@ -141,8 +141,7 @@ namespace solviTra.ESignature
 
 
         /// <summary>
-        /// Overwrites any existing file. Failures are logged and swallowed, so the caller gets no
-        /// sign that the write failed.
+        /// Overwrites any existing file. Failures are logged and thrown on to the caller.
         /// </summary>
         public static void writeFile(byte[] pInput, string pOutputFileName)
         {
@@ -163,6 +162,7 @@ namespace solviTra.ESignature
             catch (Exception e)
             {
                 Log("writeFile ex : " + e);
+                throw;
             }
         }
 
@@ -172,7 +172,7 @@ namespace solviTra.ESignature
         /// </summary>
         public static bool uploadFiles(Uri url, List<FileStream> pfiles)
         {
-            TELRATECUtilities.MultipartFormDataPost(TELRATECUtilities.PARAM_fileUploadURL, "ESignature", new Dictionary<string, object>(), pfiles);
+            TELRATECUtilities.MultipartFormDataPost(TELRATECUtilities.PARAM_fileUploadURL, "ESignature", new Dictionary<string, object>(), pfiles).Close();
             return true;
         }
 
@@ -445,6 +445,12 @@ namespace solviTra.ESignature
             catch (System.Exception ex)
             {
                 return "Error (" + ex.Message + ")";
+            }
+            finally
+            {
+                if (oFileStream != null)
+                    oFileStream.Close();
+                oMD5Hasher.Dispose();
             }
 
             return strResult;

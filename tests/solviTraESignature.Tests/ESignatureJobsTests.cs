@@ -160,6 +160,11 @@ namespace solviTra.ESignature.Tests
                 Assert.Equal(File.ReadAllBytes(Path.Combine(dir, "a.pdf.p7s")), File.ReadAllBytes(Path.Combine(upload.Folder, "a.pdf.p7s")));
                 Assert.Equal(File.ReadAllBytes(Path.Combine(dir, "b.xml_sig.xml")), File.ReadAllBytes(Path.Combine(upload.Folder, "b.xml_sig.xml")));
 
+                // Each upload frees its connection, so more uploads than connections to one server go through.
+                for (int n = 0; n < 3; n++)
+                    Assert.True(TELRATECUtilities.uploadFiles(null, new List<FileStream> { new FileStream(Path.Combine(dir, "a.pdf.p7s"), FileMode.Open, FileAccess.Read) }));
+                Assert.Equal(4, server.Uploads.Count);
+
                 // A server that answers with an error makes the upload throw, which the form turns into RES=0.
                 TELRATECUtilities.PARAM_fileUploadURL = server.BaseUrl + "yok";
                 files = new List<FileStream> { new FileStream(Path.Combine(dir, "a.pdf.p7s"), FileMode.Open, FileAccess.Read) };
@@ -308,6 +313,13 @@ namespace solviTra.ESignature.Tests
                         p7s, File.ReadAllBytes(Path.Combine(server.DocumentsFolder, "sozlesme.pdf"))).getImzaDogrulamaSonucu());
                 }
             }
+        }
+
+        [Fact]
+        public void WritingASignedFileIntoAMissingFolderFails()
+        {
+            string missing = Path.Combine(SigningPki.NewFolder("yaz"), "yok", "a.pdf.p7s");
+            Assert.ThrowsAny<IOException>(() => TELRATECUtilities.writeFile(new byte[] { 0x30 }, missing));
         }
 
         private static IEnumerable<Control> AllControls(Control control)
