@@ -380,9 +380,9 @@ namespace solviTra.ESignature
                     InfoProgress.EndThread();
                     Utilities.ShowMessageInfoError("İmza işleminiz başarılı bir şekilde tamamlanmıştır. Lütfen dosyayı kaydedeceğiniz yolu belirleyiniz. ", true);
                     string folderPath = Path.GetDirectoryName(TELRATECUtilities.PARAM_fileDownloadURL[0]);
-                    ZipFileSave(folderPath);
+                    bool isZipSaved = ZipFileSave(folderPath);
 
-                    if (Directory.Exists(folderPath))
+                    if (isZipSaved && Directory.Exists(folderPath))
                         Directory.Delete(folderPath, true);
 
                     this.Close();
@@ -498,7 +498,7 @@ namespace solviTra.ESignature
             }
         }
 
-        private void ZipFileSave(string pDirectoryPath)
+        private bool ZipFileSave(string pDirectoryPath)
         {
             List<string> files = new List<string>();
             string err = "";
@@ -511,13 +511,15 @@ namespace solviTra.ESignature
                     
                 SaveFileDialog sfd = new SaveFileDialog();
                 sfd.FileName = Path.GetFileName(pDirectoryPath) + "_Signed.zip";
-                sfd.ShowDialog();
+                if (sfd.ShowDialog() != DialogResult.OK)
+                    return false;
                 TELRATECUtilities.Zip_Files(files, sfd.FileName, ref err, 6, false, "");
                 if (err == "")
                     Utilities.ShowMessageInfoError(sfd.FileName + " yoluna başarılı bir şekilde kaydedilmiştir.", true);
                 else 
                     Utilities.ShowMessageInfoError(".Zip dosyası oluşturulurken hata oluştu. " + err, false);
             }
+            return err == "";
         }
         private void writeResultFile(bool pIsSuccess, string pCertificateInfo, string pLogData)
         {

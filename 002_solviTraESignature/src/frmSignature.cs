@@ -526,9 +526,9 @@ namespace solviTra.ESignature
                     
                     string directoryPath = Path.GetDirectoryName(TELRATECUtilities.PARAM_fileDownloadURL[0]);
 
-                    ZipFileSave(directoryPath);
+                    bool isZipSaved = ZipFileSave(directoryPath);
 
-                    if (Directory.Exists(directoryPath))
+                    if (isZipSaved && Directory.Exists(directoryPath))
                         Directory.Delete(directoryPath, true);
 
                     Close();
@@ -670,7 +670,7 @@ namespace solviTra.ESignature
             }
         }
 
-        private void ZipFileSave(string pDirectoryPath)
+        private bool ZipFileSave(string pDirectoryPath)
         {
             List<string> filelist = new List<string>();
             string strError = "";
@@ -683,13 +683,15 @@ namespace solviTra.ESignature
 
                 SaveFileDialog sf = new SaveFileDialog();
                 sf.FileName = Path.GetFileName(pDirectoryPath) + "_Signed.zip";
-                sf.ShowDialog();
+                if (sf.ShowDialog() != DialogResult.OK)
+                    return false;
                 TELRATECUtilities.Zip_Files(filelist, sf.FileName, ref strError);
                 if (strError == "")
                     Utilities.ShowMessageInfoError(sf.FileName + " yoluna başarılı bir şekilde kaydedilmiştir.", true);
                 else
                     Utilities.ShowMessageInfoError(".Zip dosyası oluşturulurken hata oluştu. " + strError);
             }
+            return strError == "";
         }
 
         private void writeResultFile(bool pIsSuccess, string pCertificateInfo, string pLogData)

@@ -315,6 +315,46 @@ namespace solviTra.ESignature.Tests
             }
         }
 
+        /// <summary>Zip mode: when the save dialog is cancelled, the signed files stay in their folder and no zip is written.</summary>
+        [Fact]
+        public void ZipModeKeepsTheSignedFilesWhenTheSaveIsCancelled()
+        {
+            string dir = Path.Combine(SigningPki.NewFolder("iptal"), "belgeler");
+            Directory.CreateDirectory(dir);
+            File.WriteAllText(Path.Combine(dir, "a.pdf"), "%PDF-1.4\n%%EOF\n");
+            TELRATECUtilities.PARAM_fileDownloadURL = new[] { Path.Combine(dir, "a.pdf") };
+            TELRATECUtilities.PARAM_signMode = "2";
+            TELRATECUtilities.PARAM_beklenenTCKN = "";
+            TELRATECUtilities.timestampURL = "";
+            SigningPki.InsertCards(SigningPki.Qualified);
+            Timer answer = new Timer { Interval = 50 };
+            answer.Tick += (s, e) =>
+            {
+                foreach (Form box in Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToList())
+                    box.DialogResult = AllControls(box).OfType<ComboBox>().Any(c => c.DropDownStyle == ComboBoxStyle.DropDown) ? DialogResult.Cancel : DialogResult.OK;
+            };
+            answer.Start();
+            try
+            {
+                using (frmSignature form = new frmSignature())
+                {
+                    typeof(frmSignature).GetField("gcbksigner", Private).SetValue(form, SigningPki.SignerBehindLicence());
+                    typeof(frmSignature).GetField("gIsZip", Private).SetValue(form, true);
+                    Invoke(form, "Load_Devices");
+                    ((TextBox)typeof(frmSignature).GetField("txtPassword", Private).GetValue(form)).Text = SigningPki.Pin;
+
+                    Invoke(form, "btnSign_Click", form, EventArgs.Empty);
+                }
+            }
+            finally
+            {
+                answer.Dispose();
+            }
+
+            Assert.True(File.Exists(Path.Combine(dir, "a.pdf.p7s")));
+            Assert.False(File.Exists("belgeler_Signed.zip"));
+        }
+
         [Fact]
         public void WritingASignedFileIntoAMissingFolderFails()
         {
