@@ -210,6 +210,8 @@ namespace solviTra.ESignature
             }
             else
             {
+                // The zip carries no financial seal policy: it is fetched as in args mode.
+                Utilities.fileDownload(TELRATECUtilities.PARAM_url8.ToString(), Path.Combine(gStorePath, "certval-policy-malimuhur.xml"));
                 gPolicyBytes = File.ReadAllBytes(Path.Combine(gStorePath, "certval-policy-malimuhur.xml"));
                 TELRATECSigner.SetPolicy(false, gTrustedCertificatesFolder, gPolicyBytes);
             }
