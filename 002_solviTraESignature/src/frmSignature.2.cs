@@ -263,7 +263,7 @@ namespace solviTra.ESignature
                 return;
             }
             gPolicy = File.ReadAllText(Path.Combine(gStorePath, "certval-policy_xml"));
-            gXmlPolicy = File.ReadAllText(Path.Combine(Application.StartupPath, "license") + "\\xmlsignature-config.xml");
+            gXmlPolicy = File.ReadAllText(Path.Combine(gStorePath, "xmlsignature-config.xml"));
             gcbksigner = new TELRATECSigner(Path.Combine(Application.StartupPath, "license"), "SHA1,MD5", gPolicy, gCulture);
             gcbkxmlsigner = new CBKXMLSigner(Path.Combine(Application.StartupPath, "license"), "SHA1,MD5", gXmlPolicy, gCulture);
             TELRATECSigner.SetPolicy(false, "C:\\IxtaRel\\TrustedCertificates\\");
@@ -426,7 +426,7 @@ namespace solviTra.ESignature
                         else
                             SignedByte = gcbksigner.Sign(datasigned, txtPassword.Text, cmbDevice.SelectedIndex, tempFilePath, ref resultMsg_A);
 
-                        singedTime = DateTime.Now.ToString("dd.MM.yyyy hh:mm:ss");
+                        singedTime = DateTime.Now.ToString("dd.MM.yyyy HH:mm:ss");
 
                         if (!string.IsNullOrEmpty(resultMsg_A))
                         {
@@ -461,20 +461,20 @@ namespace solviTra.ESignature
                         string filePath = "";
                         if (TELRATECUtilities.PARAM_IS_ALREADY_SIGNED[i] == "1" && TELRATECUtilities.GetSignMode(string.Empty).Equals(TELRATECUtilities.SIGN_TYPE_DETACHED))
                         {
-                            if (Path.GetExtension(TELRATECUtilities.PARAM_SOLVERAID[i]) == ".xml" && TELRATECUtilities.GetSignType(string.Empty).Equals(TELRATECUtilities.SIGN_TYPE_XADES))
+                            if (Path.GetExtension(TELRATECUtilities.PARAM_SOLVERAID[i]) == ".xml")
                                 filePath = Path.Combine(TELRATECUtilities.TEMP_FOLDER, TELRATECUtilities.PARAM_SOLVERAID[i] + ".p7s");
                             else
                                 filePath = Path.Combine(TELRATECUtilities.TEMP_FOLDER, TELRATECUtilities.PARAM_SOLVERAID[i] + ".pdf.p7s");
                         }
                         else
                         {
-                            if (Path.GetExtension(TELRATECUtilities.PARAM_SOLVERAID[i]) == ".xml" && TELRATECUtilities.GetSignMode(string.Empty).Equals(TELRATECUtilities.SIGN_TYPE_XADES))
+                            if (Path.GetExtension(TELRATECUtilities.PARAM_SOLVERAID[i]) == ".xml" && TELRATECUtilities.GetSignType(string.Empty).Equals(TELRATECUtilities.SIGN_TYPE_XADES))
                                 filePath = Path.Combine(TELRATECUtilities.TEMP_FOLDER, TELRATECUtilities.PARAM_SOLVERAID[i]);
                             else
                                 filePath = Path.Combine(TELRATECUtilities.TEMP_FOLDER, TELRATECUtilities.PARAM_SOLVERAID[i] + ".pdf");
                         }
                         string SignedfilePath = Path.Combine(TELRATECUtilities.TEMP_FOLDER, TELRATECUtilities.PARAM_SOLVERAID[i] + ".pdf.p7s");
-                        if (Path.GetExtension(TELRATECUtilities.PARAM_SOLVERAID[i]) == ".xml" && TELRATECUtilities.GetSignMode(string.Empty).Equals(TELRATECUtilities.SIGN_TYPE_XADES))
+                        if (Path.GetExtension(TELRATECUtilities.PARAM_SOLVERAID[i]) == ".xml" && TELRATECUtilities.GetSignType(string.Empty).Equals(TELRATECUtilities.SIGN_TYPE_XADES))
                             SignedfilePath = Path.Combine(TELRATECUtilities.TEMP_FOLDER, Path.Combine(Path.GetDirectoryName(TELRATECUtilities.PARAM_SOLVERAID[i]), Path.GetFileNameWithoutExtension(TELRATECUtilities.PARAM_SOLVERAID[i]) + ".xml_sig.xml"));
                         if (Utilities.File_Exists(filePath))
                         {

@@ -585,7 +585,7 @@ namespace solviTra.ESignature
                             Signed_Data = gcbksigner.Sign(dataToSign, txtPassword.Text, cmbDevice.SelectedIndex, tempFilePath, ref zStrError);
 
 
-                        timeNow = DateTime.Now.ToString("dd.MM.yyyy hh:mm:ss");
+                        timeNow = DateTime.Now.ToString("dd.MM.yyyy HH:mm:ss");
                         if (!string.IsNullOrEmpty(zStrError))
                         {
                             InfoProgress.EndThread();
@@ -630,7 +630,7 @@ namespace solviTra.ESignature
 
                         if (TELRATECUtilities.PARAM_IS_ALREADY_SIGNED[i] == "1" && TELRATECUtilities.GetSignMode(string.Empty).Equals(TELRATECUtilities.SIGN_TYPE_DETACHED))
                         {
-                            if (Path.GetExtension(TELRATECUtilities.PARAM_SOLVERAID[i]) == ".xml" && TELRATECUtilities.GetSignType(string.Empty).Equals(TELRATECUtilities.SIGN_TYPE_XADES))
+                            if (Path.GetExtension(TELRATECUtilities.PARAM_SOLVERAID[i]) == ".xml")
                                 tempFilePath = CombineInFolder(TELRATECUtilities.TEMP_FOLDER, TELRATECUtilities.PARAM_SOLVERAID[i] + ".p7s");
                             else
                                 tempFilePath = CombineInFolder(TELRATECUtilities.TEMP_FOLDER, TELRATECUtilities.PARAM_SOLVERAID[i] + ".pdf.p7s");
