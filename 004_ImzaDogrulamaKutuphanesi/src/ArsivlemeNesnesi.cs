@@ -270,7 +270,7 @@ namespace ImzaDogrulamaKutuphanesi
 
                 for (int i = 0; i < dosyalar.Length; i++)
                 {
-                    System.IO.FileStream fs = new System.IO.FileStream(dosyalar[i], System.IO.FileMode.Open);
+                    System.IO.FileStream fs = new System.IO.FileStream(dosyalar[i], System.IO.FileMode.Open, System.IO.FileAccess.Read);
                     byte[] sertBytes = new byte[fs.Length];
                     fs.Read(sertBytes, 0, sertBytes.Length);
                     fs.Close();

@@ -187,7 +187,7 @@ namespace ImzaDogrulamaKutuphanesi
                 //Tüm dosyaları okuyup dosya bilgisinden sertifikalarımızı bulalım ve kökler listesine ekleyelim
                 for (int i = 0; i < dosyaListesi.Length; i++)
                 {
-                    FileStream fs = new FileStream(dosyaListesi[i], FileMode.Open);
+                    FileStream fs = new FileStream(dosyaListesi[i], FileMode.Open, FileAccess.Read);
                     Byte[] buffer = new byte[fs.Length];
                     fs.Read(buffer, 0, buffer.Length);
                     fs.Close();

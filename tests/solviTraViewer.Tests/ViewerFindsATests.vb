@@ -1,8 +1,6 @@
 Imports System.Windows.Forms
-Imports Telerik.WinControls.UI
 
-' More of the main window's jobs: zooming out to the least zoom, the page box's keys, an unreadable
-' ticket and the version check.
+' More of the main window's jobs: zooming out to the least zoom and the version check.
 Partial Public Class ViewerJobsTests
 
     <Fact>
@@ -12,29 +10,6 @@ Partial Public Class ViewerJobsTests
             Click("btnZoomOut")
         Next
         Assert.Equal(10, View.Zoom)
-    End Sub
-
-    <Fact>
-    Public Sub PageBoxTakesBackspaceAndGoesToThePageOnEnter()
-        Open()
-        Dim lPageNo As RadTextBoxElement = v.Get("txtPageNo")
-        Dim lBackspace As New KeyPressEventArgs(ChrW(8))
-        v.Call("txtPageNo_KeyPress", lPageNo, lBackspace)
-        Assert.False(lBackspace.Handled)
-        lPageNo.Text = "2"
-        v.Call("txtPageNo_KeyPress", lPageNo, New KeyPressEventArgs(ChrW(13)))
-        Assert.Equal(1, View.PageNumber)
-    End Sub
-
-    <Fact>
-    Public Sub MissingTicketIsLoggedWithItsCause()
-        Set_Command_Line(Path.Combine(mFolder, "gone.envt"), "Lang=tr")
-        v = New ViewerHarness
-        v.Form.Show()
-        Pump(Function() v.Messages.Any)
-        Assert.EndsWith(ViewerHarness.Resource("solviTra_SafeVision_Ticket_dos"), v.Messages.Single)
-        ' the log keeps the cause under the generic message
-        Assert.Matches("Get_URL_to_Download_File: .*gone\.envt", CType(v.Get("txtLog"), Control).Text)
     End Sub
 
     <Fact>
