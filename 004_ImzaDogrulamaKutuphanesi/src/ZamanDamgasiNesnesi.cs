@@ -1385,13 +1385,7 @@ namespace ImzaDogrulamaKutuphanesi
                 }
 
                 //imzali ozelliklerdeki message digest tokenin icerigiyle eslesiyor mu diye bakalim
-                byte[] signedMessageDigest = ((DerOctetString)signer.SignedAttributes[CmsAttributes.MessageDigest].AttrValues[0]).GetOctets();
-                Org.BouncyCastle.Crypto.IDigest contentDigest = DogrulamaNesnesi.getDigestObjectForObjectId(signer.DigestAlgOid);
-                byte[] tstInfoBytes = (byte[])cms.SignedContent.GetContent();
-                contentDigest.BlockUpdate(tstInfoBytes, 0, tstInfoBytes.Length);
-                byte[] tstInfoDigest = new byte[contentDigest.GetDigestSize()];
-                contentDigest.DoFinal(tstInfoDigest, 0);
-                if (!DogrulamaNesnesi.areByteArraysEqual(signedMessageDigest, tstInfoDigest))
+                if (!messageDigestIcerikleEslesiyor(cms, signer))
                 {
                     return ZAMAN_DAMGASI_DOGRULAMA_KRIPTOGRAFIK_GECERSIZ;
                 }
@@ -1482,13 +1476,7 @@ namespace ImzaDogrulamaKutuphanesi
                 }
 
                 //imzali ozelliklerdeki message digest tokenin icerigiyle eslesiyor mu diye bakalim
-                byte[] signedMessageDigest = ((DerOctetString)signer.SignedAttributes[CmsAttributes.MessageDigest].AttrValues[0]).GetOctets();
-                Org.BouncyCastle.Crypto.IDigest contentDigest = DogrulamaNesnesi.getDigestObjectForObjectId(signer.DigestAlgOid);
-                byte[] tstInfoBytes = (byte[])cms.SignedContent.GetContent();
-                contentDigest.BlockUpdate(tstInfoBytes, 0, tstInfoBytes.Length);
-                byte[] tstInfoDigest = new byte[contentDigest.GetDigestSize()];
-                contentDigest.DoFinal(tstInfoDigest, 0);
-                if (!DogrulamaNesnesi.areByteArraysEqual(signedMessageDigest, tstInfoDigest))
+                if (!messageDigestIcerikleEslesiyor(cms, signer))
                 {
                     return ZAMAN_DAMGASI_DOGRULAMA_KRIPTOGRAFIK_GECERSIZ;
                 }
@@ -1669,6 +1657,20 @@ namespace ImzaDogrulamaKutuphanesi
         /// <param name="e100c">ServicePoint.Expect100Continue değeri.</param>
         /// <param name="keepAlive">HttpWebRequest KeepAlive değeri.</param>
         /// <returns>Sunucudan gelen zaman damgası cevabının byte dizisi, hata halinde null.</returns>
+        /// <summary>
+        /// Tokenin imzali ozelliklerindeki message digest, tokenin icerigi (TSTInfo) ile eslesiyor mu?
+        /// </summary>
+        private static bool messageDigestIcerikleEslesiyor(CmsSignedData cms, SignerInformation signer)
+        {
+            byte[] signedMessageDigest = ((DerOctetString)signer.SignedAttributes[CmsAttributes.MessageDigest].AttrValues[0]).GetOctets();
+            Org.BouncyCastle.Crypto.IDigest contentDigest = DogrulamaNesnesi.getDigestObjectForObjectId(signer.DigestAlgOid);
+            byte[] tstInfoBytes = (byte[])cms.SignedContent.GetContent();
+            contentDigest.BlockUpdate(tstInfoBytes, 0, tstInfoBytes.Length);
+            byte[] tstInfoDigest = new byte[contentDigest.GetDigestSize()];
+            contentDigest.DoFinal(tstInfoDigest, 0);
+            return DogrulamaNesnesi.areByteArraysEqual(signedMessageDigest, tstInfoDigest);
+        }
+
         private static byte[] getTSARespViaHTTP(string zdSunucuAdresi, string zdKullanici, string zdParola, byte[] tsReqBytes, bool e100c, bool keepAlive)
         {
             try
