@@ -152,10 +152,10 @@ namespace solviTra.ESignature
             if (TELRATECUtilities.PARAM_url5.ToString().Trim() != string.Empty)
             {
                 string path = Path.Combine(gStorePath, "RootCertificates.zip");
-                bool isRootCertificatesExist = false;
+                bool isUnzipPathTooLong = false;
                 Utilities.fileDownload_From_Base64(TELRATECUtilities.PARAM_url5.ToString().Trim(), Path.Combine(gStorePath, "RootCertificates.zip"));
                 if (File.Exists(path))
-                    TELRATECUtilities.Unzip(path, gTrustedCertificatesFolder, ref isRootCertificatesExist);
+                    TELRATECUtilities.Unzip(path, gTrustedCertificatesFolder, ref isUnzipPathTooLong);
                 TELRATECUtilities.Log("RootCertificates GetURL " + path);
             }
             else
@@ -284,26 +284,26 @@ namespace solviTra.ESignature
                 string md5String = TELRATECUtilities.PARAM_url5.ToString().Substring((TELRATECUtilities.PARAM_url5.ToString().IndexOf("MD5"))).Replace("MD5=", "");
                 string url5New = TELRATECUtilities.PARAM_url5.ToString().Replace("&MD5=" + md5String, "");
 
-                bool isRootCertificatesExist = false;
+                bool isRootCertificatesDownloadNeeded = false;
                 string path = Path.Combine(gStorePath, "RootCertificates.zip");
                 if (File.Exists(path))
                 {
                     string md5 = TELRATECUtilities.GetMD5Hash(path);
                     if (md5 != md5String)
-                        isRootCertificatesExist = true;
+                        isRootCertificatesDownloadNeeded = true;
                 }
                 else
-                    isRootCertificatesExist = true;
+                    isRootCertificatesDownloadNeeded = true;
 
 
 
-                if (isRootCertificatesExist)
+                if (isRootCertificatesDownloadNeeded)
                 {
                     Utilities.fileDownload(url5New, Path.Combine(gStorePath, "RootCertificates.zip"));
 
-                    bool isRootCertificatesUnzipExist = false;
+                    bool isUnzipPathTooLong = false;
                     if (File.Exists(path))
-                        TELRATECUtilities.Unzip(path, gTrustedCertificatesFolder, ref isRootCertificatesUnzipExist);
+                        TELRATECUtilities.Unzip(path, gTrustedCertificatesFolder, ref isUnzipPathTooLong);
 
                     TELRATECUtilities.Log("RootCertificates GetURL " + url5New);
                 }
