@@ -544,7 +544,6 @@ namespace solviTra.ESignature
                     for (int i = 0; i < TELRATECUtilities.PARAM_fileDownloadURL.Length; i++)
                     {
                         TELRATECUtilities.Log("3");
-                        string strFileId = Guid.NewGuid().ToString().Replace("-", "");
                         string tempFilePath = "";
 
                         if (TELRATECUtilities.PARAM_IS_ALREADY_SIGNED[i] == "1" && TELRATECUtilities.GetSignMode(string.Empty).Equals(TELRATECUtilities.SIGN_TYPE_DETACHED))
@@ -563,7 +562,7 @@ namespace solviTra.ESignature
                         }
 
                         InfoProgress.ChangeText("Dosyalar indiriliyor.");
-                        int downloadResult = Utilities.fileDownload(TELRATECUtilities.PARAM_fileDownloadURL[i], tempFilePath);
+                        Utilities.fileDownload(TELRATECUtilities.PARAM_fileDownloadURL[i], tempFilePath);
                         TELRATECUtilities.Log("Dosya indirildi. Path : " + tempFilePath);
 
                         TELRATECUtilities.Log("TELRATECUtilities.TEMP_FOLDER : " + tempFilePath);
@@ -929,8 +928,7 @@ namespace solviTra.ESignature
 
                     if (signWithTS != null)
                     {
-                        string newFilePath = pSignFile;
-                        File.WriteAllBytes(newFilePath, signWithTS);
+                        File.WriteAllBytes(pSignFile, signWithTS);
                         TELRATECUtilities.Log("Zaman damgası alma işlemi başarılı");
                     }
 
