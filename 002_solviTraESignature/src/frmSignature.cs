@@ -136,9 +136,9 @@ namespace solviTra.ESignature
                 return;
             }
 
-            if (TELRATECUtilities.PARAM_url2.ToString().Trim() != string.Empty)
+            if (TELRATECUtilities.PARAM_url2.Trim() != string.Empty)
             {
-                Utilities.fileDownload_From_Base64(TELRATECUtilities.PARAM_url2.ToString(), Path.Combine(gStorePath, "certval-policy_xml"));
+                Utilities.fileDownload_From_Base64(TELRATECUtilities.PARAM_url2, Path.Combine(gStorePath, "certval-policy_xml"));
                 CopyPolicyFilesStorePath2Startup(Path.Combine(gStorePath, "certval-policy_xml"), Path.Combine(Path.Combine(Application.StartupPath, "license"), "certval-policy_xml"));
                 TELRATECUtilities.Log("certval-policy_xml GetURL" + TELRATECUtilities.PARAM_url2);
             }
@@ -149,11 +149,11 @@ namespace solviTra.ESignature
                 return;
             }
             //RootCertificates.zip sabit path localden alinacaktir.
-            if (TELRATECUtilities.PARAM_url5.ToString().Trim() != string.Empty)
+            if (TELRATECUtilities.PARAM_url5.Trim() != string.Empty)
             {
                 string path = Path.Combine(gStorePath, "RootCertificates.zip");
                 bool isUnzipPathTooLong = false;
-                Utilities.fileDownload_From_Base64(TELRATECUtilities.PARAM_url5.ToString().Trim(), Path.Combine(gStorePath, "RootCertificates.zip"));
+                Utilities.fileDownload_From_Base64(TELRATECUtilities.PARAM_url5.Trim(), Path.Combine(gStorePath, "RootCertificates.zip"));
                 if (File.Exists(path))
                     TELRATECUtilities.Unzip(path, gTrustedCertificatesFolder, ref isUnzipPathTooLong);
                 TELRATECUtilities.Log("RootCertificates GetURL " + path);
@@ -166,11 +166,11 @@ namespace solviTra.ESignature
             }
 
             //SertifikaDeposu.svt path local olarak Parametre dosyasindaki SertDeposuTxtFilePath path indirilecektir.
-            if (TELRATECUtilities.PARAM_url6.ToString().Trim() != string.Empty)
+            if (TELRATECUtilities.PARAM_url6.Trim() != string.Empty)
             {
                 if (!File.Exists(Path.Combine(gStorePath, TELRATECUtilities.PARAM_Sd_Txt_File_Name)))
                 {
-                    Utilities.fileDownload_From_Base64(TELRATECUtilities.PARAM_url6.ToString(), Path.Combine(gStorePath, "SertifikaDeposu.svt"));
+                    Utilities.fileDownload_From_Base64(TELRATECUtilities.PARAM_url6, Path.Combine(gStorePath, "SertifikaDeposu.svt"));
                     TELRATECUtilities.Log("SertifikaDeposu.svt GetURL" + TELRATECUtilities.PARAM_url6);
 
                     string path = Path.Combine(gStorePath, TELRATECUtilities.PARAM_Sd_Txt_File_Name);
@@ -185,9 +185,9 @@ namespace solviTra.ESignature
                 return;
             }
 
-            if (TELRATECUtilities.PARAM_url7.ToString().Trim() != string.Empty)
+            if (TELRATECUtilities.PARAM_url7.Trim() != string.Empty)
             {
-                Utilities.fileDownload(TELRATECUtilities.PARAM_url7.ToString(), Path.Combine(gStorePath, "xmlsignature-config.xml"));
+                Utilities.fileDownload(TELRATECUtilities.PARAM_url7, Path.Combine(gStorePath, "xmlsignature-config.xml"));
                 CopyPolicyFilesStorePath2Startup(Path.Combine(gStorePath, "xmlsignature-config.xml"), Path.Combine(Path.Combine(Application.StartupPath, "license"), "xmlsignature-config.xml"));
                 TELRATECUtilities.Log("xmlsignature-config_xml GetURL" + TELRATECUtilities.PARAM_url7);
             }
@@ -266,9 +266,9 @@ namespace solviTra.ESignature
                 return;
             }
 
-            if (TELRATECUtilities.PARAM_url2.ToString().Trim() != string.Empty)
+            if (TELRATECUtilities.PARAM_url2.Trim() != string.Empty)
             {
-                Utilities.fileDownload(TELRATECUtilities.PARAM_url2.ToString(), Path.Combine(gStorePath, "certval-policy_xml"));
+                Utilities.fileDownload(TELRATECUtilities.PARAM_url2, Path.Combine(gStorePath, "certval-policy_xml"));
                 CopyPolicyFilesStorePath2Startup(Path.Combine(gStorePath, "certval-policy_xml"), Path.Combine(Path.Combine(Application.StartupPath, "license"), "certval-policy_xml"));
                 TELRATECUtilities.Log("certval-policy_xml GetURL" + TELRATECUtilities.PARAM_url2);
             }
@@ -279,10 +279,10 @@ namespace solviTra.ESignature
                 return;
             }
 
-            if (TELRATECUtilities.PARAM_url5.ToString().Trim() != string.Empty && TELRATECUtilities.PARAM_url5.Contains("MD5"))
+            if (TELRATECUtilities.PARAM_url5.Trim() != string.Empty && TELRATECUtilities.PARAM_url5.Contains("MD5"))
             {
-                string md5String = TELRATECUtilities.PARAM_url5.ToString().Substring((TELRATECUtilities.PARAM_url5.ToString().IndexOf("MD5"))).Replace("MD5=", "");
-                string url5New = TELRATECUtilities.PARAM_url5.ToString().Replace("&MD5=" + md5String, "");
+                string md5String = TELRATECUtilities.PARAM_url5.Substring(TELRATECUtilities.PARAM_url5.IndexOf("MD5")).Replace("MD5=", "");
+                string url5New = TELRATECUtilities.PARAM_url5.Replace("&MD5=" + md5String, "");
 
                 bool isRootCertificatesDownloadNeeded = false;
                 string path = Path.Combine(gStorePath, "RootCertificates.zip");
@@ -316,11 +316,11 @@ namespace solviTra.ESignature
             }
 
             //SertifikaDeposu.svt path local olarak Parametre dosyasindaki SertDeposuTxtFilePath path indirilecektir.
-            if (TELRATECUtilities.PARAM_url6.ToString().Trim() != string.Empty)
+            if (TELRATECUtilities.PARAM_url6.Trim() != string.Empty)
             {
                 if (!File.Exists(Path.Combine(gStorePath, TELRATECUtilities.PARAM_Sd_Txt_File_Name)))
                 {
-                    Utilities.fileDownload(TELRATECUtilities.PARAM_url6.ToString(), Path.Combine(gStorePath, "SertifikaDeposu.svt"));
+                    Utilities.fileDownload(TELRATECUtilities.PARAM_url6, Path.Combine(gStorePath, "SertifikaDeposu.svt"));
                     TELRATECUtilities.Log("SertifikaDeposu.svt GetURL" + TELRATECUtilities.PARAM_url6);
 
                     string path = Path.Combine(gStorePath, TELRATECUtilities.PARAM_Sd_Txt_File_Name);
@@ -335,9 +335,9 @@ namespace solviTra.ESignature
                 return;
             }
 
-            if (TELRATECUtilities.PARAM_url7.ToString().Trim() != string.Empty)
+            if (TELRATECUtilities.PARAM_url7.Trim() != string.Empty)
             {
-                Utilities.fileDownload(TELRATECUtilities.PARAM_url7.ToString(), Path.Combine(gStorePath, "xmlsignature-config.xml"));
+                Utilities.fileDownload(TELRATECUtilities.PARAM_url7, Path.Combine(gStorePath, "xmlsignature-config.xml"));
                 CopyPolicyFilesStorePath2Startup(Path.Combine(gStorePath, "xmlsignature-config.xml"), Path.Combine(Path.Combine(Application.StartupPath, "license"), "xmlsignature-config.xml"));
                 TELRATECUtilities.Log("xmlsignature-config_xml GetURL" + TELRATECUtilities.PARAM_url7);
             }
@@ -348,9 +348,9 @@ namespace solviTra.ESignature
                 return;
             }
 
-            if (TELRATECUtilities.PARAM_url8.ToString().Trim() != string.Empty)
+            if (TELRATECUtilities.PARAM_url8.Trim() != string.Empty)
             {
-                Utilities.fileDownload(TELRATECUtilities.PARAM_url8.ToString(), Path.Combine(gStorePath, "certval-policy-malimuhur.xml"));
+                Utilities.fileDownload(TELRATECUtilities.PARAM_url8, Path.Combine(gStorePath, "certval-policy-malimuhur.xml"));
                 CopyPolicyFilesStorePath2Startup(Path.Combine(gStorePath, "certval-policy-malimuhur.xml"), Path.Combine(Path.Combine(Application.StartupPath, "license"), "certval-policy-malimuhur.xml"));
                 TELRATECUtilities.Log("certval-policy-malimuhur.xml GetURL : " + TELRATECUtilities.PARAM_url8);
             }
