@@ -72,10 +72,10 @@ namespace solviTra.ESignature
             // as empty strings.
             if (!string.IsNullOrEmpty(pInvalidAlgorithms) && !string.IsNullOrWhiteSpace(pInvalidAlgorithms))
             {
-                string[] tmp = pInvalidAlgorithms.Split(",;".ToCharArray());
-                for (int i = 0; i < tmp.Length; i++)
+                string[] algorithmNames = pInvalidAlgorithms.Split(",;".ToCharArray());
+                for (int i = 0; i < algorithmNames.Length; i++)
                 {
-                    gInvalidAlgorithmNames.Add(tmp[i].Trim().ToUpper());
+                    gInvalidAlgorithmNames.Add(algorithmNames[i].Trim().ToUpper());
                 }
             }
         }
@@ -173,9 +173,9 @@ namespace solviTra.ESignature
             // both modes the input is first tried as existing signed data, so that a new signature
             // becomes a counter-signature on it. Only when parsing throws is the input treated as
             // raw content.
-            bool signmodebool = TELRATECUtilities.GetSignMode(fName).Equals(TELRATECUtilities.SIGN_TYPE_DETACHED);
-            TELRATECUtilities.Log("signmodebool : " + signmodebool.ToString());
-            if (signmodebool)
+            bool isDetached = TELRATECUtilities.GetSignMode(fName).Equals(TELRATECUtilities.SIGN_TYPE_DETACHED);
+            TELRATECUtilities.Log("signmodebool : " + isDetached.ToString());
+            if (isDetached)
             {
                 try
                 {
@@ -415,10 +415,10 @@ namespace solviTra.ESignature
                 ImzaDogrulamaKutuphanesi.DogrulamaNesnesi dogrulamaNesnesi = new ImzaDogrulamaKutuphanesi.DogrulamaNesnesi();
                 byte[][] seriimzalar = ImzaDogrulamaKutuphanesi.DogrulamaNesnesi.imzadanSeriImzalariAl(content);
                 zamanDamgasiNesnesi.setWebRequestKeepAlive(false);
-                byte[] prefSignedData2 = zamanDamgasiNesnesi.tumSeriImzalaraZamanDamgasiEkle(content, pTimeStampServerHost, pTimeStampServerUserID, pTimeStampServerPassword);
-                if (prefSignedData2 != null)
+                byte[] timeStampedData = zamanDamgasiNesnesi.tumSeriImzalaraZamanDamgasiEkle(content, pTimeStampServerHost, pTimeStampServerUserID, pTimeStampServerPassword);
+                if (timeStampedData != null)
                 {
-                    prefSignedData = prefSignedData2;
+                    prefSignedData = timeStampedData;
                     return true;
                 }
                 else
