@@ -273,16 +273,16 @@ namespace solviTra.ESignature
 
         #region Zip Format 
         /// <summary>
-        /// Returns false on any failure. pIsFileLenghtError is set only when a combined path
+        /// Returns false on any failure. pIsFileLengthError is set only when a combined path
         /// exceeds 248 characters. Entries are extracted in order, so a failure part-way leaves the
         /// earlier files on disk.
         /// </summary>
-        public static bool Unzip(string pZipFilePath, string pOutputPath,ref bool pIsFileLenghtError)
+        public static bool Unzip(string pZipFilePath, string pOutputPath,ref bool pIsFileLengthError)
         {
             try
             {
 
-                pIsFileLenghtError = false;
+                pIsFileLengthError = false;
                 if (SpaceIfNull(pZipFilePath).Trim() == "")
                     return false;
                 if (SpaceIfNull(pOutputPath).Trim() == "")
@@ -303,7 +303,7 @@ namespace solviTra.ESignature
                     {
                         if (System.IO.Path.Combine(pOutputPath, entry.FullName).Length>248)
                         {
-                            pIsFileLenghtError = true;
+                            pIsFileLengthError = true;
                             return false;
                         }
                         // Resolving ".." segments before the prefix check rejects entries that
@@ -539,9 +539,9 @@ namespace solviTra.ESignature
 
                 // Invalid characters are turned into '_' first, so the "__" collapsing below also
                 // merges runs of them.
-                char[] illwgalChars = Path.GetInvalidFileNameChars();
+                char[] illegalChars = Path.GetInvalidFileNameChars();
                 string retFilename = pFilename;
-                foreach (char item in illwgalChars)
+                foreach (char item in illegalChars)
                 {
                     retFilename = retFilename.Replace(item, '_');
                 }
