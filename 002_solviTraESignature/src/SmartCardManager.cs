@@ -105,7 +105,7 @@ namespace solviTra.ESignature
 
         private static bool HasFinancialSealPolicy(X509Certificate2 pCertificate)
         {
-            System.Security.Cryptography.X509Certificates.X509Extension policies = pCertificate.Extensions["2.5.29.32"];
+            System.Security.Cryptography.X509Certificates.X509Extension policies = pCertificate.Extensions[X509Extensions.CertificatePolicies.Id];
             if (policies == null)
                 return false;
             return CertificatePolicies.GetInstance(Asn1Object.FromByteArray(policies.RawData)).GetPolicyInformation()
