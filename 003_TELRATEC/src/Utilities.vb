@@ -438,11 +438,11 @@ Public Class Utilities
         Try
             If StringToEncrypt Is Nothing OrElse StringToEncrypt.Trim = "" Then Return ""
 
-            Dim UTF8 As New System.Security.Cryptography.TripleDESCryptoServiceProvider()
-            UTF8.Key = Create_Byte_Array(Utilities.PadZeroAtEnd(Utilities.Decrypt_Global_Key(pEncryptedKey), KeyArray.Length))
-            UTF8.IV = IVArray
+            Dim xTDES As New System.Security.Cryptography.TripleDESCryptoServiceProvider()
+            xTDES.Key = Create_Byte_Array(Utilities.PadZeroAtEnd(Utilities.Decrypt_Global_Key(pEncryptedKey), KeyArray.Length))
+            xTDES.IV = IVArray
 
-            Dim DESEncrypter As System.Security.Cryptography.ICryptoTransform = UTF8.CreateEncryptor
+            Dim DESEncrypter As System.Security.Cryptography.ICryptoTransform = xTDES.CreateEncryptor
             Dim memStream = New System.IO.MemoryStream()
             Dim cryptoStream As New System.Security.Cryptography.CryptoStream(memStream, DESEncrypter, System.Security.Cryptography.CryptoStreamMode.Write)
             Dim result As String = Nothing
@@ -474,11 +474,11 @@ Public Class Utilities
                 Return Nothing
             End If
 
-            Dim UTF8 As New System.Security.Cryptography.TripleDESCryptoServiceProvider()
-            UTF8.Key = Create_Byte_Array(Utilities.PadZeroAtEnd(Utilities.Decrypt_Global_Key(pEncryptedKey), KeyArray.Length))
-            UTF8.IV = IVArray
+            Dim xTDES As New System.Security.Cryptography.TripleDESCryptoServiceProvider()
+            xTDES.Key = Create_Byte_Array(Utilities.PadZeroAtEnd(Utilities.Decrypt_Global_Key(pEncryptedKey), KeyArray.Length))
+            xTDES.IV = IVArray
 
-            Dim DESEncrypter As System.Security.Cryptography.ICryptoTransform = UTF8.CreateEncryptor
+            Dim DESEncrypter As System.Security.Cryptography.ICryptoTransform = xTDES.CreateEncryptor
             Dim memStream = New System.IO.MemoryStream()
             Dim cryptoStream As New System.Security.Cryptography.CryptoStream(memStream, DESEncrypter, System.Security.Cryptography.CryptoStreamMode.Write)
             Try
@@ -555,11 +555,11 @@ Public Class Utilities
         Try
             If StringToDecrypt Is Nothing OrElse StringToDecrypt.Trim = "" Then Return ""
 
-            Dim UTF8 As New System.Security.Cryptography.TripleDESCryptoServiceProvider()
-            UTF8.Key = Create_Byte_Array(Utilities.PadZeroAtEnd(Utilities.Decrypt_Global_Key(pEncryptedKey), KeyArray.Length))
-            UTF8.IV = IVArray
+            Dim xTDES As New System.Security.Cryptography.TripleDESCryptoServiceProvider()
+            xTDES.Key = Create_Byte_Array(Utilities.PadZeroAtEnd(Utilities.Decrypt_Global_Key(pEncryptedKey), KeyArray.Length))
+            xTDES.IV = IVArray
 
-            Dim DESDecrypter As System.Security.Cryptography.ICryptoTransform = UTF8.CreateDecryptor
+            Dim DESDecrypter As System.Security.Cryptography.ICryptoTransform = xTDES.CreateDecryptor
             Dim memStream = New System.IO.MemoryStream()
             Dim cryptoStream As New System.Security.Cryptography.CryptoStream(memStream, DESDecrypter, System.Security.Cryptography.CryptoStreamMode.Write)
 
@@ -595,11 +595,11 @@ Public Class Utilities
                 Return Nothing
             End If
 
-            Dim UTF8 As New System.Security.Cryptography.TripleDESCryptoServiceProvider()
-            UTF8.Key = Create_Byte_Array(Utilities.PadZeroAtEnd(Utilities.Decrypt_Global_Key(pEncryptedKey), KeyArray.Length))
-            UTF8.IV = IVArray
+            Dim xTDES As New System.Security.Cryptography.TripleDESCryptoServiceProvider()
+            xTDES.Key = Create_Byte_Array(Utilities.PadZeroAtEnd(Utilities.Decrypt_Global_Key(pEncryptedKey), KeyArray.Length))
+            xTDES.IV = IVArray
 
-            Dim DESDecrypter As System.Security.Cryptography.ICryptoTransform = UTF8.CreateDecryptor
+            Dim DESDecrypter As System.Security.Cryptography.ICryptoTransform = xTDES.CreateDecryptor
             Dim memStream = New System.IO.MemoryStream()
             Dim cryptoStream As New System.Security.Cryptography.CryptoStream(memStream, DESDecrypter, System.Security.Cryptography.CryptoStreamMode.Write)
 
