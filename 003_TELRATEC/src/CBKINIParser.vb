@@ -131,7 +131,6 @@ Public Class CBKINIParser
 
 		For Each newCollectionKey In lineCollection.Keys
 			Dim lineString As String = lineCollection(newCollectionKey)
-			Dim iHashLoc As Integer = lineString.IndexOf("#")
 
 			If lineString.Length > 1 And _
 				lineString.IndexOf("#") <> 0 And _

@@ -321,15 +321,10 @@ Public Class CBKRSSFeed
 				strDate = strDate.Replace(strEnd, "")
 				strDate = strDate.Trim()
 			End If
-			Dim Date1 As DateTime = DateTime.Parse(strDate)
-
-
-			Return Date1
+			Return DateTime.Parse(strDate)
 		Catch ex As Exception
 
-			Dim dte As New DateTime()
-
-			Return dte
+			Return New DateTime()
 		End Try
 
 	End Function

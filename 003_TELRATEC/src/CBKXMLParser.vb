@@ -98,7 +98,7 @@ Public Class CBKXMLParser
 	''' </summary>
 	Private Function GetEncodingFromResponse(ByVal MyResponse As WebResponse, ByVal pEncoding As String) As String
 		Dim enc As String = "charset="
-		Dim n, i As Integer
+		Dim n As Integer
 
 		For n = 0 To MyResponse.Headers.Count - 1
 			Dim item As String = MyResponse.Headers(n)

@@ -399,7 +399,6 @@ Public Class Utilities
     'http://www.codeproject.com/talktopics/2.asp
     Public Shared Function GetImageFromUrl(ByVal Url As String) As System.Drawing.Image
         Try
-            Dim xRes As String = ""
             Dim myRequest As WebRequest = WebRequest.Create(Url)
             Dim myResponse As WebResponse = myRequest.GetResponse()
             Dim imageStream As New MemoryStream()
@@ -572,9 +571,7 @@ Public Class Utilities
                 cryptoStream.Close()
                 memStream.Close()
 
-                Dim decrypted As Byte() = memStream.ToArray()
-
-                result = System.Text.Encoding.Unicode.GetString(decrypted)
+                result = System.Text.Encoding.Unicode.GetString(memStream.ToArray())
             Catch argNullEx As ArgumentNullException
                 Return ""
             Catch formatEx As FormatException
@@ -607,8 +604,7 @@ Public Class Utilities
                 cryptoStream.Write(BytesToDecrypt, 0, pDataLength)
                 cryptoStream.Close()
                 memStream.Close()
-                Dim decrypted As Byte() = memStream.ToArray()
-                Return decrypted
+                Return memStream.ToArray()
             Catch argNullEx As ArgumentNullException
                 Return Nothing
             Catch formatEx As FormatException
@@ -639,9 +635,7 @@ Public Class Utilities
             cryptoStream.Close()
             memStream.Close()
 
-            Dim decrypted As Byte() = memStream.ToArray()
-
-            result = System.Text.Encoding.Unicode.GetString(decrypted)
+            result = System.Text.Encoding.Unicode.GetString(memStream.ToArray())
         Catch argNullEx As ArgumentNullException
             Return ""
         Catch formatEx As FormatException
@@ -667,8 +661,7 @@ Public Class Utilities
             cryptoStream.Write(BytesToDecrypt, 0, pDataLength)
             cryptoStream.Close()
             memStream.Close()
-            Dim decrypted As Byte() = memStream.ToArray()
-            Return decrypted
+            Return memStream.ToArray()
         Catch argNullEx As ArgumentNullException
             Return Nothing
         Catch formatEx As FormatException
@@ -1201,7 +1194,6 @@ erreur1:
                                              Optional ByVal pNoEncryption As Boolean = False) As String
         If IsNothing(str) Then str = ""
         Dim bytes As Byte() = Encoding.UTF8.GetBytes(str)
-        Dim t As New System.Security.Cryptography.ToBase64Transform
 
         Dim bytes2 As String = Convert.ToBase64String(bytes)
         If USE_ENCRYPTION_FOR_BASE64 AndAlso Not pNoEncryption Then bytes2 = Encrypt_Base64(bytes2)
@@ -1311,17 +1303,13 @@ erreur1:
 
     Public Shared Function ResizeImage(ByVal img As System.Drawing.Image, ByVal newHeight As Integer) As System.Drawing.Image
         Dim myCallback As New System.Drawing.Image.GetThumbnailImageAbort(AddressOf ThumbnailCallback)
-        Dim xx As System.Drawing.Image = img.GetThumbnailImage(CInt((img.Width * newHeight) / img.Height), newHeight, myCallback, IntPtr.Zero)
-
-        Return xx
+        Return img.GetThumbnailImage(CInt((img.Width * newHeight) / img.Height), newHeight, myCallback, IntPtr.Zero)
     End Function
 
 
     Public Shared Function ResizeImage_Width_Based(ByVal img As System.Drawing.Image, ByVal newWidth As Integer) As System.Drawing.Image
         Dim myCallback As New System.Drawing.Image.GetThumbnailImageAbort(AddressOf ThumbnailCallback)
-        Dim xx As System.Drawing.Image = img.GetThumbnailImage(newWidth, CInt((img.Height * newWidth) / img.Width), myCallback, IntPtr.Zero)
-
-        Return xx
+        Return img.GetThumbnailImage(newWidth, CInt((img.Height * newWidth) / img.Width), myCallback, IntPtr.Zero)
     End Function
 
 

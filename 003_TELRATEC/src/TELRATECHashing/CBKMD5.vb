@@ -110,7 +110,6 @@ Public NotInheritable Class CBKMD5
         Dim sHash As String = ""
 
         Try
-            Dim encoder As ASCIIEncoding = New ASCIIEncoding
             hash = objMD5.ComputeHash(content)
             sHash = BitConverter.ToString(hash)
             sretval = sHash
