@@ -130,7 +130,7 @@ Public Class CBKXMLParser
 		For i = list.Count - 1 To 0 Step -1
 			node = list.Item(i)
 			If node.Name = nodeName Then
-				Return CType(node, XmlNode)
+				Return node
 			End If
 		Next
 

@@ -2033,9 +2033,9 @@ erreur1:
     Public Shared Function Format_Duration_Ticks(ByVal ticks As Long) As String
         Dim xSeconds As Decimal = Decimal.Divide(CDec(ticks), 10000000)
         Dim xRawSecs As Decimal = xSeconds
-        Dim xHours As Integer = Math.Floor(Decimal.Divide(CDec(xSeconds), 3600))
+        Dim xHours As Integer = Math.Floor(Decimal.Divide(xSeconds, 3600))
         xSeconds = xSeconds - (xHours * 60 * 60)
-        Dim xMins As Integer = Math.Floor(Decimal.Divide(CDec(xSeconds), 60))
+        Dim xMins As Integer = Math.Floor(Decimal.Divide(xSeconds, 60))
         xSeconds = xSeconds - (xMins * 60)
         Return xHours.ToString("#,##0") & " hours " & xMins.ToString("#,##0") & " mins " & xSeconds.ToString("#,##0.0000") & " secs [raw:" & xRawSecs.ToString & "]"
     End Function
@@ -2043,9 +2043,9 @@ erreur1:
     Public Shared Function Format_Duration_Seconds(ByVal seconds As Long) As String
         Dim xSeconds As Decimal = seconds
         Dim xRawSecs As Decimal = xSeconds
-        Dim xHours As Integer = Math.Floor(Decimal.Divide(CDec(xSeconds), 3600))
+        Dim xHours As Integer = Math.Floor(Decimal.Divide(xSeconds, 3600))
         xSeconds = xSeconds - (xHours * 60 * 60)
-        Dim xMins As Integer = Math.Floor(Decimal.Divide(CDec(xSeconds), 60))
+        Dim xMins As Integer = Math.Floor(Decimal.Divide(xSeconds, 60))
         xSeconds = xSeconds - (xMins * 60)
         If xHours > 0 Then
             Return xHours.ToString("#,##0") & " saat " & xMins.ToString("#,##0") & " dakika " & xSeconds.ToString("#,##0") & " saniye"
