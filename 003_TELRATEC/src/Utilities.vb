@@ -2418,7 +2418,7 @@ erreur1:
                 If TypeOf methodBase Is MethodInfo Then returntype = CType(methodBase, MethodInfo).ReturnType.Name
                 classname = If(methodBase.ReflectedType IsNot Nothing, methodBase.ReflectedType.Name, String.Empty)
                 If Not IsNothing(pListClasses2Skip) AndAlso pListClasses2Skip.Contains(classname.ToLower.Trim) Then
-                    i = Math.Max(System.Threading.Interlocked.Increment(i), i - 1)
+                    i += 1
                     Continue While
                 Else
                     If Not IsNothing(pListClasses2StopAt) AndAlso pListClasses2StopAt.Contains(classname.ToLower.Trim) Then
@@ -2436,12 +2436,12 @@ erreur1:
                     If j < parameters.Length - 1 Then
                         x.Append(", ")
                     End If
-                    j = Math.Max(System.Threading.Interlocked.Increment(j), j - 1)
+                    j += 1
                 End While
 
                 x.Append(")")
                 x.Append(vbCrLf)
-                i = Math.Max(System.Threading.Interlocked.Increment(i), i - 1)
+                i += 1
             End While
             Return x.ToString.TrimEnd(vbCrLf.ToCharArray)
         Catch ex As Exception
@@ -2660,7 +2660,7 @@ erreur1:
                 tmp = Convert.ToInt32(c) - 55
             End If
             b10 += tmp * Convert.ToInt32(Math.Pow(base, power))
-            Math.Max(System.Threading.Interlocked.Decrement(power), power + 1)
+            power -= 1
         Next
         Return b10
     End Function
