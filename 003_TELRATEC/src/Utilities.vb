@@ -56,14 +56,14 @@ Public Class Utilities
         LOG_CALLED_FOR_WEBSERVICE = pIsForWebService
     End Sub
 
-    Public Shared Sub Set_Encoding_Params(ByVal p1 As Integer, ByVal p2 As Integer)
-        If p1 = 0 Then
+    Public Shared Sub Set_Encoding_Params(ByVal pUseEncryptionForBase64 As Integer, ByVal pAllowNonEncryptedEncodings As Integer)
+        If pUseEncryptionForBase64 = 0 Then
             USE_ENCRYPTION_FOR_BASE64 = False
         Else
             USE_ENCRYPTION_FOR_BASE64 = True
         End If
 
-        If p2 = 0 Then
+        If pAllowNonEncryptedEncodings = 0 Then
             ALLOW_NON_ENCRYPTED_ENCODINGS = False
         Else
             ALLOW_NON_ENCRYPTED_ENCODINGS = True
@@ -207,8 +207,8 @@ Public Class Utilities
 
     Public Shared Function Get_Log_File_Contents(ByVal pLogFilename As String) As String
         Try
-            Dim z As String = Get_Log_File_Full_Path(pLogFilename)
-            Get_Log_File_Contents = File.ReadAllText(z, System.Text.Encoding.Default)
+            Dim xFullPath As String = Get_Log_File_Full_Path(pLogFilename)
+            Get_Log_File_Contents = File.ReadAllText(xFullPath, System.Text.Encoding.Default)
         Catch ex As Exception
             Return ex.Message
         End Try
@@ -217,12 +217,12 @@ Public Class Utilities
     Public Shared Function Delete_Log_File(ByVal pLogFilename As String, ByRef prefErrMsg As String) As Boolean
         prefErrMsg = ""
         Try
-            Dim z As String = Get_Log_File_Full_Path(pLogFilename)
-            If Not System.IO.File.Exists(z) Then
+            Dim xFullPath As String = Get_Log_File_Full_Path(pLogFilename)
+            If Not System.IO.File.Exists(xFullPath) Then
                 prefErrMsg = "Log file not found."
                 Return False
             Else
-                File.Delete(z)
+                File.Delete(xFullPath)
                 Return True
             End If
         Catch ex As Exception
@@ -799,7 +799,7 @@ Public Class Utilities
         End If
     End Function
     Private Shared Function ProcessStringForWritten(ByVal str As String) As String
-        Dim twos() As String = New String(4) {"", "bin", "milyon", "milyar", "trilyon"}
+        Dim groupNames() As String = New String(4) {"", "bin", "milyon", "milyar", "trilyon"}
         Dim zeroToNine() As String = New String(9) {"sıfır", "bir", "iki", "üç", "dört", "beş", "altı", "yedi", "sekiz", "dokuz"}
         Dim tens() As String = New String(9) {"", "on", "yirmi", "otuz", "kırk", "elli", "altmış", "yetmiş", "seksen", "doksan"}
         Dim strs() As String = str.Split(",".ToCharArray)
@@ -832,9 +832,9 @@ Public Class Utilities
                 End If
             Next
             If strs.Length - i = 2 And Val(strs(i)) = 1 Then
-                oneRes = twos(strs.Length - i - 1)
+                oneRes = groupNames(strs.Length - i - 1)
             ElseIf oneRes <> "" Then
-                oneRes = oneRes & twos(strs.Length - i - 1)
+                oneRes = oneRes & groupNames(strs.Length - i - 1)
             End If
             If oneRes.Length <> 0 Then
                 oneRes = oneRes.Substring(0, 1).ToUpper() & oneRes.Substring(1)
@@ -876,19 +876,19 @@ Public Class Utilities
             i = i + 1
         Loop
 
-        Dim stmp As String = "EURO"
+        Dim xCurrencyName As String = "EURO"
         If Currency = "EUR" Then
-            stmp = "EURO"
+            xCurrencyName = "EURO"
         ElseIf Currency = "USD" Then
-            stmp = "DOLLAR"
+            xCurrencyName = "DOLLAR"
         End If
         Select Case Dollars
             Case ""
-                Dollars = "No " & stmp & "S"
+                Dollars = "No " & xCurrencyName & "S"
             Case "One"
-                Dollars = "One " & stmp
+                Dollars = "One " & xCurrencyName
             Case Else
-                Dollars = Dollars & " " & stmp & "S"
+                Dollars = Dollars & " " & xCurrencyName & "S"
         End Select
         Select Case Cents
             Case ""
@@ -977,14 +977,14 @@ Public Class Utilities
         Dim Decades(9) As String
         Dim Sep(4) As String
         Dim i As Integer
-        Dim Count As Integer
+        Dim Digit As Integer
         Dim Position As Integer
         Dim Hundreds As Boolean
         Dim Result As String, ResultTemp As String
-        Dim Decimals As String
+        Dim Digits As String
 
         Result = ""
-        Decimals = ""
+        Digits = ""
         ResultTemp = ""
 
         Units(0) = "zero"
@@ -1027,40 +1027,40 @@ Public Class Utilities
         Sep(4) = "mille"
 
         On Error GoTo erreur1
-        Decimals = CStr(Int(ValNum))
+        Digits = CStr(Int(ValNum))
 
-        For i = Len(Decimals) To 1 Step -1
-            Count = CInt(Mid(Decimals, i, 1))
-            Position = Len(Decimals) - i + 1
+        For i = Len(Digits) To 1 Step -1
+            Digit = CInt(Mid(Digits, i, 1))
+            Position = Len(Digits) - i + 1
 
             Select Case Position Mod 3
                 Case 1
                     Hundreds = False
 
                     If i = 1 Then
-                        If Count > 1 Or (Count = 1 And Sep(CInt(Position / 3)) <> "mille") Then ResultTemp = Units(Count) & " " Else ResultTemp = ""
+                        If Digit > 1 Or (Digit = 1 And Sep(CInt(Position / 3)) <> "mille") Then ResultTemp = Units(Digit) & " " Else ResultTemp = ""
                     Else
-                        If Mid(Decimals, i - 1, 1) = "1" Then
-                            ResultTemp = Tens(Count) & " "
+                        If Mid(Digits, i - 1, 1) = "1" Then
+                            ResultTemp = Tens(Digit) & " "
                             i = i - 1
                         Else
-                            If Mid(Decimals, i - 1, 1) = "9" Then
-                                ResultTemp = Decades(8) & " " & Tens(Count) & " "
+                            If Mid(Digits, i - 1, 1) = "9" Then
+                                ResultTemp = Decades(8) & " " & Tens(Digit) & " "
                                 i = i - 1
                             Else
-                                If Mid(Decimals, i - 1, 1) = "7" Then
-                                    ResultTemp = Decades(6) & " " & Tens(Count) & " "
+                                If Mid(Digits, i - 1, 1) = "7" Then
+                                    ResultTemp = Decades(6) & " " & Tens(Digit) & " "
                                     i = i - 1
                                 Else
-                                    If Count > 0 Then
-                                        ResultTemp = Units(Count) & " "
+                                    If Digit > 0 Then
+                                        ResultTemp = Units(Digit) & " "
                                     Else
                                         Hundreds = True
                                         If i > 1 Then
-                                            If Mid(Decimals, i - 1, 1) <> "0" Then Hundreds = False
+                                            If Mid(Digits, i - 1, 1) <> "0" Then Hundreds = False
                                         End If
                                         If i > 2 Then
-                                            If Mid(Decimals, i - 2, 1) <> "0" Then Hundreds = False
+                                            If Mid(Digits, i - 2, 1) <> "0" Then Hundreds = False
                                         End If
                                         ResultTemp = ""
                                     End If
@@ -1072,12 +1072,12 @@ Public Class Utilities
                     Result = ResultTemp & Result
 
                 Case 2
-                    If Count > 0 Then Result = Decades(Count) & " " & Result
+                    If Digit > 0 Then Result = Decades(Digit) & " " & Result
 
                 Case 0
-                    If Count > 0 Then
-                        If Count > 1 Then
-                            Result = Units(Count) & " cent " & Result
+                    If Digit > 0 Then
+                        If Digit > 1 Then
+                            Result = Units(Digit) & " cent " & Result
                         Else
                             Result = "cent " & Result
                         End If
@@ -1195,19 +1195,19 @@ erreur1:
         If IsNothing(str) Then str = ""
         Dim bytes As Byte() = Encoding.UTF8.GetBytes(str)
 
-        Dim bytes2 As String = Convert.ToBase64String(bytes)
-        If USE_ENCRYPTION_FOR_BASE64 AndAlso Not pNoEncryption Then bytes2 = Encrypt_Base64(bytes2)
-        If appendValueKeyword Then bytes2 = "value=" & bytes2
+        Dim xEncoded As String = Convert.ToBase64String(bytes)
+        If USE_ENCRYPTION_FOR_BASE64 AndAlso Not pNoEncryption Then xEncoded = Encrypt_Base64(xEncoded)
+        If appendValueKeyword Then xEncoded = "value=" & xEncoded
 
-        Return bytes2
+        Return xEncoded
 
     End Function
 
     Public Shared Function Decode(ByVal strToDecode As String, Optional ByVal pNoEncryption As Boolean = False) As String
         If strToDecode = "" Then Return ""
-        Dim strA As String
+        Dim xOriginalInput As String
 
-        strA = strToDecode
+        xOriginalInput = strToDecode
         Dim restofQuery As String = ""
         If strToDecode.Contains("&") Then
             Dim ampLoc As Integer = strToDecode.IndexOf("&")
@@ -1229,13 +1229,13 @@ erreur1:
         Try
             bytes = t.TransformFinalBlock(bytesinput, 0, bytesinput.GetLength(0))
         Catch ex As Exception
-            If USE_ENCRYPTION_FOR_BASE64 AndAlso ALLOW_NON_ENCRYPTED_ENCODINGS AndAlso Not pNoEncryption Then Return Decode(strA, True)
+            If USE_ENCRYPTION_FOR_BASE64 AndAlso ALLOW_NON_ENCRYPTED_ENCODINGS AndAlso Not pNoEncryption Then Return Decode(xOriginalInput, True)
             Return ""
         End Try
         Dim streamSource As String
         streamSource = Encoding.UTF8.GetString(bytes)
         If streamSource.Contains("�") Then
-            If USE_ENCRYPTION_FOR_BASE64 AndAlso ALLOW_NON_ENCRYPTED_ENCODINGS AndAlso Not pNoEncryption Then Return Decode(strA, True)
+            If USE_ENCRYPTION_FOR_BASE64 AndAlso ALLOW_NON_ENCRYPTED_ENCODINGS AndAlso Not pNoEncryption Then Return Decode(xOriginalInput, True)
             Return ""
         Else
             Return streamSource & restofQuery
@@ -1245,9 +1245,9 @@ erreur1:
     'http://www.codeproject.com/KB/aspnet/QueryStringModule.aspx
     Public Shared Function DecodeQueryString(ByVal strToDecode As String, ByVal id As String, Optional ByVal pNoEncryption As Boolean = False) As String
         If IsNothing(strToDecode) Then Return ""
-        Dim strA As String
+        Dim xOriginalInput As String
         Dim index As Integer = 0
-        strA = strToDecode
+        xOriginalInput = strToDecode
 
         index = strToDecode.IndexOf("#")
         If index >= 0 Then strToDecode = strToDecode.Substring(0, index)
@@ -1266,13 +1266,13 @@ erreur1:
             Try
                 bytes = t.TransformFinalBlock(bytesinput, 0, bytesinput.GetLength(0))
             Catch ex As Exception
-                If USE_ENCRYPTION_FOR_BASE64 AndAlso ALLOW_NON_ENCRYPTED_ENCODINGS AndAlso Not pNoEncryption Then Return DecodeQueryString(strA, id, True)
+                If USE_ENCRYPTION_FOR_BASE64 AndAlso ALLOW_NON_ENCRYPTED_ENCODINGS AndAlso Not pNoEncryption Then Return DecodeQueryString(xOriginalInput, id, True)
                 Return ""
             End Try
             Dim streamSource As String
             streamSource = Encoding.UTF8.GetString(bytes)
             If streamSource.Contains("�") Then
-                If USE_ENCRYPTION_FOR_BASE64 AndAlso ALLOW_NON_ENCRYPTED_ENCODINGS AndAlso Not pNoEncryption Then Return DecodeQueryString(strA, id, True)
+                If USE_ENCRYPTION_FOR_BASE64 AndAlso ALLOW_NON_ENCRYPTED_ENCODINGS AndAlso Not pNoEncryption Then Return DecodeQueryString(xOriginalInput, id, True)
                 Return ""
             End If
             Dim pairs As String() = streamSource.Split("&"c)
@@ -1781,7 +1781,7 @@ erreur1:
     End Function
 
     Public Shared Function Hex2Int(ByVal hexValue As String) As Integer
-        Dim onebit As String
+        Dim hexDigit As String
         Dim valof As Short
         Dim i As Integer
 
@@ -1789,8 +1789,8 @@ erreur1:
 
         hexValue = hexValue.ToUpper
         For i = 0 To hexValue.Length - 1
-            onebit = hexValue.Substring(i, 1)
-            Select Case onebit
+            hexDigit = hexValue.Substring(i, 1)
+            Select Case hexDigit
                 Case "0" : valof = 0
                 Case "1" : valof = 1
                 Case "2" : valof = 2
@@ -2383,7 +2383,7 @@ erreur1:
     Public Shared Function Get_Stack_Trace_Info(Optional pListClasses2Skip As List(Of String) = Nothing,
                                                 Optional pListClasses2StopAt As List(Of String) = Nothing) As String
 
-        Dim x As StringBuilder
+        Dim xRes As StringBuilder
         Dim stackFrames As StackFrame()
         Dim i As Integer
         Dim classname As String
@@ -2395,7 +2395,7 @@ erreur1:
         Try
 
 
-            x = New StringBuilder
+            xRes = New StringBuilder
 
             stackFrames = (New StackTrace).GetFrames
             i = 1
@@ -2426,24 +2426,24 @@ erreur1:
                     End If
                 End If
 
-                x.Append(String.Format("{0}" & vbTab & ":" & vbTab & "{2} {1}", classname, methodBase.Name, returntype))
+                xRes.Append(String.Format("{0}" & vbTab & ":" & vbTab & "{2} {1}", classname, methodBase.Name, returntype))
 
                 parameters = methodBase.GetParameters()
-                x.Append("(")
+                xRes.Append("(")
                 j = 0
                 While j < parameters.Length
-                    x.Append(parameters(j).ParameterType.Name & " " & parameters(j).Name)
+                    xRes.Append(parameters(j).ParameterType.Name & " " & parameters(j).Name)
                     If j < parameters.Length - 1 Then
-                        x.Append(", ")
+                        xRes.Append(", ")
                     End If
                     j += 1
                 End While
 
-                x.Append(")")
-                x.Append(vbCrLf)
+                xRes.Append(")")
+                xRes.Append(vbCrLf)
                 i += 1
             End While
-            Return x.ToString.TrimEnd(vbCrLf.ToCharArray)
+            Return xRes.ToString.TrimEnd(vbCrLf.ToCharArray)
         Catch ex As Exception
             Return "Get_Stack_Trace_Info failed. Ex : " & ex.Message
         End Try
@@ -2494,7 +2494,7 @@ erreur1:
         Dim utf8 As New System.Text.UTF8Encoding()
         Dim decoder As System.Text.Decoder = utf8.GetDecoder()
 
-        Dim codeInput As New StringBuilder()
+        Dim xOutput As New StringBuilder()
 
         Dim charBuffer As Char() = New Char(0) {}
         Dim c As Char
@@ -2510,14 +2510,14 @@ erreur1:
                 ' The decoder returns the Unicode character for the two bytes.
                 decoder.GetChars(bytes, 0, 2, charBuffer, 0)
 
-                codeInput.Append(charBuffer(0))
+                xOutput.Append(charBuffer(0))
             Else
-                codeInput.Append(c)
+                xOutput.Append(c)
             End If
 
         Next
 
-        Return codeInput.ToString()
+        Return xOutput.ToString()
     End Function
 
     'Tag image name to deal with name collision!
