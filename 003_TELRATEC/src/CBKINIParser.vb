@@ -124,13 +124,13 @@ Public Class CBKINIParser
 	''' any other short lines, are written back trimmed. New properties follow as "key=value".
 	''' </summary>
 	Public Function Save() As Boolean
-		Dim newCollectionKey As String
+		Dim lineKey As String
 		Dim strFileContents As String = ""
 
 		Dim iter As IDictionaryEnumerator
 
-		For Each newCollectionKey In lineCollection.Keys
-			Dim lineString As String = lineCollection(newCollectionKey)
+		For Each lineKey In lineCollection.Keys
+			Dim lineString As String = lineCollection(lineKey)
 
 			If lineString.Length > 1 And _
 				lineString.IndexOf("#") <> 0 And _

@@ -97,13 +97,13 @@ Public Class CBKXMLParser
 	''' it is returned. For example, "text/xml; charset=ISO-8859-1" gives "ISO-8859-1".
 	''' </summary>
 	Private Function GetEncodingFromResponse(ByVal MyResponse As WebResponse, ByVal pEncoding As String) As String
-		Dim enc As String = "charset="
+		Dim charsetPrefix As String = "charset="
 		Dim n As Integer
 
 		For n = 0 To MyResponse.Headers.Count - 1
 			Dim item As String = MyResponse.Headers(n)
-			If item.ToLower().IndexOf(enc) >= 0 Then
-				item = item.Substring(item.ToLower().IndexOf(enc) + enc.Length)
+			If item.ToLower().IndexOf(charsetPrefix) >= 0 Then
+				item = item.Substring(item.ToLower().IndexOf(charsetPrefix) + charsetPrefix.Length)
 				Return item
 			End If
 		Next
