@@ -199,8 +199,8 @@ Partial Public Class frmSafeVision2
                 stampAnnotation.PDFRectangle = CalculateRectangleDimensions(annotation, New PDFRectangle())
                 ' Only the size is forced to 48 points; the lower-left corner still comes from the
                 ' percentage position, and the resize handler keeps the size fixed later.
-                stampAnnotation.PDFRectangle.Width = 48
-                stampAnnotation.PDFRectangle.Height = 48
+                stampAnnotation.PDFRectangle.Width = NOTE_SIZE
+                stampAnnotation.PDFRectangle.Height = NOTE_SIZE
                 stampAnnotation.Appearance = New PDFImageAppearance(My.Resources.note_128)
                 stampAnnotation.Author = annotation.usernamesurname
                 stampAnnotation.Subject = annotation.id
@@ -370,8 +370,8 @@ Partial Public Class frmSafeVision2
             If e.Annotation.Type = PDFAnnotationType.Stamp Then
                 Dim sa As PDFStampAnnotation = e.Annotation
                 If sa.IconName = "note" Then
-                    e.Annotation.PDFRectangle.Width = 48
-                    e.Annotation.PDFRectangle.Height = 48
+                    e.Annotation.PDFRectangle.Width = NOTE_SIZE
+                    e.Annotation.PDFRectangle.Height = NOTE_SIZE
                     readerPage.Refresh()
                 End If
             End If

@@ -247,9 +247,9 @@ Partial Public Class frmSafeVision2
 
         Me.pnlDisabled.Enabled = True
 
-        btnPrint.Enabled = (gPrivileges And 32) > 0
+        btnPrint.Enabled = (gPrivileges And enumPrivilege.privPrintDocument) > 0
         itemPrint.Enabled = btnPrint.Enabled
-        btnSave.Enabled = (gPrivileges And 8) > 0
+        btnSave.Enabled = (gPrivileges And enumPrivilege.privExportAsImage) > 0
         itemSave.Enabled = btnSave.Enabled
 
         'Draw
@@ -261,15 +261,15 @@ Partial Public Class frmSafeVision2
         btnAddNote.Enabled = (gPrivileges And SOLVITRA_FLAG) > 0
 
         'Annotations
-        btnRemoveAllAnnotations.Enabled = (gPrivileges And 512) > 0
-        btnToggleAnnotations.Enabled = (gPrivileges And 512) > 0
+        btnRemoveAllAnnotations.Enabled = (gPrivileges And enumPrivilege.privAnnotate) > 0
+        btnToggleAnnotations.Enabled = (gPrivileges And enumPrivilege.privAnnotate) > 0
 
         'Redaction
         ribGroupRedaction.Visibility = IIf((gPrivileges And 28672) > 0,
                                          Telerik.WinControls.ElementVisibility.Visible,
                                          Telerik.WinControls.ElementVisibility.Hidden)
         btnAddRedaction.Enabled = (gPrivileges And 4096) > 0
-        btnEditRedaction.Enabled = (gPrivileges And 8192) > 0
+        btnEditRedaction.Enabled = (gPrivileges And enumPrivilege.privManageRedactions) > 0
         btnToggleRedactions.Enabled = (gPrivileges And 16384) > 0
 
 
@@ -552,7 +552,7 @@ Partial Public Class frmSafeVision2
         End With
 
         'Redaction Default Flags
-        If (gPrivileges And 8192) = 0 Then
+        If (gPrivileges And enumPrivilege.privManageRedactions) = 0 Then
 
             gDefaultRedactionFlags = PDFAnnotationFlags.Print Or
                 PDFAnnotationFlags.ReadOnly Or
@@ -569,7 +569,7 @@ Partial Public Class frmSafeVision2
                 Next
             Next
         End If
-        If (gPrivileges And 512) = 0 Then
+        If (gPrivileges And enumPrivilege.privAnnotate) = 0 Then
 
             gDefaultAnnotationsFlags = PDFAnnotationFlags.Print Or
                 PDFAnnotationFlags.ReadOnly Or

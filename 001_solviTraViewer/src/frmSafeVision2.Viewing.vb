@@ -683,7 +683,7 @@ Partial Public Class frmSafeVision2
 
                         ' gReadonly is cleared only when bit 512 of gPrivileges is set; otherwise
                         ' the form keeps its own setting.
-                        If (gPrivileges And 512) > 0 Then
+                        If (gPrivileges And enumPrivilege.privAnnotate) > 0 Then
                             .gReadonly = False
                         End If
 
