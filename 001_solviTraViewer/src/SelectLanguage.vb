@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports solviTra.mSettings
 Imports Telerik.WinControls
 Imports Telerik.WinControls.UI
 

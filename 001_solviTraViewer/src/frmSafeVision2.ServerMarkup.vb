@@ -5,8 +5,6 @@ Imports O2S.Components.PDFView4NET.Configuration
 Imports O2S.Components.PDFView4NET.Annotations
 Imports O2S.Components.PDFView4NET.Graphics
 Imports System.Windows.Forms
-Imports TELRATEC.Utilities.Csv
-Imports TELRATEC.Utilities.PathAndFolder
 Imports Telerik.WinControls
 Imports System.Xml
 

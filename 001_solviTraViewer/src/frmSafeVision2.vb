@@ -2,15 +2,8 @@ Imports O2S.Components.PDFView4NET
 Imports O2S.Components.PDFView4NET.Annotations
 Imports Telerik.WinControls.UI
 Imports Telerik.WinControls
-Imports solviTra.Utilities.Security
-Imports solviTra.General
-Imports solviTra.Utilities
 Imports System.Runtime.InteropServices
-Imports solviTra.Networking.Multilanguage
-Imports solviTra.Utilities.Screen
-Imports solviTra.Resources
 Imports System.Diagnostics
-Imports solviTra.Networking.History
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Public Class frmSafeVision2
