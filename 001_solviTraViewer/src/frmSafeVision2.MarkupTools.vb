@@ -452,7 +452,7 @@ Partial Public Class frmSafeVision2
         If annotation.Type = PDFAnnotationType.Text OrElse (annotation.Type = PDFAnnotationType.Stamp AndAlso CType(annotation, PDFStampAnnotation).IconName = "note") Then
             Dim stampAnnot As PDFStampAnnotation = CType(annotation, PDFStampAnnotation)
             vAnnotationType = "note"
-            vAnnotationID = CType(stampAnnot, PDFMarkupAnnotation).Subject
+            vAnnotationID = stampAnnot.Subject
             vColorRepresentation = "0xFFFFFF"
             vBorderColorRepresentation = "0xFF0000"
             vTextColorRepresentation = ""
@@ -460,7 +460,7 @@ Partial Public Class frmSafeVision2
         ElseIf annotation.Type = PDFAnnotationType.Square And isRedaction = False Then
             Dim rectAnnot As PDFRectangleAnnotation = CType(annotation, PDFRectangleAnnotation)
             vAnnotationType = "marker"
-            vAnnotationID = CType(rectAnnot, PDFMarkupAnnotation).Subject
+            vAnnotationID = rectAnnot.Subject
             vColorRepresentation = "0xFFFFFF"
             vBorderColorRepresentation = "0xFF0000"
             vTextColorRepresentation = ""
@@ -468,7 +468,7 @@ Partial Public Class frmSafeVision2
         ElseIf annotation.Type = PDFAnnotationType.Square And isRedaction = True Then
             Dim rectAnnot As PDFRectangleAnnotation = CType(annotation, PDFRectangleAnnotation)
             vAnnotationType = "redaction"
-            vAnnotationID = CType(rectAnnot, PDFMarkupAnnotation).Subject
+            vAnnotationID = rectAnnot.Subject
             ' Redactions are re-marked and re-coloured on the live annotation as a side effect of
             ' building the XML. The document therefore keeps the redaction look after posting.
             rectAnnot.Contents = REDACTION_CONTENT 'Use this special content to differentiate between Redaction and other squares/rect annotations
@@ -482,7 +482,7 @@ Partial Public Class frmSafeVision2
         ElseIf annotation.Type = PDFAnnotationType.Highlight Then
             Dim rectAnnot As PDFHighlightAnnotation = CType(annotation, PDFHighlightAnnotation)
             vAnnotationType = "highlight"
-            vAnnotationID = CType(rectAnnot, PDFMarkupAnnotation).Subject
+            vAnnotationID = rectAnnot.Subject
             vColorRepresentation = "0xe4ff00"
             vBorderColorRepresentation = "0x333333"
             vTextColorRepresentation = ""
@@ -534,7 +534,6 @@ Partial Public Class frmSafeVision2
     ''' both attempts throw, the field keeps its default of an empty string or -1.
     ''' </summary>
     Private Function Get_Parameters() As clsAnnotationViewerParams
-        Dim vAnnotationViewerParams As clsAnnotationViewerParams
 
         Dim vP_str As String = (New Uri(gAnnotationChangePostingURL).Query)
         Dim val As String = HttpUtility.ParseQueryString(vP_str).Get("value")
@@ -596,8 +595,7 @@ Partial Public Class frmSafeVision2
 
         End Try
 
-        vAnnotationViewerParams = New clsAnnotationViewerParams(vSessionID, vUserID, vDocID, vDocTrID, vPN)
-        Return vAnnotationViewerParams
+        Return New clsAnnotationViewerParams(vSessionID, vUserID, vDocID, vDocTrID, vPN)
     End Function
 
     ''' <summary>

@@ -222,8 +222,7 @@ Partial Public Class frmSafeVision2
     ''' </summary>
     Private Function ConvertHexDecimaltoRGBColor(color As String) As PDFRgbColor
         Dim drawingColor As System.Drawing.Color = System.Drawing.ColorTranslator.FromHtml(color)
-        Dim c As New PDFRgbColor(drawingColor)
-        Return c
+        Return New PDFRgbColor(drawingColor)
     End Function
 
     ''' <summary>

@@ -184,8 +184,6 @@ Partial Public Class frmSafeVision2
             End If
             Application.DoEvents()
 
-            Dim isDeployedClickOnce As Boolean = gIsDeployedClickOnce
-
             Application.DoEvents()
 
             Dim versionError As Boolean = False

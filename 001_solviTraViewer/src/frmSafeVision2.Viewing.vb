@@ -497,14 +497,11 @@ Partial Public Class frmSafeVision2
                 log_date &= ".pdf"
             End If
 
-            log_str = log_date
-            log_str = "LOGDATA=" & EncodeQueryString(Encrypt_Global_Key(log_str), False, False)
+            log_str = "LOGDATA=" & EncodeQueryString(Encrypt_Global_Key(log_date), False, False)
 
             Dim result_message As String = ""
 
-            Dim is_succeeded As Boolean = Post_Log_Data(log_str, False, result_message)
-
-            If Not is_succeeded Then
+            If Not Post_Log_Data(log_str, False, result_message) Then
 
                 MessageBox.Show(result_message, My.Resources.Hata, Telerik.WinControls.RadMessageIcon.[Error])
                 Exit Sub
