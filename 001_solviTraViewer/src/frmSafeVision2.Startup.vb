@@ -304,11 +304,11 @@ Partial Public Class frmSafeVision2
             End If
 
 
-            Dim transformDiff As String = content.Substring(0, VIEWER_DELIMITER_LENGTH)
-            content = content.Replace(StrReverse(transformDiff), "=")
-            Dim globalKey = Encrypt_Global_Key(transformDiff)
+            Dim ticketPrefix As String = content.Substring(0, VIEWER_DELIMITER_LENGTH)
+            content = content.Replace(StrReverse(ticketPrefix), "=")
+            Dim fieldDelimiter = Encrypt_Global_Key(ticketPrefix)
 
-            Dim arr As String() = Split(content, globalKey)
+            Dim arr As String() = Split(content, fieldDelimiter)
 
             If arr.Length < 11 Then
                 Return ""
@@ -316,9 +316,9 @@ Partial Public Class frmSafeVision2
 
             gKey = arr(2)
 
-            Dim ticketDownloadURL As String = arr(0)
+            Dim firstField As String = arr(0)
 
-            Dim versionInfoEncryptedAndSeparated As String = arr(12)
+            Dim lastField As String = arr(12)
 
             gTitle = Decrypt_Global_Key(arr(3))
             gAuthor = Decrypt_Global_Key(arr(4))
@@ -348,11 +348,11 @@ Partial Public Class frmSafeVision2
                 Return ""
             End If
 
-            If IsNothing(ticketDownloadURL) OrElse ticketDownloadURL.Trim = "" Then
+            If IsNothing(firstField) OrElse firstField.Trim = "" Then
                 Return ""
             End If
 
-            If IsNothing(versionInfoEncryptedAndSeparated) OrElse versionInfoEncryptedAndSeparated.Trim = "" Then
+            If IsNothing(lastField) OrElse lastField.Trim = "" Then
                 Return ""
             End If
 
@@ -371,9 +371,9 @@ Partial Public Class frmSafeVision2
             Catch ex As Exception
                 gPrivileges = 0
             End Try
-            Dim encryptData = items(1)
+            Dim documentURL = items(1)
 
-            If IsNothing(encryptData) OrElse encryptData.Length = 0 Then
+            If IsNothing(documentURL) OrElse documentURL.Length = 0 Then
                 Return ""
             End If
 
@@ -385,7 +385,7 @@ Partial Public Class frmSafeVision2
             End If
 
             Handle_Privileges(False)
-            Return encryptData
+            Return documentURL
         Catch ex As Exception
             Log("Get_URL_to_Download_File: " & ex.Message)
         End Try
@@ -672,8 +672,8 @@ Partial Public Class frmSafeVision2
             fs = New MemoryStream
             Dim firstTicks As Long = Now.Ticks
             Dim cycleCount As Integer = 0
-            Dim bytesReceivedPerSecond As Decimal = 0
-            Dim downloadSpeed As String = ""
+            Dim megabytesPerSecond As Decimal = 0
+            Dim downloadedSize As String = ""
             Dim totalLengthinKBs As Decimal
             Dim totalTimeElapsed As Decimal
 
@@ -687,20 +687,20 @@ Partial Public Class frmSafeVision2
                 If cycleCount > 50 Then
                     totalTimeElapsed = System.Convert.ToDecimal(Now.Ticks - firstTicks) / 10000000
                     If totalTimeElapsed > 0 Then
-                        bytesReceivedPerSecond = System.Math.Round(System.Convert.ToDecimal(fs.Length) / 1024 / 1024 / totalTimeElapsed, 2)
+                        megabytesPerSecond = System.Math.Round(System.Convert.ToDecimal(fs.Length) / 1024 / 1024 / totalTimeElapsed, 2)
                     End If
 
                     totalLengthinKBs = System.Convert.ToDecimal(fs.Length) / 1024
                     If totalLengthinKBs > 10240 Then
                         totalLengthinKBs = totalLengthinKBs / 1024
-                        downloadSpeed = totalLengthinKBs.ToString("#,###.00") & " MB"
+                        downloadedSize = totalLengthinKBs.ToString("#,###.00") & " MB"
                     Else
-                        downloadSpeed = totalLengthinKBs.ToString("#,###") & " KB"
+                        downloadedSize = totalLengthinKBs.ToString("#,###") & " KB"
 
                     End If
 
-                    lblStatus.Text = My.Resources.Doküman_sunucudan_alınıyor & downloadSpeed & ") - " &
-                        bytesReceivedPerSecond.ToString & My.Resources.MB_saniye
+                    lblStatus.Text = My.Resources.Doküman_sunucudan_alınıyor & downloadedSize & ") - " &
+                        megabytesPerSecond.ToString & My.Resources.MB_saniye
                     Application.DoEvents()
                     cycleCount = 0
                 End If

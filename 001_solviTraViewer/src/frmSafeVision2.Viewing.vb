@@ -477,7 +477,7 @@ Partial Public Class frmSafeVision2
 
     ''' <summary>
     ''' Save also logs before writing. The logged text is only the chosen path, which is stored in
-    ''' log_date.
+    ''' savePath.
     ''' </summary>
     Private Sub btnSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSave.Click
 
@@ -490,14 +490,14 @@ Partial Public Class frmSafeVision2
 
         If sfd.ShowDialog() = DialogResult.OK Then
 
-            Dim log_date As String = sfd.FileName
+            Dim savePath As String = sfd.FileName
             ' The check trims and lowercases the name, so "C:\out" becomes "C:\out.pdf" and
             ' "a.PDF" is kept as it is.
-            If Not log_date.ToLower().Trim().EndsWith(".pdf") Then
-                log_date &= ".pdf"
+            If Not savePath.ToLower().Trim().EndsWith(".pdf") Then
+                savePath &= ".pdf"
             End If
 
-            log_str = "LOGDATA=" & EncodeQueryString(Encrypt_Global_Key(log_date), False, False)
+            log_str = "LOGDATA=" & EncodeQueryString(Encrypt_Global_Key(savePath), False, False)
 
             Dim result_message As String = ""
 
@@ -509,7 +509,7 @@ Partial Public Class frmSafeVision2
             End If
 
             ' The file is written only after the log post succeeded.
-            pdfDocument.Save(log_date)
+            pdfDocument.Save(savePath)
 
         End If
 
