@@ -526,8 +526,8 @@ Partial Public Class frmSafeVision2
     Private Sub Set_Reader_Properties()
 
         readerPage.MouseWheelScrollDelta = 100
-        readerPage.VerticalPageSpacing = VIEWER_DELIMITER_LENGTH
-        readerPage.HorizontalPageSpacing = VIEWER_DELIMITER_LENGTH
+        readerPage.VerticalPageSpacing = 30
+        readerPage.HorizontalPageSpacing = 30
         readerPage.SearchResultHighlightColor = System.Drawing.Color.FromArgb(128, 0, 255, 246)
         readerPage.Zoom = 100
         'Introduced in 2.0.0.9662
