@@ -38,22 +38,22 @@ Partial Public Class frmSafeVision2
             ' Notes get a fixed image appearance and take their text from a modal dialog. Any
             ' result other than OK sets e.Cancel, so the viewer drops the note.
             Case PDFAnnotationType.Text
-                Dim bx As frmTextAnnotationDetails
+                Dim noteDialog As frmTextAnnotationDetails
                 Dim note As PDFStampAnnotation = CType(e.Annotation, PDFStampAnnotation)
                 note.Appearance = New PDFImageAppearance(My.Resources.note_128)
                 note.Icon = PDFStampAnnotationIcon.Key
                 note.IconName = "note"
 
-                bx = New frmTextAnnotationDetails
-                bx.lblUserName.Text = gAuthor
-                bx.gReadonly = False
+                noteDialog = New frmTextAnnotationDetails
+                noteDialog.lblUserName.Text = gAuthor
+                noteDialog.gReadonly = False
                 Dim userInput As DialogResult
-                userInput = bx.ShowDialog(Me)
+                userInput = noteDialog.ShowDialog(Me)
 
                 If userInput <> Windows.Forms.DialogResult.OK Then
                     e.Cancel = True
                 End If
-                note.Contents = bx.txtContents.Text
+                note.Contents = noteDialog.txtContents.Text
 
             Case PDFAnnotationType.Square
                 ' Redaction rectangles are filled solid with the same dark grey used for the
@@ -270,12 +270,12 @@ Partial Public Class frmSafeVision2
 
         ' Picks the noun for the confirmation text, so the prompt names either an annotation or a
         ' redaction object.
-        Dim strGizielmeObjesi As String
-        strGizielmeObjesi = My.Resources.dipnotu
-        If Is_Redaction_Type(gSelectedAnnotation) Then strGizielmeObjesi = My.Resources.gizleme_objesini
+        Dim strObjectName As String
+        strObjectName = My.Resources.dipnotu
+        If Is_Redaction_Type(gSelectedAnnotation) Then strObjectName = My.Resources.gizleme_objesini
 
         Dim msgDelete As DialogResult
-        msgDelete = MessageBox.Show(My.Resources.Seçilen & strGizielmeObjesi & Environment.NewLine & My.Resources._silmek_istediğinizden_emin_mi, My.Resources.Onay, RadMessageIcon.Exclamation, False)
+        msgDelete = MessageBox.Show(My.Resources.Seçilen & strObjectName & Environment.NewLine & My.Resources._silmek_istediğinizden_emin_mi, My.Resources.Onay, RadMessageIcon.Exclamation, False)
         If msgDelete = Windows.Forms.DialogResult.Yes Then
             ' The annotation's own page: in the two-page layout it may be the one beside the
             ' current page.
@@ -365,11 +365,11 @@ Partial Public Class frmSafeVision2
         Application.DoEvents()
 
         Dim vRecievedResult As String = String.Empty
-        Dim vStringData, vStringData_One_Annot As String
+        Dim vStringData, vPageXML As String
         If gAnnotations_Modified Or gRedactions_Modified Then
             lblStatus.Text = My.Resources.Doküman_dipnot_bilgileri_sunuc0
             For j As Integer = 0 To pdfDocument.Pages.Count - 1
-                vStringData_One_Annot = "<annotations>"
+                vPageXML = "<annotations>"
                 vStringData = String.Empty
 
                 For Each annot As PDFAnnotation In pdfDocument.Pages(j).Annotations()
@@ -380,7 +380,7 @@ Partial Public Class frmSafeVision2
                         ' vStringData is reset for each page and holds the latest annotation's
                         ' XML. If it is empty after the loop, the page had no markup.
                         If Is_Redaction_Type(annot) Then vStringData = ReplaceParametersXML(annot, j, True) Else vStringData = ReplaceParametersXML(annot, j, False)
-                        vStringData_One_Annot &= vStringData
+                        vPageXML &= vStringData
                     End If
                 Next
                 ' A page that lost its last markup in this session is posted as one bare
@@ -389,16 +389,16 @@ Partial Public Class frmSafeVision2
                 ' removed once the server has taken the page, so that it is sent only once.
                 If String.IsNullOrEmpty(vStringData) And gAnnotations_InThisSession_Deleted.Contains(j) Then
                     vStringData = "<annotation pagenumber=" & """" & (j).ToString & """/>"
-                    vStringData_One_Annot &= vStringData
+                    vPageXML &= vStringData
                 End If
 
-                vStringData_One_Annot &= "</annotations>"
+                vPageXML &= "</annotations>"
 
                 If Not String.IsNullOrEmpty(vStringData) Then
                     Dim wc As New WebClient()
                     wc.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
                     Dim reqparm As New NameValueCollection()
-                    reqparm.Add("AnnotationXML", vStringData_One_Annot)
+                    reqparm.Add("AnnotationXML", vPageXML)
                     ' The server reply is decoded with the system default code page. It must equal
                     ' "OK" exactly, or the rest of the upload stops.
                     Dim resbytes As Byte() = wc.UploadValues(gAnnotationChangePostingURL, "POST", reqparm)
@@ -438,7 +438,7 @@ Partial Public Class frmSafeVision2
         Dim vAnnotationID As String = String.Empty
 
         Dim vAnnotationModelTarget As AnnotationModel
-        Dim pkViewer As clsAnnotationViewerParams
+        Dim vViewerParams As clsAnnotationViewerParams
 
         Dim vColorRepresentation As String
         Dim vBorderColorRepresentation As String
@@ -492,7 +492,7 @@ Partial Public Class frmSafeVision2
         vAnnotationModelTarget = New AnnotationModel
 
         CalculateRectangleDimensions_Reverse_For_Flash(vAnnotationModelTarget, annotation.PDFRectangle, pagenumber)
-        pkViewer = Get_Parameters()
+        vViewerParams = Get_Parameters()
 
         If String.IsNullOrEmpty(vAnnotationID) Then
             vResult = vResult.Replace("[@ANNOTID]", "[@ANNOTID]")
@@ -503,7 +503,7 @@ Partial Public Class frmSafeVision2
         vResult = vResult.Replace("[@TYPE]", vAnnotationType)
         ' Commas are turned into dots so that numbers formatted under a comma-decimal culture
         ' still post with a dot. For example, 0,25 becomes 0.25.
-        vResult = vResult.Replace("[@USERDID]", pkViewer.UserID.ToString.Replace(",", "."))
+        vResult = vResult.Replace("[@USERDID]", vViewerParams.UserID.ToString.Replace(",", "."))
         vResult = vResult.Replace("[@X]", vAnnotationModelTarget.position.x.ToString.Replace(",", "."))
         vResult = vResult.Replace("[@Y]", vAnnotationModelTarget.position.y.ToString.Replace(",", "."))
         vResult = vResult.Replace("[@W]", vAnnotationModelTarget.position.w.ToString.Replace(",", "."))
@@ -535,8 +535,8 @@ Partial Public Class frmSafeVision2
     ''' </summary>
     Private Function Get_Parameters() As clsAnnotationViewerParams
 
-        Dim vP_str As String = (New Uri(gAnnotationChangePostingURL).Query)
-        Dim val As String = HttpUtility.ParseQueryString(vP_str).Get("value")
+        Dim vQuery As String = (New Uri(gAnnotationChangePostingURL).Query)
+        Dim val As String = HttpUtility.ParseQueryString(vQuery).Get("value")
 
         TELRATEC.Utilities.Set_Encoding_Params(-1, -1)
 

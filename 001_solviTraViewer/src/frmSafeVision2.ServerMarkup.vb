@@ -26,17 +26,17 @@ Partial Public Class frmSafeVision2
     ''' </summary>
     Private Sub Get_Annotations_From_Server_Flash(pIsAnnotations As Boolean)
         Dim read As Integer
-        Dim response1 As System.Net.HttpWebResponse = Nothing
+        Dim response As System.Net.HttpWebResponse = Nothing
         Try
             If pIsAnnotations = True AndAlso gGetAnnotationDataURL = "" Then Return
             lblStatus.Text = My.Resources.Doküman_dipnot_bilgileri_sunuc 'Doküman dipnot bilgileri sunucudan alınıyor
             ' The request blocks the UI thread, so DoEvents is called after each label change to
             ' let the label repaint.
             Application.DoEvents()
-            Dim request1 As System.Net.HttpWebRequest = Nothing
-            request1 = System.Net.WebRequest.Create(gGetAnnotationDataURL)
-            response1 = request1.GetResponse
-            Dim stream As IO.Stream = response1.GetResponseStream
+            Dim request As System.Net.HttpWebRequest = Nothing
+            request = System.Net.WebRequest.Create(gGetAnnotationDataURL)
+            response = request.GetResponse
+            Dim stream As IO.Stream = response.GetResponseStream
             Application.DoEvents()
             Const bufferSize = 1024 * 16
             Dim memStream As IO.MemoryStream = Nothing
@@ -45,17 +45,17 @@ Partial Public Class frmSafeVision2
             ' nothing is parsed and the status says so.
             read = stream.Read(buffer, 0, bufferSize)
             If read = 4 Then
-                response1.Close()
+                response.Close()
                 lblStatus.Text = My.Resources.Dökümanda_dipnot_yok
                 Application.DoEvents()
                 Return
             End If
             memStream = New IO.MemoryStream
-            Dim tick1 As Long = Now.Ticks
+            Dim startTicks As Long = Now.Ticks
             Dim counter As Integer = 0
             Dim speed As Decimal
-            Dim count As Decimal
-            Dim txtCount As String = ""
+            Dim receivedLength As Decimal
+            Dim receivedSize As String = ""
             ' Copies the response into memory 16 KB at a time until Read returns 0; the bytes of
             ' the first read are written on the first pass.
             Do While read > 0
@@ -68,21 +68,21 @@ Partial Public Class frmSafeVision2
                     ' Ticks are 100-nanosecond units, so dividing by 10,000,000 gives seconds;
                     ' e.g. 20 MB after 40,000,000 ticks is 4 s, giving a speed of 5.00 MB per
                     ' second.
-                    Dim time As Decimal = Convert.ToDecimal((Now.Ticks - tick1)) / 10000000
+                    Dim time As Decimal = Convert.ToDecimal((Now.Ticks - startTicks)) / 10000000
                     If time > 0 Then
                         speed = Math.Round((((Convert.ToDecimal((memStream.Length)) / 1024) / 1024) / time), 2)
                     End If
-                    count = Convert.ToDecimal((memStream.Length)) / 1024
+                    receivedLength = Convert.ToDecimal((memStream.Length)) / 1024
                     ' Sizes above 10,240 KB switch to MB; e.g. 15,360 KB is shown as 15.00 MB,
                     ' while 9,000 KB stays 9,000 KB.
-                    If (count > (1024 * 10)) Then
-                        count = count / 1024
-                        txtCount = count.ToString("#,###.00") & " MB"
+                    If (receivedLength > (1024 * 10)) Then
+                        receivedLength = receivedLength / 1024
+                        receivedSize = receivedLength.ToString("#,###.00") & " MB"
                     Else
-                        txtCount = count.ToString("#,###") & " KB"
+                        receivedSize = receivedLength.ToString("#,###") & " KB"
                     End If
                     lblStatus.Text = My.Resources.Dipnot_bilgileri_sunucudan_alı1 & _
-                        txtCount & My.Resources.res0 & speed.ToString & My.Resources.MB_saniye
+                        receivedSize & My.Resources.res0 & speed.ToString & My.Resources.MB_saniye
                     Application.DoEvents()
                     counter = 0
                 End If
@@ -92,9 +92,9 @@ Partial Public Class frmSafeVision2
             memStream.Position = 0
             stream.Close()
             stream.Dispose()
-            response1.Close()
+            response.Close()
             stream = Nothing
-            response1 = Nothing
+            response = Nothing
             lblStatus.Text = My.Resources.Dipnotlar_gösterime_hazırlanıy
             Application.DoEvents()
             Dim xmlDoc As New XmlDocument
@@ -121,7 +121,7 @@ Partial Public Class frmSafeVision2
         Catch ex As Exception
             MessageBox.Show(My.Resources.Dipnot_bilgileri_sunucudan_alı, My.Resources.Hata, RadMessageIcon.Error)
         Finally
-            If response1 IsNot Nothing Then response1.Close()
+            If response IsNot Nothing Then response.Close()
         End Try
 
     End Sub
