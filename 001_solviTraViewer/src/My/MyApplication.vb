@@ -13,22 +13,22 @@ Partial Class MyApplication
         ' Runs on every start but only acts on the first run of a ClickOnce network deployment.
         SetAddRemoveProgramsIcon()
         Try
-            Dim ci As ReadOnlyCollection(Of String) = My.Application.CommandLineArgs
+            Dim args As ReadOnlyCollection(Of String) = My.Application.CommandLineArgs
 
             ' With no command-line arguments (a start through ClickOnce activation data) the
             ' language screen and the splash screen run as for a ticket.
-            If ci.Count > 0 AndAlso ci(0) = "REGISTER" Then
+            If args.Count > 0 AndAlso args(0) = "REGISTER" Then
                 solviTra.Viewer.frmSafeVision2.gRegisterOnly = True
             Else
-                Dim gLang As String
+                Dim lang As String
                 ' The language comes only from the second argument, e.g. "Lang=TR" becomes "tr"
                 ' and sets the UI culture; "Lang=none", a culture name that does not exist, or a
                 ' missing or different second argument, shows the selection screen.
-                If ci.Count > 1 AndAlso ci(1).StartsWith("Lang=") Then
-                    gLang = ci(1).ToString.Replace("Lang=", "")
-                    gLang = gLang.ToString.ToLower
-                    If gLang <> "none" AndAlso CultureInfo.GetCultures(CultureTypes.AllCultures).Any(Function(c) c.Name.ToLower = gLang) Then
-                        Dim newCulture As New CultureInfo(gLang)
+                If args.Count > 1 AndAlso args(1).StartsWith("Lang=") Then
+                    lang = args(1).ToString.Replace("Lang=", "")
+                    lang = lang.ToString.ToLower
+                    If lang <> "none" AndAlso CultureInfo.GetCultures(CultureTypes.AllCultures).Any(Function(c) c.Name.ToLower = lang) Then
+                        Dim newCulture As New CultureInfo(lang)
                         Thread.CurrentThread.CurrentUICulture = newCulture
                     Else
                         'Show Select language screen..
@@ -67,11 +67,11 @@ Partial Class MyApplication
         ' if already elevated, it shows the language screen and then the splash screen.
         If IsRunAsAdministrator() = False Then
 
-            Dim ci As ReadOnlyCollection(Of String) = My.Application.CommandLineArgs
-            MsgBox(ci(0).ToString)
+            Dim args As ReadOnlyCollection(Of String) = My.Application.CommandLineArgs
+            MsgBox(args(0).ToString)
 
             Dim processInfo As ProcessStartInfo = New ProcessStartInfo(System.Reflection.Assembly.GetExecutingAssembly.CodeBase)
-            processInfo.Arguments = ci(0).ToString
+            processInfo.Arguments = args(0).ToString
             MsgBox(processInfo.Arguments)
             processInfo.UseShellExecute = True
             processInfo.Verb = "runas"
