@@ -25,8 +25,8 @@ Partial Class MyApplication
                 ' and sets the UI culture; "Lang=none", a culture name that does not exist, or a
                 ' missing or different second argument, shows the selection screen.
                 If args.Count > 1 AndAlso args(1).StartsWith("Lang=") Then
-                    lang = args(1).ToString.Replace("Lang=", "")
-                    lang = lang.ToString.ToLower
+                    lang = args(1).Replace("Lang=", "")
+                    lang = lang.ToLower
                     If lang <> "none" AndAlso CultureInfo.GetCultures(CultureTypes.AllCultures).Any(Function(c) c.Name.ToLower = lang) Then
                         Dim newCulture As New CultureInfo(lang)
                         Thread.CurrentThread.CurrentUICulture = newCulture
@@ -68,10 +68,10 @@ Partial Class MyApplication
         If IsRunAsAdministrator() = False Then
 
             Dim args As ReadOnlyCollection(Of String) = My.Application.CommandLineArgs
-            MsgBox(args(0).ToString)
+            MsgBox(args(0))
 
             Dim processInfo As ProcessStartInfo = New ProcessStartInfo(System.Reflection.Assembly.GetExecutingAssembly.CodeBase)
-            processInfo.Arguments = args(0).ToString
+            processInfo.Arguments = args(0)
             MsgBox(processInfo.Arguments)
             processInfo.UseShellExecute = True
             processInfo.Verb = "runas"
