@@ -664,12 +664,12 @@ Partial Public Class frmSafeVision2
         Application.DoEvents()
 
         Dim bufferSize As Integer = 16384
-        Dim fs As MemoryStream = Nothing
+        Dim downloaded As MemoryStream = Nothing
         Try
 
             Dim buffer As Byte() = New Byte(bufferSize) {}
             Dim size As Integer = Stream.Read(buffer, 0, bufferSize)
-            fs = New MemoryStream
+            downloaded = New MemoryStream
             Dim firstTicks As Long = Now.Ticks
             Dim cycleCount As Integer = 0
             Dim megabytesPerSecond As Decimal = 0
@@ -678,7 +678,7 @@ Partial Public Class frmSafeVision2
             Dim totalTimeElapsed As Decimal
 
             While (size > 0)
-                fs.Write(buffer, 0, size)
+                downloaded.Write(buffer, 0, size)
 
                 size = Stream.Read(buffer, 0, bufferSize)
 
@@ -687,10 +687,10 @@ Partial Public Class frmSafeVision2
                 If cycleCount > 50 Then
                     totalTimeElapsed = System.Convert.ToDecimal(Now.Ticks - firstTicks) / 10000000
                     If totalTimeElapsed > 0 Then
-                        megabytesPerSecond = System.Math.Round(System.Convert.ToDecimal(fs.Length) / 1024 / 1024 / totalTimeElapsed, 2)
+                        megabytesPerSecond = System.Math.Round(System.Convert.ToDecimal(downloaded.Length) / 1024 / 1024 / totalTimeElapsed, 2)
                     End If
 
-                    totalLengthinKBs = System.Convert.ToDecimal(fs.Length) / 1024
+                    totalLengthinKBs = System.Convert.ToDecimal(downloaded.Length) / 1024
                     If totalLengthinKBs > 10240 Then
                         totalLengthinKBs = totalLengthinKBs / 1024
                         downloadedSize = totalLengthinKBs.ToString("#,###.00") & " MB"
@@ -708,7 +708,7 @@ Partial Public Class frmSafeVision2
             End While
 
 
-            fs.Position = 0
+            downloaded.Position = 0
 
             Stream.Close()
             Stream.Dispose()
@@ -723,17 +723,17 @@ Partial Public Class frmSafeVision2
         lblStatus.Text = My.Resources.Doküman_şifresi_çözülüyor
         Application.DoEvents()
 
-        If fs.Length < 20 Then
+        If downloaded.Length < 20 Then
             Show_Message(My.Resources.Doküman_sunucudan_alınamadı_Do)
             Return False
         End If
 
 
         ' Decode the file as chances are, the user may cancel loading due to network speeds
-        Dim s() As Byte = Nothing
+        Dim documentBytes() As Byte = Nothing
 
-        Dim flagTELRATECEncData As Boolean = New TELRATECEncryption().DecryptFile_InMemory(fs, s, Decrypt_Global_Key(gKey))
-        If Not flagTELRATECEncData Then
+        Dim decrypted As Boolean = New TELRATECEncryption().DecryptFile_InMemory(downloaded, documentBytes, Decrypt_Global_Key(gKey))
+        If Not decrypted Then
             Show_Message(My.Resources.Doküman_şifresi_çözülemedi)
 
 
@@ -743,10 +743,10 @@ Partial Public Class frmSafeVision2
         lblStatus.Text = My.Resources.Doküman_gösterime_hazırlanıyor
         Application.DoEvents()
 
-        fs.Close()
-        fs.Dispose()
-        fs = Nothing
-        Dim ms As MemoryStream = New MemoryStream(s)
+        downloaded.Close()
+        downloaded.Dispose()
+        downloaded = Nothing
+        Dim ms As MemoryStream = New MemoryStream(documentBytes)
         Try
             pdfDocument.Load(ms)
         Catch ex As Exception
