@@ -16,10 +16,6 @@ Imports TELRATEC.Utilities
 Partial Public Class frmSafeVision2
     Inherits RadRibbonForm
 
-#Region "Declarations"
-
-#End Region
-
 #Region "ToolBar Events"
 
     ''' <summary>
@@ -307,7 +303,7 @@ Partial Public Class frmSafeVision2
 
 #End Region
 
-#Region "Annot Charge"
+#Region "Markup Checks and Posting"
 
     ''' <summary>
     ''' True only for a Square whose Contents equals the redaction marker. The annotation must not
