@@ -659,9 +659,6 @@ Partial Public Class frmSafeVision2
 
         ElseIf TypeOf e.Annotation Is O2S.Components.PDFView4NET.Annotations.PDFFreeTextAnnotation Then
 
-            Dim ft As O2S.Components.PDFView4NET.Annotations.PDFFreeTextAnnotation
-            ft = CType(e.Annotation, O2S.Components.PDFView4NET.Annotations.PDFFreeTextAnnotation)
-
         ElseIf TypeOf e.Annotation Is O2S.Components.PDFView4NET.Annotations.PDFStampAnnotation Then
 
 
