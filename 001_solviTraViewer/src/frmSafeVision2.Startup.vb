@@ -416,18 +416,18 @@ Partial Public Class frmSafeVision2
         Dim versionOldItems As String() = items(1).Split("|"c)
 
         ' Check if version info is valid
-        Dim NewVersion As New Integer
+        Dim programVersion As New Integer
 
-        Dim OldVersion As New Integer
+        Dim publishedVersion As New Integer
 
 
-        OldVersion = Get_Numeric_Version_Info(versionNewItems(0))
+        publishedVersion = Get_Numeric_Version_Info(versionNewItems(0))
 
-        NewVersion = Get_Numeric_Version_Info(ExcludeBuildNumber(Application.ProductVersion))
+        programVersion = Get_Numeric_Version_Info(ExcludeBuildNumber(Application.ProductVersion))
 
 
         'Match
-        If NewVersion = OldVersion Then
+        If programVersion = publishedVersion Then
             Return True
         End If
 
@@ -437,7 +437,7 @@ Partial Public Class frmSafeVision2
             oldVersionNextNewVersion = Get_Numeric_Version_Info(versionOldItems(0))
         End If
 
-        If oldVersionNextNewVersion > NewVersion Then
+        If oldVersionNextNewVersion > programVersion Then
             'This is a logic that is the opposite of second part. Here prev version is higher than current version
             'prev version will be in the second part (index 1). Condition will be satisifed if the previous version is higher 
             'than the current
@@ -454,7 +454,7 @@ Partial Public Class frmSafeVision2
 
             Return False
             'Check if version of application is greater than current version
-        ElseIf NewVersion < OldVersion Then
+        ElseIf programVersion < publishedVersion Then
 
             If solviTra.MessageBox.Show(My.Resources.solviTra_SafeVision_ın & versionNewItems(0) &
                                My.Resources._numaralı_yeni_versiyonu & versionNewItems(2) & My.Resources._tarihinde_yayınlanmıştır & vbNewLine & vbNewLine &
