@@ -535,11 +535,10 @@ Partial Public Class frmSafeVision2
         For Each lPage In pdfDocument.Pages
             For Each lAnnot In lPage.Annotations
                 If Is_SafeVision_Markup(lAnnot) = True AndAlso Is_Redaction_Type(lAnnot) = True Then
-                    Dim lRectAnnot As Annotations.PDFRectangleAnnotation = lAnnot
                     If is_visible = False Then
-                        lRectAnnot.Flags = Annotations.PDFAnnotationFlags.Hidden
+                        lAnnot.Flags = Annotations.PDFAnnotationFlags.Hidden
                     Else
-                        lRectAnnot.Flags = gDefaultRedactionFlags
+                        lAnnot.Flags = gDefaultRedactionFlags
                     End If
 
                 End If
