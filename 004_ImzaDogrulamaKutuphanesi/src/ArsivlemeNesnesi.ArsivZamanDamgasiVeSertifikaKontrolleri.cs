@@ -312,20 +312,20 @@ namespace ImzaDogrulamaKutuphanesi
                 // to the chain and revocation checks; every other value returns at once.
                 switch (kontrolSonucu)
                 {
-                    case 14:
+                    case ZamanDamgasiNesnesi.ZAMAN_DAMGASI_DOGRULAMA_ZAMAN_SERTIFIKA_GECERLILIGI_DISINDA:
                         zincirDogrulamaHataKodu = ARSIV_DOGRULAMA_ZAMAN_DAMGASI_ZAMAN_SERTIFIKA_GECERLILIGI_DISINDA;
                         return ARSIV_DOGRULAMA_ZAMAN_DAMGASI_ZAMAN_SERTIFIKA_GECERLILIGI_DISINDA;
-                    case 11:
-                        zincirDogrulamaHataKodu = 301;
-                        return 301;
-                    case 15:
+                    case ZamanDamgasiNesnesi.ZAMAN_DAMGASI_DOGRULAMA_KRIPTOGRAFIK_GECERSIZ:
+                        zincirDogrulamaHataKodu = ARSIV_DOGRULAMA_ZAMAN_DAMGASI_KRIPTOGRAFIK_GECERSIZ;
+                        return ARSIV_DOGRULAMA_ZAMAN_DAMGASI_KRIPTOGRAFIK_GECERSIZ;
+                    case ZamanDamgasiNesnesi.ZAMAN_DAMGASI_DOGRULAMA_ISLEMINDE_HATA_OLUSTU:
                         zincirDogrulamaHataKodu = ARSIV_DOGRULAMA_ISLEMINDE_HATA_OLUSTU;
                         return ARSIV_DOGRULAMA_ISLEMINDE_HATA_OLUSTU;
-                    case 12:
-                        zincirDogrulamaHataKodu = 304;
-                        return 304;
-                    case 10:
-                        zincirDogrulamaHataKodu = 300;
+                    case ZamanDamgasiNesnesi.ZAMAN_DAMGASI_DOGRULAMA_ISLEMINDE_SERTIFIKA_BULUNAMADI:
+                        zincirDogrulamaHataKodu = ARSIV_DOGRULAMA_ZAMAN_DAMGASI_SERTIFIKA_BULUNAMADI;
+                        return ARSIV_DOGRULAMA_ZAMAN_DAMGASI_SERTIFIKA_BULUNAMADI;
+                    case ZamanDamgasiNesnesi.ZAMAN_DAMGASI_DOGRULAMA_GECERLI:
+                        zincirDogrulamaHataKodu = ARSIV_DOGRULAMA_GECERLI;
                         // A successful token check clears the message so a leftover text is not
                         // shown as an error.
                         zincirDogrulamaInfo = "";
@@ -344,7 +344,7 @@ namespace ImzaDogrulamaKutuphanesi
                 if (zincirdogrulama.dogrulamaSonucuAl() != 0)
                 {
                     zincirDogrulamaInfo = zincirdogrulama.dogrulamaSonucMesajiAl();
-                    return 302;
+                    return ARSIV_DOGRULAMA_ZAMAN_DAMGASI_SERTIFIKASI_DOGRULANAMADI;
                 }
                 ArrayList zincir = zincirdogrulama.kokleBaslayanZincirAl();
                 Console.WriteLine("ZD zincir boyutu = " + zincir.Count);
@@ -370,7 +370,7 @@ namespace ImzaDogrulamaKutuphanesi
 
                     // OCSP results 60 and 61 fall back to a CRL check; 66 counts as success; any
                     // other OCSP result fails with 310.
-                    if (ocspKontrol == 60 || ocspKontrol == 61)
+                    if (ocspKontrol == OCSP_ADRESI_BULUNAMADI || ocspKontrol == OCSP_BAGLANTISI_KURULAMADI)
                     {
                         CRLIslemleri ss = new CRLIslemleri();
                         int crlsonuc;
@@ -389,20 +389,20 @@ namespace ImzaDogrulamaKutuphanesi
                         {
                             zincirDogrulamaHataKodu = crlsonuc;
                             zincirDogrulamaInfo = getMessageForRevocationCheckResult(crlsonuc, (X509Certificate)zincir[i]);
-                            return 310;
+                            return ARSIV_DOGRULAMA_ZAMAN_DAMGASI_ESHS_ZINCIRI_GECERLI_DEGIL;
 
                         }
                     }
-                    else if (ocspKontrol != 66)
+                    else if (ocspKontrol != OCSP_SERTIFIKA_GECERLI)
                     {
                         Console.WriteLine("ocsp sonuc = " + ocspKontrol);
                         zincirDogrulamaHataKodu = ocspKontrol;
                         sonOcspZincirKontrolSonucu = ocspIslemleri.sonZincirKontrolSonucuAl();
                         zincirDogrulamaInfo = getMessageForRevocationCheckResult(ocspKontrol, (X509Certificate)zincir[i]);
-                        return 310;
+                        return ARSIV_DOGRULAMA_ZAMAN_DAMGASI_ESHS_ZINCIRI_GECERLI_DEGIL;
                     }
                 }
-                return 300;
+                return ARSIV_DOGRULAMA_GECERLI;
             }
             catch (Exception e)
             {

@@ -140,7 +140,7 @@ namespace ImzaDogrulamaKutuphanesi
                     // The signing time must lie inside the signer certificate's validity period,
                     // with both ends inclusive; CompareTo only fails when NotBefore is later or
                     // NotAfter is earlier.
-                    return 110;
+                    return ESCXLONG_DOGRULAMA_IMZA_ZAMANI_SERTIFIKA_GECERLILIK_SURESININ_DISINDA;
                 }
 
                 //check the references
@@ -173,13 +173,13 @@ namespace ImzaDogrulamaKutuphanesi
 
                 // Only results 700 and 705 go on to the status checks. Every other result ends in
                 // return code 112, with a message set for the known causes.
-                if (revocationReferansKontrolu == 700 || revocationReferansKontrolu == 705)
+                if (revocationReferansKontrolu == REV_REF_OK || revocationReferansKontrolu == REV_REF_COUNT_MORE_THAN_VAL_COUNT)
                 {
                     //check signer cert status
                     //signer sertifikas iptal edilmis mi
                     int iptalSonucu = checkRevocationOfCertInESCXLong(imzaByteDizisi, signerCert, (X509Certificate)issuerChain[issuerChain.Count - 1], certs, zaman);
 
-                    if (iptalSonucu == 66 || iptalSonucu == 114)
+                    if (iptalSonucu == OCSP_SERTIFIKA_GECERLI || iptalSonucu == CRL_KONTROLUNE_GORE_SERTIFIKA_GECERLI)
                     {
                         //ara sertifikalar iptal edilmis mi
                         for (int i = issuerChain.Count - 1; i >= 0; i--)
@@ -201,7 +201,7 @@ namespace ImzaDogrulamaKutuphanesi
                             if (i == 0 && iptalCheck == IPTAL_KAYDI_BULUNAMADI)
                             {
                                 //burada durmamalı
-                            } else if (iptalCheck != 66 && iptalCheck != 114)
+                            } else if (iptalCheck != OCSP_SERTIFIKA_GECERLI && iptalCheck != CRL_KONTROLUNE_GORE_SERTIFIKA_GECERLI)
                             {
                                 iptalKontrolDurumuKodu = iptalCheck;
                                 escxlongDogrulamaHataMesaji = getMessageForRevocationCheckResult(iptalCheck, currCert);
@@ -220,7 +220,7 @@ namespace ImzaDogrulamaKutuphanesi
                         // Results 60 and 61 mean that OCSP could not be used for the root, so the
                         // code falls back to a CRL check. For the CRL check, both "valid" and 121
                         // are accepted.
-                        if (ocpsResponse == 60 || ocpsResponse == 61) //sertifikada ocsp bilgisi yoksa ocsp sorgulanamaz
+                        if (ocpsResponse == OCSP_ADRESI_BULUNAMADI || ocpsResponse == OCSP_BAGLANTISI_KURULAMADI) //sertifikada ocsp bilgisi yoksa ocsp sorgulanamaz
                         {
                             CRLIslemleri crlIslemleri = new CRLIslemleri();
                             int crlResponse = crlIslemleri.sertifikaCrlKontroluYap(imzaSahibiKok, imzaSahibiKok, zaman);
@@ -232,7 +232,7 @@ namespace ImzaDogrulamaKutuphanesi
                                 escxlongDogrulamaHataMesaji = getMessageForRevocationCheckResult(crlResponse, imzaSahibiKok);
                                 return ESCXLONG_DOGRULAMA_SERTIFIKA_ZINCIRINDE_GECERSIZ_SERTIFIKA;
                             }
-                        } else if (ocpsResponse != 66) {
+                        } else if (ocpsResponse != OCSP_SERTIFIKA_GECERLI) {
                             kokCevrimiciIptalKontrolSonucu = ocpsResponse;
                             iptalKontrolDurumuKodu = ocpsResponse;
                             escxlongDogrulamaHataMesaji = getMessageForRevocationCheckResult(ocpsResponse, imzaSahibiKok);
@@ -248,12 +248,12 @@ namespace ImzaDogrulamaKutuphanesi
                             X509Certificate tsaIssuerRootCert = (X509Certificate)tsaIssuerChain[tsaIssuerChain.Count - 1];
                             int iptalCheck = checkRevocationOfCertInESCXLong(imzaByteDizisi, tsa, tsaIssuerRootCert, certs, zaman);
 
-                            if (iptalCheck != 66 && iptalCheck != 114)
+                            if (iptalCheck != OCSP_SERTIFIKA_GECERLI && iptalCheck != CRL_KONTROLUNE_GORE_SERTIFIKA_GECERLI)
                             {
                                 iptalKontrolDurumuKodu = iptalCheck;
                                 // A failed TSA check returns 113 without setting a message; only
                                 // the revocation code can be read back.
-                                return 113;
+                                return ESCXLONG_DOGRULAMA_ZAMAN_DAMGASI_SERTIFIKA_DURUMU_GECERSIZ;
                             }
                         }
 
@@ -279,18 +279,18 @@ namespace ImzaDogrulamaKutuphanesi
                         // The check result is mapped to this method's own codes: 0 valid, 1
                         // invalid signature, 8 gives 111, and every other value counts as a
                         // processing error.
-                        if (sb.getImzaDogrulamaSonucu() == 0)
+                        if (sb.getImzaDogrulamaSonucu() == DogrulamaNesnesi.IMZA_GECERLI)
                         {
                             return ESCXLONG_DOGRULAMA_GECERLI;
-                        } else if (sb.getImzaDogrulamaSonucu() == 1)
+                        } else if (sb.getImzaDogrulamaSonucu() == DogrulamaNesnesi.IMZA_GECERSIZ)
                         {
                             return ESCXLONG_DOGRULAMA_IMZA_GECERSIZ;
-                        } else if (sb.getImzaDogrulamaSonucu() == 4)
+                        } else if (sb.getImzaDogrulamaSonucu() == DogrulamaNesnesi.IMZA_DOGRULAMA_ISLEMINDE_HATA_OLUSTU)
                         {
                             return ESCXLONG_DOGRULAMA_ISLEMINDE_HATA_OLUSTU;
-                        } else if (sb.getImzaDogrulamaSonucu() == 8)
+                        } else if (sb.getImzaDogrulamaSonucu() == DogrulamaNesnesi.IMZA_OZET_ALGORITMASI_DESTEKLENMIYOR)
                         {
-                            return 111;
+                            return ESCXLONG_DOGRULAMA_IMZA_OZET_ALGORITMASI_DESTEKLENMIYOR;
                         } else
                         {
                             return ESCXLONG_DOGRULAMA_ISLEMINDE_HATA_OLUSTU;
@@ -345,7 +345,7 @@ namespace ImzaDogrulamaKutuphanesi
 
                 // Every failure in the revocation references returns 112, whether or not a message
                 // was set for it.
-                return 112;
+                return ESCXLONG_DOGRULAMA_IPTAL_BILGI_REFERANSLARI_GECERSIZ;
             }
             catch (Exception e)
             {
@@ -545,7 +545,7 @@ namespace ImzaDogrulamaKutuphanesi
 
                     // 66 means a good OCSP response. The full response is stored as type 1, and
                     // type 2 is a CRL.
-                    if (ocspIslemleri.sonIslemSonucuAl() == 66)
+                    if (ocspIslemleri.sonIslemSonucuAl() == OCSP_SERTIFIKA_GECERLI)
                     {
                         OCSPResponseOrCRL orcOCSP = new OCSPResponseOrCRL(1, ocspResponse); //1 - OCSP - 2 - CRL
                         revInfos.Add(orcOCSP);
@@ -585,7 +585,7 @@ namespace ImzaDogrulamaKutuphanesi
                                 //add the CRL to be used with the OCSP
                                 OCSPResponseOrCRL orcCRLOCSP = new OCSPResponseOrCRL(2, crlIslemleri.sonKontroldenCrlAl());
                                 revInfos.Add(orcCRLOCSP);
-                            } else if (crlResult == CRL_KONTROLU_YAPILAMAZ_SERTIFIKADA_ADRES_BULUNAMADI || crlResult == 110)
+                            } else if (crlResult == CRL_KONTROLU_YAPILAMAZ_SERTIFIKADA_ADRES_BULUNAMADI || crlResult == CRL_DOSYA_OKUNAMADI)
                             {
                                 escxLongHataKodu = ESCXLONG_OLUSTURULMADI_OCSP_VE_CRL_SORGUSU_YAPILAMADI;
                                 return null;
@@ -595,7 +595,7 @@ namespace ImzaDogrulamaKutuphanesi
                                 return null;
                             }
                         }
-                    } else if (ocspIslemleri.sonIslemSonucuAl() == 67 || ocspIslemleri.sonIslemSonucuAl() == 68)
+                    } else if (ocspIslemleri.sonIslemSonucuAl() == OCSP_SERTIFIKA_IPTAL_EDILMIS || ocspIslemleri.sonIslemSonucuAl() == OCSP_SERTIFIKA_BILINMIYOR)
                     {
                         escxLongHataKodu = ESCXLONG_OLUSTURULMADI_OCSP_SORGU_SONUCU_OLUMSUZ;
                         ocspHataKodu = ocspIslemleri.sonIslemSonucuAl();
@@ -614,7 +614,7 @@ namespace ImzaDogrulamaKutuphanesi
                             revInfos.Add(orcCRLOCSP);
                         } else if (crlResult != 121)
                         {
-                            if (crlResult == CRL_KONTROLU_YAPILAMAZ_SERTIFIKADA_ADRES_BULUNAMADI || crlResult == 110)
+                            if (crlResult == CRL_KONTROLU_YAPILAMAZ_SERTIFIKADA_ADRES_BULUNAMADI || crlResult == CRL_DOSYA_OKUNAMADI)
                             {
                                 escxLongHataKodu = ESCXLONG_OLUSTURULMADI_OCSP_VE_CRL_SORGUSU_YAPILAMADI;
                                 return null;

@@ -273,7 +273,7 @@ namespace ImzaDogrulamaKutuphanesi
                                 // certificate, so the next response is tried; any other result
                                 // ends the check. OCSP responses are always checked before any
                                 // CRL.
-                                if (ocspCheckResult != 136)
+                                if (ocspCheckResult != OCSP_CEVABI_VERILEN_SERTIFIKA_ICIN_DEGIL)
                                 {
                                     return ocspCheckResult;
                                 }

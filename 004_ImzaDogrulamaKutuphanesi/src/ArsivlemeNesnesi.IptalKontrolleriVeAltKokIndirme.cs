@@ -299,21 +299,21 @@ namespace ImzaDogrulamaKutuphanesi
 						// For 131 the chain result is saved, because the message for 131 appends
 						// its text. Calling getMessageForRevocationCheckResult with 131 before
 						// this step has set sonOcspZincirKontrolSonucu would dereference null.
-						if(result == 131)
+						if(result == OCSP_YANIT_DOGRULAMA_SERTIFIKASI_DOGRULANAMADI)
 						{
 							this.sonOcspZincirKontrolSonucu = ocspIslemleri.sonZincirKontrolSonucuAl();
 						}
 						return result;
 					}
 				}
-				return 136;
+				return OCSP_CEVABI_VERILEN_SERTIFIKA_ICIN_DEGIL;
 			}
 			catch (Exception e)
 			{
 				escxlongDogrulamaException = e;
 				Console.WriteLine(e.Message);
 				Console.WriteLine(e.StackTrace);
-				return 62;
+				return OCSP_YANIT_GECERSIZ;
 			}
 		}
 
@@ -356,91 +356,91 @@ namespace ImzaDogrulamaKutuphanesi
 			String cn = getCommonName(checkedCert.SubjectDN);
 			switch(revCheckRes)
 			{
-				case 62:
+				case OCSP_YANIT_GECERSIZ:
 				{
 					return cn + " isimli sertifika için verilen OCSP cevabı geçersiz";
 				}
-				case 66:
+				case OCSP_SERTIFIKA_GECERLI:
 				{
 					return cn + " isimli sertifika OCSP kontrolüne göre geçerli";
 				}
-				case 67:
+				case OCSP_SERTIFIKA_IPTAL_EDILMIS:
 				{
 					return cn + " isimli sertifika OCSP kontrolüne göre iptal edilmiş";
 				}
-				case 68:
+				case OCSP_SERTIFIKA_BILINMIYOR:
 				{
 					return cn + " isimli sertifika OCSP kontrolüne göre ESHS tarafından bilinmiyor";
 				}
-				case 65:
+				case OCSP_YANIT_BILINMEYEN_IMZA_ALGORITMASI:
 				{
 					return cn + " isimli sertifika için verilen OCSP cevabı üzerindeki imza algoritması desteklenmiyor";
 				}
-				case 64:
+				case OCSP_YANIT_DOGRULAMA_ISLEMINDE_HATA:
 				{
 					return cn + " isimli sertifika için verilen OCSP cevabı doğrulama işleminde hata";
 				}
-				case 135:
+				case OCSP_YANIT_ZAMANI_YANIT_SERTIFIKASI_GECERLILIK_SURESI_ILE_UYUMSUZ:
 				{
 					return cn + " isimli sertifika için verilen OCSP cevabının zamanı yanıt doğrulama sertifikasının süresi dışında";
 				}
-				case 137:
+				case OCSP_YANIT_ZAMANI_REFERANS_ZAMAN_ILE_UYUMSUZ:
 				{
 					return cn + " isimli sertifika için verilen OCSP cevabı referans zamandan eski";
 				}
-				case 63:
+				case OCSP_YANIT_DOGRULAMA_SERTIFIKASI_BULUNAMADI:
 				{
 					return cn + " isimli sertifika için verilen OCSP cevabında yanıt doğrulama sertifikası bulunamadı";
 				}
-				case 133:
+				case OCSP_YANIT_DOGRULAMA_SERTIFIKASI_SURE_HATASI:
 				{
 					return cn + " isimli sertifika için verilen OCSP cevabı doğrulama sertifikası geçerlilik süresi sona ermiş";
 				}
-				case 134:
+				case OCSP_YANIT_DOGRULAMA_SERTIFIKASI_CRL_HATASI:
 				{
 					return cn + " isimli sertifika için verilen OCSP cevabı doğrulama sertifikası SİL kontrolüyle doğrulanamadı";
 				}
-				case 131:
+				case OCSP_YANIT_DOGRULAMA_SERTIFIKASI_DOGRULANAMADI:
 				{
 					return cn + " isimli sertifika için verilen OCSP cevabı doğrulama sertifikası güvenilir sertifikalarla doğrulanamadı: " + sonOcspZincirKontrolSonucu.dogrulamaSonucMesajiAl();
 				}
-				case 136:
+				case OCSP_CEVABI_VERILEN_SERTIFIKA_ICIN_DEGIL:
 				{
 					return "OCSP cevabı " + cn + " isimli sertifika için oluşturulmamış";
 				}
-				case 114:
+				case CRL_KONTROLUNE_GORE_SERTIFIKA_GECERLI:
 				{
 					return cn + " isimli sertifika SİL kontrolüne göre geçerli";
 				}
-				case 115:
+				case CRL_KONTROLUNE_GORE_SERTIFIKA_IPTAL_EDILMIS:
 				{
 					return cn + " isimli sertifika SİL kontrolüne göre iptal edilmiş";
 				}
-				case 111:
+				case CRL_DOSYA_YAPISI_BOZUK:
 				{
 					return cn + " isimli sertifika için verilen SİL dosya yapısı bozuk";
 				}
-				case 118:
+				case CRL_DOSYASI_ESKI:
 				{
 					return cn + " isimli sertifika için verilen SİL dosyası geçerlilik süresi uygun değil";
 				}
-				case 113:
+				case CRL_DOSYASI_UZERINDEKI_IMZA_GECERSIZ:
 				{
 					return cn + " isimli sertifika için verilen SİL dosyası üzerindeki imza geçerli değil";
 				}
-				case 116:
+				case CRL_DOSYASINI_IMZALAYAN_ESHS_SERTIFIKASI_BILINMIYOR:
 				{
 					return cn + " isimli sertifika için verilen SİL dosyası güvenilir sertifikalarla doğrulanamadı";
 				}
-				case 119:
+				case CRL_KONTROLUNDE_ISTEMCI_HATASI:
 				{
 					return cn + " isimli sertifika için verilen SİL dosyası kontrol edilirken hata oluştu";
 				}
-				case 601:
+				case IPTAL_KAYDI_BULUNAMADI:
 				{
 					return cn + " isimli sertifika için iptal kontrolü bilgisi bulunamadı";
 				}
-				case 602:
+				case IPTAL_KAYDI_KONTROLUNDE_HATA_OLUSTU:
 				{
 					return cn + " isimli sertifika için iptal kontrolü bilgileri işlenirken hata oluştu";
 				}
