@@ -875,7 +875,7 @@ namespace ImzaDogrulamaKutuphanesi
                                 else
                                     zincirSonuc = ocspIslemleri.sertifikaOCSPSorgusuYap((X509Certificate)xList[i], (X509Certificate)xList[i], timestampTime);
 
-                                if (zincirSonuc == 60 || zincirSonuc == 61)
+                                if (zincirSonuc == DogrulamaNesnesi.OCSP_ADRESI_BULUNAMADI || zincirSonuc == DogrulamaNesnesi.OCSP_BAGLANTISI_KURULAMADI)
                                 {
                                     CRLIslemleri crlIslemleri = new CRLIslemleri();
                                     int crlSonuc;
@@ -886,7 +886,7 @@ namespace ImzaDogrulamaKutuphanesi
                                     else
                                         crlSonuc = crlIslemleri.sertifikaCrlKontroluYap((X509Certificate)xList[i], (X509Certificate)xList[i], timestampTime);
 
-                                    if (crlSonuc == 114 || (crlSonuc == 121 && i == 0))
+                                    if (crlSonuc == DogrulamaNesnesi.CRL_KONTROLUNE_GORE_SERTIFIKA_GECERLI || (crlSonuc == 121 && i == 0))
                                         {
                                         continue;
                                     }
@@ -897,7 +897,7 @@ namespace ImzaDogrulamaKutuphanesi
                                         return ZAMAN_DAMGASI_DOGRULAMA_ISLEMINDE_ESHS_ZINCIRI_GECERLI_DEGIL;
                                     }
                                 }
-                                else if (zincirSonuc != 66)
+                                else if (zincirSonuc != DogrulamaNesnesi.OCSP_SERTIFIKA_GECERLI)
                                 {
                                     Console.WriteLine("ocsp sonuc = " + zincirSonuc);
                                     zincirDogrulamaHataKodu = zincirSonuc;
@@ -924,7 +924,7 @@ namespace ImzaDogrulamaKutuphanesi
                             CRLIslemleri crlIslemleri = new CRLIslemleri();
                             for (int i = xList.Count - 1; i >= 1; i--)
                             {
-                                int result = 114;
+                                int result = DogrulamaNesnesi.CRL_KONTROLUNE_GORE_SERTIFIKA_GECERLI;
 
                                 CertificateList verilenCL = crlIslemleri.findCrlIssuedBy(xCrlList, (X509Certificate)xList[i - 1]);
 
@@ -932,7 +932,7 @@ namespace ImzaDogrulamaKutuphanesi
                                 {
                                     result = crlIslemleri.verilenCrlIleKontrolYap(verilenCL.GetDerEncoded(), (X509Certificate)xList[i], (X509Certificate)xList[i - 1], timestampTime);
                                 }
-                                if (result != 114)
+                                if (result != DogrulamaNesnesi.CRL_KONTROLUNE_GORE_SERTIFIKA_GECERLI)
                                 {
                                     zincirDogrulamaHataKodu = result;
                                     zincirDogrulamaInfo = getMessageForRevocationCheckResult(result, (X509Certificate)xList[i]);
@@ -1912,46 +1912,46 @@ namespace ImzaDogrulamaKutuphanesi
             string commonName = getCommonName(checkedCert.SubjectDN);
             switch (revCheckRes)
             {
-                case 66: 
+                case DogrulamaNesnesi.OCSP_SERTIFIKA_GECERLI: 
                     return commonName + " isimli sertifika OCSP kontrolüne göre geçerli";
-                case 67: 
+                case DogrulamaNesnesi.OCSP_SERTIFIKA_IPTAL_EDILMIS: 
                     return commonName + " isimli sertifika OCSP kontrolüne göre iptal edilmiş";
-                case 68: 
+                case DogrulamaNesnesi.OCSP_SERTIFIKA_BILINMIYOR: 
                     return commonName + " isimli sertifika OCSP kontrolüne göre ESHS tarafından bilinmiyor";
-                case 136: 
+                case DogrulamaNesnesi.OCSP_CEVABI_VERILEN_SERTIFIKA_ICIN_DEGIL: 
                     return "OCSP cevabı " + commonName + " isimli sertifika için oluşturulmamış";
-                case 65: 
+                case DogrulamaNesnesi.OCSP_YANIT_BILINMEYEN_IMZA_ALGORITMASI: 
                     return commonName + " isimli sertifika için verilen OCSP cevabı üzerindeki imza algoritması desteklenmiyor";
-                case 64: 
+                case DogrulamaNesnesi.OCSP_YANIT_DOGRULAMA_ISLEMINDE_HATA: 
                     return commonName + " isimli sertifika için verilen OCSP cevabı doğrulama işleminde hata";
-                case 63: 
+                case DogrulamaNesnesi.OCSP_YANIT_DOGRULAMA_SERTIFIKASI_BULUNAMADI: 
                     return commonName + " isimli sertifika için verilen OCSP cevabında yanıt doğrulama sertifikası bulunamadı";
-                case 134: 
+                case DogrulamaNesnesi.OCSP_YANIT_DOGRULAMA_SERTIFIKASI_CRL_HATASI: 
                     return commonName + " isimli sertifika için verilen OCSP cevabı doğrulama sertifikası SİL kontrolüyle doğrulanamadı";
-                case 131: 
+                case DogrulamaNesnesi.OCSP_YANIT_DOGRULAMA_SERTIFIKASI_DOGRULANAMADI: 
                     return commonName + " isimli sertifika için verilen OCSP cevabı doğrulama sertifikası güvenilir sertifikalarla doğrulanamadı: " + this.sonOcspZincirKontrolSonucu.dogrulamaSonucMesajiAl();
-                case 133: 
+                case DogrulamaNesnesi.OCSP_YANIT_DOGRULAMA_SERTIFIKASI_SURE_HATASI: 
                     return commonName + " isimli sertifika için verilen OCSP cevabı doğrulama sertifikası geçerlilik süresi sona ermiş";
-                case 62: 
+                case DogrulamaNesnesi.OCSP_YANIT_GECERSIZ: 
                     return commonName + " isimli sertifika için verilen OCSP cevabı geçersiz";
-                case 135: 
+                case DogrulamaNesnesi.OCSP_YANIT_ZAMANI_YANIT_SERTIFIKASI_GECERLILIK_SURESI_ILE_UYUMSUZ: 
                     return commonName + " isimli sertifika için verilen OCSP cevabının zamanı yanıt doğrulama sertifikasının süresi dışında";
-                case 137: 
+                case DogrulamaNesnesi.OCSP_YANIT_ZAMANI_REFERANS_ZAMAN_ILE_UYUMSUZ: 
                     return commonName + " isimli sertifika için verilen OCSP cevabı referans zamandan eski";
 
-                case 114: 
+                case DogrulamaNesnesi.CRL_KONTROLUNE_GORE_SERTIFIKA_GECERLI: 
                     return commonName + " isimli sertifika SİL kontrolüne göre geçerli";
-                case 115: 
+                case DogrulamaNesnesi.CRL_KONTROLUNE_GORE_SERTIFIKA_IPTAL_EDILMIS: 
                     return commonName + " isimli sertifika SİL kontrolüne göre iptal edilmiş";
-                case 111: 
+                case DogrulamaNesnesi.CRL_DOSYA_YAPISI_BOZUK: 
                     return commonName + " isimli sertifika için verilen SİL dosya yapısı bozuk";
-                case 118: 
+                case DogrulamaNesnesi.CRL_DOSYASI_ESKI: 
                     return commonName + " isimli sertifika için verilen SİL dosyası geçerlilik süresi uygun değil";
-                case 113: 
+                case DogrulamaNesnesi.CRL_DOSYASI_UZERINDEKI_IMZA_GECERSIZ: 
                     return commonName + " isimli sertifika için verilen SİL dosyası üzerindeki imza geçerli değil";
-                case 116: 
+                case DogrulamaNesnesi.CRL_DOSYASINI_IMZALAYAN_ESHS_SERTIFIKASI_BILINMIYOR: 
                     return commonName + " isimli sertifika için verilen SİL dosyası güvenilir sertifikalarla doğrulanamadı";
-                case 119: 
+                case DogrulamaNesnesi.CRL_KONTROLUNDE_ISTEMCI_HATASI: 
                     return commonName + " isimli sertifika için verilen SİL dosyası kontrol edilirken hata oluştu";
                 default: 
                     return "";
