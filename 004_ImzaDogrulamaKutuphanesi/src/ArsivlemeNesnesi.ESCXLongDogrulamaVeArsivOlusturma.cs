@@ -122,16 +122,16 @@ namespace ImzaDogrulamaKutuphanesi
 
                 //zaman damgasini al
                 ZamanDamgasiNesnesi zn = new ZamanDamgasiNesnesi();
-                ZamanDamgasiBilgileri zzBilgi = null;
+                ZamanDamgasiBilgileri zdBilgi = null;
 
                 // The signing time is taken from the signature timestamp, not from a signed
                 // attribute, and every later revocation check is evaluated at this time.
-                zzBilgi = zn.imzaZamanDamgasiBilgisiAl(imzaByteDizisi);
+                zdBilgi = zn.imzaZamanDamgasiBilgisiAl(imzaByteDizisi);
 
-                DateTime zaman = zzBilgi.getZaman();
+                DateTime zaman = zdBilgi.getZaman();
 
                 // The TSA certificate is kept for the TSA revocation check further down.
-                X509Certificate tsa = zzBilgi.getZamanDamgasiSertifikasi(); //just for further use
+                X509Certificate tsa = zdBilgi.getZamanDamgasiSertifikasi(); //just for further use
 
                 //check the signing time
                 if (signerCert.NotBefore.CompareTo(zaman) > 0 || signerCert.NotAfter.CompareTo(zaman) < 0)
@@ -499,9 +499,9 @@ namespace ImzaDogrulamaKutuphanesi
                 ZamanDamgasiNesnesi zn = new ZamanDamgasiNesnesi();
                 zn.zamanDamgasiIcinOzetAlgoritmasiBelirle(tsReqHashAlgorithm);
 
-                Byte[] zzZamanDamgasiBytelari = zn.zamanDamgasiOlusturHazirOzetKullan(tsReqHashAlgorithm, hash, zdSunucuAdresi, zdKullanici, zdParola);
+                Byte[] zamanDamgasiBytelari = zn.zamanDamgasiOlusturHazirOzetKullan(tsReqHashAlgorithm, hash, zdSunucuAdresi, zdKullanici, zdParola);
                 
-                X509Certificate zdCertificate = zn.zamanDamgasindanSertifikaOku(zzZamanDamgasiBytelari);
+                X509Certificate zdCertificate = zn.zamanDamgasindanSertifikaOku(zamanDamgasiBytelari);
 
                 // The TSA chain is built only from the trusted list, so a TSA whose issuers are
                 // not in that list stops the archiving.
@@ -627,21 +627,21 @@ namespace ImzaDogrulamaKutuphanesi
                     }
                 }
 
-                Asn1InputStream ais3 = new Asn1InputStream(zzZamanDamgasiBytelari);
+                Asn1InputStream ais3 = new Asn1InputStream(zamanDamgasiBytelari);
                 Asn1Sequence seq3 = (Asn1Sequence)ais3.ReadObject();
-                ContentInfo zzZamanDamgasiContentInfo = ContentInfo.GetInstance(seq3);
-                Asn1InputStream ais4 = new Asn1InputStream(zzZamanDamgasiContentInfo.Content.GetDerEncoded());
+                ContentInfo zamanDamgasiContentInfo = ContentInfo.GetInstance(seq3);
+                Asn1InputStream ais4 = new Asn1InputStream(zamanDamgasiContentInfo.Content.GetDerEncoded());
                 Asn1Sequence seq4 = (Asn1Sequence)ais4.ReadObject();
-                SignedData zzZamanDamgasiSignedData = SignedData.GetInstance(seq4);
-                DerSequence zzZamanDamgasiSignerInfoSeq = (DerSequence)zzZamanDamgasiSignedData.SignerInfos[0];
-                SignerInfo zzZamanDamgasiSignerInfo = new SignerInfo(zzZamanDamgasiSignerInfoSeq);
+                SignedData zamanDamgasiSignedData = SignedData.GetInstance(seq4);
+                DerSequence zamanDamgasiSignerInfoSeq = (DerSequence)zamanDamgasiSignedData.SignerInfos[0];
+                SignerInfo zamanDamgasiSignerInfo = new SignerInfo(zamanDamgasiSignerInfoSeq);
 
 
                 // The new timestamp's own signerInfo is extended with the signer chain and the
                 // collected revocation data. When this returns null, archiving stops.
-                SignerInfo zzSignerInfoWthAdes14 = updateSignerInfoForESCXLong(zzZamanDamgasiSignerInfo, zdCertificate, chainCertsSigner, revInfos);
+                SignerInfo zamanDamgasiSignerInfoESCXLong = updateSignerInfoForESCXLong(zamanDamgasiSignerInfo, zdCertificate, chainCertsSigner, revInfos);
 
-                if (zzSignerInfoWthAdes14 == null)
+                if (zamanDamgasiSignerInfoESCXLong == null)
                 {
                     arsivlemeHataKodu = ARSIV_OLUSTURULMADI_ISLEM_SIRASINDA_HATA;
                     return null;
@@ -649,22 +649,22 @@ namespace ImzaDogrulamaKutuphanesi
 
                 // The timestamp token is rebuilt around the extended signerInfo and wrapped as the
                 // value of the archive-timestamp-v2 attribute.
-                var zzAdes14SignedDataWithoutAdesV2 = new SignedData(zzZamanDamgasiSignedData.DigestAlgorithms,
-                zzZamanDamgasiSignedData.EncapContentInfo,
-                zzZamanDamgasiSignedData.Certificates,
-                zzZamanDamgasiSignedData.CRLs,
-                new DerSet(zzSignerInfoWthAdes14));
+                var zamanDamgasiSignedDataESCXLong = new SignedData(zamanDamgasiSignedData.DigestAlgorithms,
+                zamanDamgasiSignedData.EncapContentInfo,
+                zamanDamgasiSignedData.Certificates,
+                zamanDamgasiSignedData.CRLs,
+                new DerSet(zamanDamgasiSignerInfoESCXLong));
 
-                var zzAdesV2contentInfo = new ContentInfo(zzZamanDamgasiContentInfo.ContentType, zzAdes14SignedDataWithoutAdesV2);
+                var arsivZamanDamgasiContentInfo = new ContentInfo(zamanDamgasiContentInfo.ContentType, zamanDamgasiSignedDataESCXLong);
 
                 var cmsAttrs1SeqIdentifier = new DerObjectIdentifier(ARCHIVE_TIMESTAMP_V2_ATTRIBUTE_OBJ_ID);
-                var cmsAttrs1SeqValue = new DerSet(zzAdesV2contentInfo);
+                var cmsAttrs1SeqValue = new DerSet(arsivZamanDamgasiContentInfo);
 
                 Org.BouncyCastle.Asn1.Cms.Attribute archiveTsAttr = new Org.BouncyCastle.Asn1.Cms.Attribute(cmsAttrs1SeqIdentifier, cmsAttrs1SeqValue);
 
                 DerSet uattr = (DerSet)signerInfo.UnauthenticatedAttributes;
 
-                var i3 = 0;
+                var attrIndex = 0;
                 // The existing unsigned attributes are copied and the archive timestamp is added
                 // after them. The DER set may still reorder them when encoded.
                 Asn1Encodable[] atArray = new Asn1Encodable[uattr.Count + 1];
@@ -672,30 +672,30 @@ namespace ImzaDogrulamaKutuphanesi
                 while (iter2.MoveNext())
                 {
                     DerSequence s = (DerSequence)iter2.Current;
-                    atArray[i3] = s;
-                    i3++;
+                    atArray[attrIndex] = s;
+                    attrIndex++;
                 }
 
                 atArray[uattr.Count] = archiveTsAttr;
 
-                Asn1Set unauthenticatedAttributesWithArchiveV3Timestamp = new DerSet(atArray);
+                Asn1Set unauthenticatedAttributesWithArchiveTimestamp = new DerSet(atArray);
 
                 // Every signed field is kept as it was, so the original signature stays valid;
                 // only the unsigned attributes change.
-                SignerInfo zzSignerInfoWthExtendedAdesX14 = new SignerInfo(signerInfo.SignerID,
+                SignerInfo signerInfoWithArchiveTimestamp = new SignerInfo(signerInfo.SignerID,
                         signerInfo.DigestAlgorithm, signerInfo.AuthenticatedAttributes,
                         signerInfo.DigestEncryptionAlgorithm, signerInfo.EncryptedDigest,
-                        unauthenticatedAttributesWithArchiveV3Timestamp);
+                        unauthenticatedAttributesWithArchiveTimestamp);
 
-                var zzExtendedAdesX14SignedData = new SignedData(signedData.DigestAlgorithms,
+                var signedDataWithArchiveTimestamp = new SignedData(signedData.DigestAlgorithms,
                 signedData.EncapContentInfo,
                 signedData.Certificates,
                 signedData.CRLs,
-                new DerSet(zzSignerInfoWthExtendedAdesX14));
+                new DerSet(signerInfoWithArchiveTimestamp));
 
-                var zzExtendedAdesX14SignedDataWrapper = new ContentInfo(contentInfo.ContentType, zzExtendedAdesX14SignedData);
+                var contentInfoWithArchiveTimestamp = new ContentInfo(contentInfo.ContentType, signedDataWithArchiveTimestamp);
 
-                return zzExtendedAdesX14SignedDataWrapper.GetDerEncoded();
+                return contentInfoWithArchiveTimestamp.GetDerEncoded();
             } catch (Exception e)
             {
                 arsivlemeHataKodu = ARSIV_OLUSTURULMADI_ISLEM_SIRASINDA_HATA;
