@@ -131,7 +131,7 @@ namespace ImzaDogrulamaKutuphanesi
             ZamanDamgasiNesnesi zdn = new ZamanDamgasiNesnesi();
             // Both the timestamp's own digest algorithm and the one reported for the archive token
             // are checked against the unwanted list.
-            String zdozetAlgoritmaOid = zdn.zamanDamgasindanOzetAlgoritmasiOku(((Asn1Encodable)ci).GetDerEncoded());
+            String zdozetAlgoritmaOid = zdn.zamanDamgasindanOzetAlgoritmasiOku(ci.GetDerEncoded());
             if (istenmeyenOzetAlgoritmalari != null && istenmeyenOzetAlgoritmalari.Contains(zdozetAlgoritmaOid))
                 return true;
 
@@ -193,7 +193,7 @@ namespace ImzaDogrulamaKutuphanesi
                 // made, so stamps added later do not enter the digest.
                 SignerInfo signerinfowJustLastArchiveTokenWihtoutSignature = removeNewArchiveTokens(si, encapCiData);
                 ZamanDamgasiNesnesi zdOkuyucu = new ZamanDamgasiNesnesi();
-                String zdMessageImprintDigestAlgorithmOid = zdOkuyucu.zamanDamgasindanMessageImprintAlgoritmasiOku(((Asn1Encodable)encapCiData).GetDerEncoded());
+                String zdMessageImprintDigestAlgorithmOid = zdOkuyucu.zamanDamgasindanMessageImprintAlgoritmasiOku(encapCiData.GetDerEncoded());
                 IDigest digestObject = getDigestObject(zdMessageImprintDigestAlgorithmOid);
 
                 // The message imprint is rebuilt from a fixed sequence: encapsulated content info,
@@ -305,7 +305,7 @@ namespace ImzaDogrulamaKutuphanesi
                 byte[] zdmessageimprint = new byte[digestObject.GetDigestSize()];
                 digestObject.DoFinal(zdmessageimprint, 0);
 
-                int kontrolSonucu = zdOkuyucu.zamanDamgasiTokenDogrulaHazirOzetKullan(((Asn1Encodable)encapCiData).GetDerEncoded(), zdmessageimprint);
+                int kontrolSonucu = zdOkuyucu.zamanDamgasiTokenDogrulaHazirOzetKullan(encapCiData.GetDerEncoded(), zdmessageimprint);
 
                 zincirDogrulamaInfo = zdOkuyucu.eshsZinciriDogrulamaHataMesajiAl();
                 // Token check results are mapped to archive results: only 10 (token valid) goes on
@@ -336,7 +336,7 @@ namespace ImzaDogrulamaKutuphanesi
                 }
 
                 //zincir kontrolü
-                X509Certificate x509SignatureCert = zdOkuyucu.zamanDamgasindanSertifikaOku(((Asn1Encodable)encapCiData).GetDerEncoded());
+                X509Certificate x509SignatureCert = zdOkuyucu.zamanDamgasindanSertifikaOku(encapCiData.GetDerEncoded());
                 SertifikaZincirIslemleri sertifikaZincirIslemleri = new SertifikaZincirIslemleri();
                 ZincirKontrolSonucu zincirdogrulama = sertifikaZincirIslemleri.zincirDogrulaVeOlustur(x509SignatureCert, kokler);
                 // Any non-zero chain result stops here with 302, before any revocation query is
@@ -350,7 +350,7 @@ namespace ImzaDogrulamaKutuphanesi
                 Console.WriteLine("ZD zincir boyutu = " + zincir.Count);
                 // Revocation is checked as of the time written in the stamp, not the current time,
                 // so a certificate revoked later still passes.
-                DateTime kontrolTarihi = zdOkuyucu.zamanDamgasiBilgileriniAl(((Asn1Encodable)encapCiData).GetDerEncoded()).getZaman();
+                DateTime kontrolTarihi = zdOkuyucu.zamanDamgasiBilgileriniAl(encapCiData.GetDerEncoded()).getZaman();
  
                 OCSPIslemleri ocspIslemleri = new OCSPIslemleri();
                 ocspIslemleri.eshsSertifikaListesiYukle(kokler);

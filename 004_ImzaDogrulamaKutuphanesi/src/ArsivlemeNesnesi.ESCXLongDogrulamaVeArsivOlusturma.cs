@@ -409,7 +409,7 @@ namespace ImzaDogrulamaKutuphanesi
                 byte[] digestedContent = signedData.EncapContentInfo.GetDerEncoded();
                 // hashedLength is counted up but never read.
                 long hashedLength = digestedContent.Length;
-                digest.BlockUpdate(digestedContent, 0, (int)digestedContent.Length);
+                digest.BlockUpdate(digestedContent, 0, digestedContent.Length);
 
                 // For a detached signature the file is read in 10 KB blocks. Only a read that
                 // returns 0 ends the loop, so short reads are fine.
@@ -436,7 +436,7 @@ namespace ImzaDogrulamaKutuphanesi
                     // inside SignedData. This way the bytes that are hashed are the same as the
                     // field's real encoding.
                     derCerts[0] = 0xA0;
-                    hashedLength += (long)derCerts.Length;
+                    hashedLength += derCerts.Length;
                     digest.BlockUpdate(derCerts, 0, derCerts.Length);
                 }
 
@@ -447,7 +447,7 @@ namespace ImzaDogrulamaKutuphanesi
                     derCrls = signedData.CRLs.GetDerEncoded();
                     // The same retagging is done for CRLs, which use the [1] tag.
                     derCrls[0] = 0xA1;
-                    hashedLength += (long)derCrls.Length;
+                    hashedLength += derCrls.Length;
                     digest.BlockUpdate(derCrls, 0, derCrls.Length);
                 }
                 
@@ -485,7 +485,7 @@ namespace ImzaDogrulamaKutuphanesi
                     writtenLen += ((byte[])attributes[i]).Length;
                 }
                 
-                hashedLength += (long)attrBuf.Length;
+                hashedLength += attrBuf.Length;
                 digest.BlockUpdate(attrBuf, 0, attrBuf.Length);
 
                 //Dikkat: block update cagrilsa sira nasil basildiysa DoFinal de oyle cagrilmali
@@ -668,7 +668,7 @@ namespace ImzaDogrulamaKutuphanesi
                 // The existing unsigned attributes are copied and the archive timestamp is added
                 // after them. The DER set may still reorder them when encoded.
                 Asn1Encodable[] atArray = new Asn1Encodable[uattr.Count + 1];
-                IEnumerator iter2 = ((Asn1Set)uattr).GetEnumerator();
+                IEnumerator iter2 = uattr.GetEnumerator();
                 while (iter2.MoveNext())
                 {
                     DerSequence s = (DerSequence)iter2.Current;

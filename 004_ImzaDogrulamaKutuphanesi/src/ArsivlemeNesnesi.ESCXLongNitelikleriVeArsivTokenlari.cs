@@ -59,7 +59,7 @@ namespace ImzaDogrulamaKutuphanesi
                     {
                         Asn1InputStream ocspAsn = new Asn1InputStream(resOrCrl.getOcspResponseBytes());
                         Asn1Sequence ocspSeq = (Asn1Sequence)ocspAsn.ReadObject();
-                        BasicOcspResponse ocspResp = BasicOcspResponse.GetInstance((object)ocspSeq);
+                        BasicOcspResponse ocspResp = BasicOcspResponse.GetInstance(ocspSeq);
                         // The OCSP response is identified by its responder ID and producedAt time.
                         // Its hash is taken over the exact bytes as supplied, not over a
                         // re-encoding.
@@ -174,7 +174,7 @@ namespace ImzaDogrulamaKutuphanesi
                     //Bu sekilde de cevrilebiliyor arada manali setter getter objeleri olmadan direk dogru aliyoruz
                     Asn1InputStream crlAsn1In = new Asn1InputStream(crlByte);
                     Asn1Sequence crlSeq = (Asn1Sequence)crlAsn1In.ReadObject();
-                    CertificateList crlCl = CertificateList.GetInstance((object)crlSeq);
+                    CertificateList crlCl = CertificateList.GetInstance(crlSeq);
                     crlArr[i] = crlCl;
                 }
 
@@ -345,7 +345,7 @@ namespace ImzaDogrulamaKutuphanesi
             // original order.
             DerSet unsignedAttributes = (DerSet)parentSignerInfo.UnauthenticatedAttributes;
             ArrayList derSequenceList = new ArrayList();
-            IEnumerator uEnums = ((Asn1Set)unsignedAttributes).GetEnumerator();
+            IEnumerator uEnums = unsignedAttributes.GetEnumerator();
             while (uEnums.MoveNext())
             {
                 DerSequence seq = (DerSequence)uEnums.Current;

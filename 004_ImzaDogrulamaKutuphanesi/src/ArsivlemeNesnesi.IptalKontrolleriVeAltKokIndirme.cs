@@ -51,7 +51,7 @@ namespace ImzaDogrulamaKutuphanesi
 			{
 				// The hash is taken over the DER re-encoding of the parsed CRL. A reference hash
 				// computed over a differently encoded copy will not match.
-				bytes = ((Asn1Encodable) crl).GetDerEncoded();
+				bytes = crl.GetDerEncoded();
 				Console.WriteLine("In compareCrlRefWithValue, Issuer CN = " + (String) crl.Issuer.GetValues(X509Name.CN)[0]);
 
 				// Without a CrlIdentifier, only the hash is compared.
@@ -149,8 +149,8 @@ namespace ImzaDogrulamaKutuphanesi
 			{
 				// The responder IDs are compared as DER bytes. A by-name ID and a by-key ID for
 				// the same responder therefore do not match.
-				id1 = ((Asn1Encodable) responseId.OcspIdentifier.OcspResponderID).GetDerEncoded();
-				id2 = ((Asn1Encodable) basicOcspResp.TbsResponseData.ResponderID).GetDerEncoded();
+				id1 = responseId.OcspIdentifier.OcspResponderID.GetDerEncoded();
+				id2 = basicOcspResp.TbsResponseData.ResponderID.GetDerEncoded();
 				if (!DogrulamaNesnesi.areByteArraysEqual(id1, id2))
 				{
 					return REF_OCSP_ID_ERROR;
@@ -162,7 +162,7 @@ namespace ImzaDogrulamaKutuphanesi
 					return REF_OCSP_TIME_ERROR;
 				}
 
-				basicOcspRespEncoded = ((Asn1Encodable) basicOcspResp).GetDerEncoded();
+				basicOcspRespEncoded = basicOcspResp.GetDerEncoded();
 				// With no OcspRepHash, a matching responder ID and time alone give REF_OCSP_OK.
 				if(responseId.OcspRepHash != null)
 				{
