@@ -656,8 +656,7 @@ namespace ImzaDogrulamaKutuphanesi
         {
             Asn1InputStream aIn = new Asn1InputStream(cert.GetEncoded());
             Asn1Sequence obj = (Asn1Sequence)aIn.ReadObject();
-            X509CertificateStructure vv = X509CertificateStructure.GetInstance(obj);
-            return vv;
+            return X509CertificateStructure.GetInstance(obj);
         }
 
         #endregion

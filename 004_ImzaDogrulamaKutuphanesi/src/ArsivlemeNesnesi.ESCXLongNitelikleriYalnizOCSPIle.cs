@@ -166,9 +166,7 @@ namespace ImzaDogrulamaKutuphanesi
                 // Explicit tag [1] selects the ocspVals choice of RevocationValues. The crlVals
                 // field at [0] is left out.
                 DerTaggedObject basicOcspResponseDerObject = new DerTaggedObject(true, 1, basicOcspResponseDerSeq);
-                var array2 = new Asn1Encodable[1];
-                array2[0] = basicOcspResponseDerObject;
-                revocationValues = new DerSequence(array2);
+                revocationValues = new DerSequence(basicOcspResponseDerObject);
 
 
 
@@ -215,32 +213,24 @@ namespace ImzaDogrulamaKutuphanesi
 
 
                 DerObjectIdentifier aaOidCertRef = new DerObjectIdentifier(CERTIFICATE_REFS_ATTRIBUTE_OBJ_ID);
-                var array10 = new Asn1Encodable[1];
-                array10[0] = completeCertificateRefs;
-                Asn1EncodableVector aaVCertRef = new Asn1EncodableVector(array10);
+                Asn1EncodableVector aaVCertRef = new Asn1EncodableVector(completeCertificateRefs);
                 DerSet aSetCertRef = new DerSet(aaVCertRef);
                 Org.BouncyCastle.Asn1.Cms.Attribute attributeCertRef = new Org.BouncyCastle.Asn1.Cms.Attribute(aaOidCertRef, aSetCertRef);
 
 
                 DerObjectIdentifier aaOidRevocationRef = new DerObjectIdentifier(REVOCATION_REFS_ATTRIBUTE_OBJ_ID);
-                var array12 = new Asn1Encodable[1];
-                array12[0] = completeRevocationRefs;
-                Asn1EncodableVector aaVRevocationRef = new Asn1EncodableVector(array12);
+                Asn1EncodableVector aaVRevocationRef = new Asn1EncodableVector(completeRevocationRefs);
                 DerSet aSetRevocationRef = new DerSet(aaVRevocationRef);
                 Org.BouncyCastle.Asn1.Cms.Attribute attributeRevocationRef = new Org.BouncyCastle.Asn1.Cms.Attribute(aaOidRevocationRef, aSetRevocationRef);
 
 
                 DerObjectIdentifier aaOidCertVal = new DerObjectIdentifier(CERTIFICATE_VALUES_ATTRIBUTE_OBJ_ID);
-                var array14 = new Asn1Encodable[1];
-                array14[0] = certificateValues;
-                Asn1EncodableVector aaVCertVal = new Asn1EncodableVector(array14);
+                Asn1EncodableVector aaVCertVal = new Asn1EncodableVector(certificateValues);
                 DerSet aSetCertVal = new DerSet(aaVCertVal);
                 Org.BouncyCastle.Asn1.Cms.Attribute attributeCertVal = new Org.BouncyCastle.Asn1.Cms.Attribute(aaOidCertVal, aSetCertVal);
 
                 DerObjectIdentifier aaOidRevocationVal = new DerObjectIdentifier(REVOCATION_VALUES_ATTRIBUTE_OBJ_ID);
-                var array16 = new Asn1Encodable[1];
-                array16[0] = revocationValues;
-                Asn1EncodableVector aaVRevocationVal = new Asn1EncodableVector(array16);
+                Asn1EncodableVector aaVRevocationVal = new Asn1EncodableVector(revocationValues);
                 DerSet aSetRevocationVal = new DerSet(aaVRevocationVal);
                 Org.BouncyCastle.Asn1.Cms.Attribute attributeRevocationVal = new Org.BouncyCastle.Asn1.Cms.Attribute(aaOidRevocationVal, aSetRevocationVal);
 
@@ -287,8 +277,7 @@ namespace ImzaDogrulamaKutuphanesi
                 DerSet newUnsignedAttr = new DerSet(newUnsignedAttrsArr);
                 // Every field except the unsigned attributes is copied as is. Unsigned attributes
                 // are outside the signed data, so the encrypted digest stays valid.
-                SignerInfo mObNew = new SignerInfo(sinfo.SignerID, sinfo.DigestAlgorithm, sinfo.AuthenticatedAttributes, sinfo.DigestEncryptionAlgorithm, sinfo.EncryptedDigest, newUnsignedAttr);
-                return mObNew;
+                return new SignerInfo(sinfo.SignerID, sinfo.DigestAlgorithm, sinfo.AuthenticatedAttributes, sinfo.DigestEncryptionAlgorithm, sinfo.EncryptedDigest, newUnsignedAttr);
             }
             catch (System.Exception ex)
             {

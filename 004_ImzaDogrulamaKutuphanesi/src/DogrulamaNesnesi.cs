@@ -1351,8 +1351,7 @@ namespace ImzaDogrulamaKutuphanesi
                 WebClient wc = new WebClient();
                 byte[] crlBytes = wc.DownloadData(crlAddress);
                 X509CrlParser parser = new X509CrlParser();
-                Org.BouncyCastle.X509.X509Crl crl2 = parser.ReadCrl(crlBytes);
-                return crl2;
+                return parser.ReadCrl(crlBytes);
             }
             catch (Exception e)
             {

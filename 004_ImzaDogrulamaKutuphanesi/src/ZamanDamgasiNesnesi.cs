@@ -774,8 +774,7 @@ namespace ImzaDogrulamaKutuphanesi
 
                         string fullName = (string)certFTS.SubjectDN.GetValues(X509Name.CN)[0];
 
-                        ZamanDamgasiBilgileri temp = new ZamanDamgasiBilgileri(fullName, tst.TimeStampInfo.GenTime, certFTS);
-                        return temp;
+                        return new ZamanDamgasiBilgileri(fullName, tst.TimeStampInfo.GenTime, certFTS);
                     }
                 }
 
@@ -1238,8 +1237,7 @@ namespace ImzaDogrulamaKutuphanesi
 
                 string fullName = (string)tsCert.SubjectDN.GetValues(new DerObjectIdentifier("2.5.4.3"))[0];
 
-                ZamanDamgasiBilgileri temp = new ZamanDamgasiBilgileri(fullName, tst.TimeStampInfo.GenTime, tsCert);
-                return temp;
+                return new ZamanDamgasiBilgileri(fullName, tst.TimeStampInfo.GenTime, tsCert);
             }
             catch (Exception e)
             {
