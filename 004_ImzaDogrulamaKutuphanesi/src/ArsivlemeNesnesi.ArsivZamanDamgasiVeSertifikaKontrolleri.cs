@@ -568,7 +568,7 @@ namespace ImzaDogrulamaKutuphanesi
                     return null;
                 if (certSet.Count == 0)
                     return null;
-                bool flag = false;
+                bool leafInSet = false;
                 foreach (X509Certificate tempCert in certSet)
                 {
                     if (leafCert.SubjectDN.Equivalent(tempCert.SubjectDN))
@@ -585,7 +585,7 @@ namespace ImzaDogrulamaKutuphanesi
                         {
                             if (DogrulamaNesnesi.areByteArraysEqual(leafCert.GetEncoded(), tempCert.GetEncoded()))
                             {
-                                flag = true;
+                                leafInSet = true;
                             }
                         }
                     }
@@ -604,7 +604,7 @@ namespace ImzaDogrulamaKutuphanesi
                         }
                     }
                 }
-                if (flag)
+                if (leafInSet)
                     return leafCert;
                 return null;
             }
@@ -629,7 +629,7 @@ namespace ImzaDogrulamaKutuphanesi
                     IEnumerator en = tempCrls.GetEnumerator();
                     CertificateList crl = null;
                     CertificateList matchedCrl = null;
-                    bool flag = false;
+                    bool matched = false;
                     while (en.MoveNext())
                     {
                         crl = (CertificateList)en.Current;
@@ -637,10 +637,10 @@ namespace ImzaDogrulamaKutuphanesi
                         {
                             sortedCrls.Add(crl);
                             matchedCrl = crl;
-                            flag = true;
+                            matched = true;
                         }
                     }
-                    if (flag)
+                    if (matched)
                         tempCrls.Remove(matchedCrl);
                 }
                 return sortedCrls;

@@ -597,10 +597,10 @@ namespace ImzaDogrulamaKutuphanesi
                     //The same reference shall be computed for the certificate similarly to the same case in 
                     //the verification of ESS SigningCertificate in Appendix F.2.2.
                     bool referansKontrolu = false;
-                    Org.BouncyCastle.Asn1.Cms.Attribute sv2 = signer.SignedAttributes[new DerObjectIdentifier("1.2.840.113549.1.9.16.2.47")];
-                    if (sv2 != null)
+                    Org.BouncyCastle.Asn1.Cms.Attribute signingCertV2Attr = signer.SignedAttributes[new DerObjectIdentifier("1.2.840.113549.1.9.16.2.47")];
+                    if (signingCertV2Attr != null)
                     {
-                        DerSequence signCertV2 = (DerSequence)sv2.AttrValues[0];
+                        DerSequence signCertV2 = (DerSequence)signingCertV2Attr.AttrValues[0];
                         SigningCertificateV2 sicsV2 = Org.BouncyCastle.Asn1.Ess.SigningCertificateV2.GetInstance(signCertV2);
                         foreach (EssCertIDv2 essCertIdv2 in sicsV2.GetCerts())
                         {
@@ -627,11 +627,11 @@ namespace ImzaDogrulamaKutuphanesi
                     //ESSCertID structure. This means, that the countersigner has indeed countersigned the signer's signature value. 
                     //If the hash value is not identical then the client shall exit with the result that the signer's certificate does 
                     //not match the countersignature.
-                    Org.BouncyCastle.Asn1.Cms.Attribute sv3 = signer.SignedAttributes[new DerObjectIdentifier("1.2.840.113549.1.9.16.2.12")];
-                    if (sv3 != null)
+                    Org.BouncyCastle.Asn1.Cms.Attribute signingCertAttr = signer.SignedAttributes[new DerObjectIdentifier("1.2.840.113549.1.9.16.2.12")];
+                    if (signingCertAttr != null)
                     {
-                        DerSequence signCertV2 = (DerSequence)sv3.AttrValues[0];
-                        SigningCertificate sics = Org.BouncyCastle.Asn1.Ess.SigningCertificate.GetInstance(signCertV2);
+                        DerSequence signingCertSeq = (DerSequence)signingCertAttr.AttrValues[0];
+                        SigningCertificate sics = Org.BouncyCastle.Asn1.Ess.SigningCertificate.GetInstance(signingCertSeq);
                         foreach (EssCertID essCertId in sics.GetCerts())
                         {
                             IssuerSerial issuerSerial = essCertId.IssuerSerial;
@@ -767,8 +767,8 @@ namespace ImzaDogrulamaKutuphanesi
                     ContentInfo ci = signedData.ContentInfo;
 
                     Asn1InputStream sYapisi = new Asn1InputStream(ci.Content.GetDerEncoded());
-                    Asn1Sequence ass = (Asn1Sequence)sYapisi.ReadObject();
-                    Org.BouncyCastle.Asn1.Cms.SignedData asnSignedData = Org.BouncyCastle.Asn1.Cms.SignedData.GetInstance(ass);
+                    Asn1Sequence signedDataSeq = (Asn1Sequence)sYapisi.ReadObject();
+                    Org.BouncyCastle.Asn1.Cms.SignedData asnSignedData = Org.BouncyCastle.Asn1.Cms.SignedData.GetInstance(signedDataSeq);
                     Org.BouncyCastle.Asn1.Cms.SignedData newasnSignedData = new Org.BouncyCastle.Asn1.Cms.SignedData(asnSignedData.DigestAlgorithms, asnSignedData.EncapContentInfo, asnSignedData.Certificates, asnSignedData.CRLs, setOfSignerInfos);
 
                     //SignedData yapısı oluşturuldu.
@@ -946,8 +946,8 @@ namespace ImzaDogrulamaKutuphanesi
                 CmsSignedData signed = sonuc.getImzaCMSSignedData();
                 ContentInfo ci = signed.ContentInfo;
                 Asn1InputStream sYapisi = new Asn1InputStream(ci.Content.GetDerEncoded());
-                Asn1Sequence ass = (Asn1Sequence)sYapisi.ReadObject();
-                SignedData asnSignedData = Org.BouncyCastle.Asn1.Cms.SignedData.GetInstance(ass);
+                Asn1Sequence signedDataSeq = (Asn1Sequence)sYapisi.ReadObject();
+                SignedData asnSignedData = Org.BouncyCastle.Asn1.Cms.SignedData.GetInstance(signedDataSeq);
                 DerSequence dseq = (DerSequence)asnSignedData.SignerInfos[0];
                 SignerInfo sinfo = new SignerInfo(dseq);
                 DerSet authenticatedAttributes = (DerSet)sinfo.AuthenticatedAttributes;
@@ -987,8 +987,8 @@ namespace ImzaDogrulamaKutuphanesi
                 CmsSignedData signed = sonuc.getImzaCMSSignedData();
                 ContentInfo ci = signed.ContentInfo;
                 Asn1InputStream sYapisi = new Asn1InputStream(ci.Content.GetDerEncoded());
-                Asn1Sequence ass = (Asn1Sequence)sYapisi.ReadObject();
-                SignedData asnSignedData = Org.BouncyCastle.Asn1.Cms.SignedData.GetInstance(ass);
+                Asn1Sequence signedDataSeq = (Asn1Sequence)sYapisi.ReadObject();
+                SignedData asnSignedData = Org.BouncyCastle.Asn1.Cms.SignedData.GetInstance(signedDataSeq);
                 DerSequence dseq = (DerSequence)asnSignedData.SignerInfos[0];
                 SignerInfo sinfo = new SignerInfo(dseq);
                 return sinfo.DigestAlgorithm.ObjectID.Id;
@@ -1211,8 +1211,8 @@ namespace ImzaDogrulamaKutuphanesi
             for (int i = 0; i < kokZinciriByteDizileri.Count - 1; i++)
             {
                 X509CertificateParser certParser = new X509CertificateParser();
-                X509Certificate asd = certParser.ReadCertificate((Byte[])kokZinciriByteDizileri[i]);
-                Org.BouncyCastle.X509.X509Crl crl = downloadCRLForCertificate(asd);
+                X509Certificate zincirSertifikasi = certParser.ReadCertificate((Byte[])kokZinciriByteDizileri[i]);
+                Org.BouncyCastle.X509.X509Crl crl = downloadCRLForCertificate(zincirSertifikasi);
                 if (crl != null)
                 {
                     CrlByteArr.Add(crl.GetEncoded());
@@ -1346,8 +1346,8 @@ namespace ImzaDogrulamaKutuphanesi
         {
             try
             {
-                KontrolIslemleri.CRLIslemleri crlIslemlei = new KontrolIslemleri.CRLIslemleri();
-                String crlAddress = crlIslemlei.getCRLAddressFromCert(cert);
+                KontrolIslemleri.CRLIslemleri crlIslemleri = new KontrolIslemleri.CRLIslemleri();
+                String crlAddress = crlIslemleri.getCRLAddressFromCert(cert);
                 WebClient wc = new WebClient();
                 byte[] crlBytes = wc.DownloadData(crlAddress);
                 X509CrlParser parser = new X509CrlParser();
@@ -1424,9 +1424,9 @@ namespace ImzaDogrulamaKutuphanesi
                 DerSet actualSet = new DerSet(actualSignerInfos);
 
                 Org.BouncyCastle.Asn1.Cms.SignedData signedData = new Org.BouncyCastle.Asn1.Cms.SignedData(set, signedContentInfo, setOfCertificates, null, actualSet);
-                DerObjectIdentifier obe = new DerObjectIdentifier(CmsObjectIdentifiers.SignedData.Id);
+                DerObjectIdentifier signedDataOid = new DerObjectIdentifier(CmsObjectIdentifiers.SignedData.Id);
 
-                ContentInfo ci = new ContentInfo(obe, signedData);
+                ContentInfo ci = new ContentInfo(signedDataOid, signedData);
                 Byte[] csval = ci.GetDerEncoded();
                 return csval;
             }

@@ -476,13 +476,13 @@ namespace ImzaDogrulamaKutuphanesi
 
                         // A GeneralName is encoded as a context-tagged object. Re-parsing its DER
                         // exposes the tag so the raw content can be taken out.
-                        Org.BouncyCastle.Asn1.DerTaggedObject o2 = (Org.BouncyCastle.Asn1.DerTaggedObject)
+                        Org.BouncyCastle.Asn1.DerTaggedObject taggedName = (Org.BouncyCastle.Asn1.DerTaggedObject)
                             Org.BouncyCastle.Asn1.Asn1Object.FromByteArray(gn.GetDerEncoded());
 
                         // The tagging is implicit, so the content comes back as a plain octet
                         // string. For a URI it holds the IA5String bytes without their own header.
-                        Org.BouncyCastle.Asn1.DerOctetString o3 = (Org.BouncyCastle.Asn1.DerOctetString)o2.GetObject();
-                        byte[] bytesLDAP = o3.GetOctets();
+                        Org.BouncyCastle.Asn1.DerOctetString uriOctets = (Org.BouncyCastle.Asn1.DerOctetString)taggedName.GetObject();
+                        byte[] bytesLDAP = uriOctets.GetOctets();
 
                         char[] dizinAdresi = new char[bytesLDAP.Length];
                         // Array.Copy widens each byte into one char, for example 0x68 becomes 'h'.

@@ -982,9 +982,9 @@ namespace ImzaDogrulamaKutuphanesi
 
 
                 SecureRandom rnd = new SecureRandom();
-                byte[] ranDom = new byte[128 / 8];
-                rnd.NextBytes(ranDom);
-                Org.BouncyCastle.Math.BigInteger nonce = new Org.BouncyCastle.Math.BigInteger(ranDom);
+                byte[] nonceBytes = new byte[128 / 8];
+                rnd.NextBytes(nonceBytes);
+                Org.BouncyCastle.Math.BigInteger nonce = new Org.BouncyCastle.Math.BigInteger(nonceBytes);
                 if (nonce.CompareTo(Org.BouncyCastle.Math.BigInteger.Zero) < 0)
                 {
                     nonce = nonce.Negate();
@@ -1055,9 +1055,9 @@ namespace ImzaDogrulamaKutuphanesi
             try
             {
                 SecureRandom rnd = new SecureRandom();
-                byte[] ranDom = new byte[128 / 8];
-                rnd.NextBytes(ranDom);
-                Org.BouncyCastle.Math.BigInteger nonce = new Org.BouncyCastle.Math.BigInteger(ranDom);
+                byte[] nonceBytes = new byte[128 / 8];
+                rnd.NextBytes(nonceBytes);
+                Org.BouncyCastle.Math.BigInteger nonce = new Org.BouncyCastle.Math.BigInteger(nonceBytes);
                 if (nonce.CompareTo(Org.BouncyCastle.Math.BigInteger.Zero) < 0)
                 {
                     nonce = nonce.Negate();
@@ -1539,9 +1539,9 @@ namespace ImzaDogrulamaKutuphanesi
                 Console.WriteLine("SigValHash len = " + hashedSigVal.Length);
 
                 SecureRandom rnd = new SecureRandom();
-                byte[] ranDom = new byte[256 / 8];
-                rnd.NextBytes(ranDom);
-                Org.BouncyCastle.Math.BigInteger nonce = new Org.BouncyCastle.Math.BigInteger(ranDom);
+                byte[] nonceBytes = new byte[256 / 8];
+                rnd.NextBytes(nonceBytes);
+                Org.BouncyCastle.Math.BigInteger nonce = new Org.BouncyCastle.Math.BigInteger(nonceBytes);
                 if (nonce.CompareTo(Org.BouncyCastle.Math.BigInteger.Zero) < 0)
                 {
                     nonce = nonce.Negate();
@@ -1587,14 +1587,14 @@ namespace ImzaDogrulamaKutuphanesi
                     return null;
                 }
 
-                DerObjectIdentifier obI2 = new DerObjectIdentifier(ZamanDamgasiNesnesi.TIMESTAMP_ATTRIBUTE_ID);
+                DerObjectIdentifier timestampAttrOid = new DerObjectIdentifier(ZamanDamgasiNesnesi.TIMESTAMP_ATTRIBUTE_ID);
 
                 //encode the tsrresponse
                 Asn1Encodable[] tsEncodable = new Asn1Encodable[1];
                 tsEncodable[0] = tsrResponse.TimeStampToken.ToCmsSignedData().ContentInfo;
                 Asn1EncodableVector vecRev = new Asn1EncodableVector(tsEncodable);
                 DerSet attrValue = new DerSet(vecRev);
-                Org.BouncyCastle.Asn1.Cms.Attribute attr = new Org.BouncyCastle.Asn1.Cms.Attribute(obI2, attrValue);
+                Org.BouncyCastle.Asn1.Cms.Attribute attr = new Org.BouncyCastle.Asn1.Cms.Attribute(timestampAttrOid, attrValue);
 
                 ArrayList existingValues = new ArrayList();
 
@@ -1781,15 +1781,15 @@ namespace ImzaDogrulamaKutuphanesi
                 asn1Vect[4] = encBytesDOS;
 
                 Asn1EncodableVector asn1EnVect = new Asn1EncodableVector(asn1Vect);
-                DerSequence die = new DerSequence(asn1EnVect);
-                byte[] derEncBaytes = die.GetDerEncoded();
+                DerSequence identitySeq = new DerSequence(asn1EnVect);
+                byte[] derEncBaytes = identitySeq.GetDerEncoded();
 
                 StringBuilder sb = new StringBuilder();
                 for (int i = 0; i < derEncBaytes.Length; i++)
                 {
                     sb.Append(derEncBaytes[i].ToString("x2"));
                 }
-                string dupla = sb.ToString();
+                string identityHex = sb.ToString();
 
                 //istegi gonderelim
 
@@ -1798,7 +1798,7 @@ namespace ImzaDogrulamaKutuphanesi
                 hwReq.ContentType = "application/timestamp-query";
                 hwReq.ContentLength = tsReqBytes.Length;
                 hwReq.UserAgent = "UEKAE TSS Client";
-                hwReq.Headers["Identity"] = dupla + dupla;
+                hwReq.Headers["Identity"] = identityHex + identityHex;
 
                 hwReq.ServicePoint.Expect100Continue = e100c;
                 hwReq.KeepAlive = keepAlive;
