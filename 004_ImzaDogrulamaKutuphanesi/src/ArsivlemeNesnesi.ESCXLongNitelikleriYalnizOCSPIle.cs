@@ -15,7 +15,6 @@ using Org.BouncyCastle.Crypto.Parameters;
 using Org.BouncyCastle.Crypto.Digests;
 using Org.BouncyCastle.Crypto.Signers;
 using Org.BouncyCastle.Math;
-using List = System.Collections.ArrayList;
 using Org.BouncyCastle.X509.Store;
 using KontrolIslemleri;
 using Org.BouncyCastle.X509.Extension;
@@ -31,14 +30,14 @@ namespace ImzaDogrulamaKutuphanesi
         /// Returns null if the chain cannot be sorted, if the signer's OCSP response is missing, or
         /// if anything throws.
         /// </summary>
-        private SignerInfo updateSignerInfoForESCXLongUseOCSP(SignerInfo sinfo, X509Certificate signerCert, List eshsSertifikalari, byte[] imzaSahibiSertifikaOCSPCevabi, List eshsSertifikaOCSPCevaplari)
+        private SignerInfo updateSignerInfoForESCXLongUseOCSP(SignerInfo sinfo, X509Certificate signerCert, ArrayList eshsSertifikalari, byte[] imzaSahibiSertifikaOCSPCevabi, ArrayList eshsSertifikaOCSPCevaplari)
         {
             try
             {
                 // A null result means the issuer certificates do not form a chain from the signer.
                 // In that case an error code is set, so the caller can tell this case apart from
                 // the other null returns.
-                List sortedIssuerChain = sortIssuerChain(signerCert, eshsSertifikalari);
+                ArrayList sortedIssuerChain = sortIssuerChain(signerCert, eshsSertifikalari);
                 if (sortedIssuerChain == null)
                 {
                     escxLongHataKodu = ESCXLONG_OLUSTURULMADI_ESHS_SERTIFIKA_LISTESI_GECERSIZ;
@@ -46,7 +45,7 @@ namespace ImzaDogrulamaKutuphanesi
                 }
 
 
-                List certList = new List();
+                ArrayList certList = new ArrayList();
                 certList.Add(signerCert);
                 // The signer certificate is put first and the issuers follow in reverse of the
                 // sorted order. certList is not read again below. Only chain2 feeds the
@@ -57,7 +56,7 @@ namespace ImzaDogrulamaKutuphanesi
                 }
                 // chain2 holds only the issuers, so the signer certificate itself never appears in
                 // CompleteCertificateRefs or CertificateValues.
-                List chain2 = new List();
+                ArrayList chain2 = new ArrayList();
                 for (int i = sortedIssuerChain.Count - 1; i >= 0; i--)
                 {
                     chain2.Add(sortedIssuerChain[i]);
@@ -106,7 +105,7 @@ namespace ImzaDogrulamaKutuphanesi
 
 
 
-                List respList = new List();
+                ArrayList respList = new ArrayList();
                 IEnumerator en2 = eshsSertifikaOCSPCevaplari.GetEnumerator();
                 while (en2.MoveNext())
                 {
@@ -121,7 +120,7 @@ namespace ImzaDogrulamaKutuphanesi
                 // There is no reordering, so the order of the issuer responses is exactly the
                 // caller's order. The reference list and the value list must stay in that same
                 // order.
-                List ordered = respList;
+                ArrayList ordered = respList;
 
                 IEnumerator en = ordered.GetEnumerator();
                 int j = 1;
