@@ -5,6 +5,7 @@ using Org.BouncyCastle.Asn1.X509;
 using Org.BouncyCastle.Asn1.X509.Qualified;
 using Org.BouncyCastle.X509;
 using Org.BouncyCastle.X509.Extension;
+using ImzaDogrulamaKutuphanesi;
 
 namespace KontrolIslemleri
 {
@@ -23,10 +24,10 @@ namespace KontrolIslemleri
         {
             Asn1OctetString uzanti = sertifika.GetExtensionValue(X509Extensions.QCStatements);
             if (uzanti == null)
-                return 303;
+                return ArsivlemeNesnesi.NITELIKLI_DEGIL_QC_UZANTI_EKSIK;
             Asn1Sequence beyanlar = Asn1Sequence.GetInstance(X509ExtensionUtilities.FromExtensionValue(uzanti));
             if (beyanlar.Count == 0)
-                return 304;
+                return ArsivlemeNesnesi.NITELIKLI_DEGIL_QC_ACIKLAMA_EKSIK;
             bool etsi = false, btk = false;
             foreach (Asn1Encodable beyan in beyanlar)
             {
@@ -35,17 +36,17 @@ namespace KontrolIslemleri
                 else if (oid.Equals(BTK_NITELIKLI_OID)) btk = true;
             }
             if (!etsi)
-                return 301;
+                return ArsivlemeNesnesi.NITELIKLI_DEGIL_ETSI_OID_EKSIK;
             if (!btk)
-                return 302;
-            return 300;
+                return ArsivlemeNesnesi.NITELIKLI_DEGIL_BTK_OID_EKSIK;
+            return ArsivlemeNesnesi.NITELIKLI;
         }
 
         public int ilkeKontroluYap(X509Certificate sertifika)
         {
             Asn1OctetString uzanti = sertifika.GetExtensionValue(X509Extensions.CertificatePolicies);
             if (uzanti == null)
-                return 311;
+                return ArsivlemeNesnesi.ILKELER_UZANTISI_EKSIK;
             Asn1Sequence ilkeler = Asn1Sequence.GetInstance(X509ExtensionUtilities.FromExtensionValue(uzanti));
             foreach (Asn1Encodable ilke in ilkeler)
             {
@@ -59,19 +60,19 @@ namespace KontrolIslemleri
                         continue;
                     UserNotice bildirim = UserNotice.GetInstance(pq.Qualifier);
                     if (bildirim.ExplicitText != null && bildirim.ExplicitText.GetString().Contains(BTK_IBARESI))
-                        return 310;
+                        return ArsivlemeNesnesi.ILKELER_UYGUN;
                 }
             }
-            return 312;
+            return ArsivlemeNesnesi.ILKELER_BTK_IBARESI_EKSIK;
         }
 
         public int anahtarKullanimiKontroluYap(X509Certificate sertifika)
         {
             bool[] kullanim = sertifika.GetKeyUsage();
             if (kullanim == null)
-                return 322;
+                return ArsivlemeNesnesi.ANAHTAR_KULLANIMI_UZANTISI_EKSIK;
             // KeyUsage bit 1: nonRepudiation (contentCommitment)
-            return kullanim[1] ? 320 : 321;
+            return kullanim[1] ? ArsivlemeNesnesi.ANAHTAR_KULLANIMI_INKAR_EDILEMEZLIK_TAMAM : ArsivlemeNesnesi.ANAHTAR_KULLANIMI_INKAR_EDILEMEZLIK_EKSIK;
         }
     }
 }
