@@ -27,8 +27,8 @@ namespace ImzaDogrulamaKutuphanesi
 	{
 		private int minimumAnahtarUzunlugu= 2048;
 		private int zamanDamgasiGunLimiti= 30;
-		private string tsReqHashAlgorithm = "2.16.840.1.101.3.4.2.1";
-		private string referansOzetAlgoritmasi = "2.16.840.1.101.3.4.2.1";
+		private string tsReqHashAlgorithm = SHA_256;
+		private string referansOzetAlgoritmasi = SHA_256;
 
 		/// <summary>
 		/// Doğrulamaları verilen CRL nesnesindeki verilerle kontrol edip
