@@ -46,7 +46,7 @@ namespace ImzaDogrulamaKutuphanesi
                 // Only the first SignerInfo is read; the casts throw for other encodings and the
                 // exception path handles that.
                 DerSequence signer_infoSeq = (DerSequence)signed_data.SignerInfos[0];
-                SignerInfo firstSignerInfo = new SignerInfo((Asn1Sequence)signer_infoSeq);
+                SignerInfo firstSignerInfo = new SignerInfo(signer_infoSeq);
 
                 for (int k = 0; k < firstSignerInfo.UnauthenticatedAttributes.Count; k++)
                 {
@@ -107,7 +107,7 @@ namespace ImzaDogrulamaKutuphanesi
 
                 SignedData signed_data = SignedData.GetInstance(seq1);
                 DerSequence signer_infoSeq = (DerSequence)signed_data.SignerInfos[0];
-                SignerInfo firstSignerInfo = new SignerInfo((Asn1Sequence)signer_infoSeq);
+                SignerInfo firstSignerInfo = new SignerInfo(signer_infoSeq);
 
                 for (int k = 0; k < firstSignerInfo.UnauthenticatedAttributes.Count; k++)
                 {
@@ -214,7 +214,7 @@ namespace ImzaDogrulamaKutuphanesi
                 SignedData signed_data = SignedData.GetInstance(seq1);
                 DerSequence signer_infoSeq = (DerSequence)signed_data.SignerInfos[0];
 
-                SignerInfo firstSignerInfo = new SignerInfo((Asn1Sequence)signer_infoSeq);
+                SignerInfo firstSignerInfo = new SignerInfo(signer_infoSeq);
 
                 for (int k = 0; k < firstSignerInfo.UnauthenticatedAttributes.Count; k++)
                 {
@@ -230,9 +230,9 @@ namespace ImzaDogrulamaKutuphanesi
                         DerSequence ocspValsInRevVals = null;
                         DerSequence crlValsInRevVals = null;
 
-                        for (int j = 0; j < ((Asn1Sequence)revVals).Count; j++)
+                        for (int j = 0; j < revVals.Count; j++)
                         {
-                            DerTaggedObject tagged_obj = (DerTaggedObject)((Asn1Sequence)revVals)[j];
+                            DerTaggedObject tagged_obj = (DerTaggedObject)revVals[j];
 
                             if (tagged_obj.TagNo == 0)
                             {
@@ -251,7 +251,7 @@ namespace ImzaDogrulamaKutuphanesi
 
                             for (int i = 0; i < crlValsInRevVals.Count; i++)
                             {
-                                DerSequence crlInRevValUnparsed = (DerSequence)((Asn1Sequence)crlValsInRevVals)[i];
+                                DerSequence crlInRevValUnparsed = (DerSequence)crlValsInRevVals[i];
                                 CertificateList crlInRevValParsed = CertificateList.GetInstance(crlInRevValUnparsed);
                                 crlListInRevVals.Add(crlInRevValParsed);
                             }
@@ -261,7 +261,7 @@ namespace ImzaDogrulamaKutuphanesi
                         {
                             for (int i = 0; i < ocspValsInRevVals.Count; i++)
                             {
-                                DerSequence ocspInRevValUnparsed = (DerSequence)((Asn1Sequence)ocspValsInRevVals)[i];
+                                DerSequence ocspInRevValUnparsed = (DerSequence)ocspValsInRevVals[i];
                                 BasicOcspResponse ocspInRevValParsed = BasicOcspResponse.GetInstance(ocspInRevValUnparsed);
 
                                 System.Console.WriteLine("Checking OCSP resp");
@@ -285,7 +285,7 @@ namespace ImzaDogrulamaKutuphanesi
                         {
                             for (int i = 0; i < crlValsInRevVals.Count; i++)
                             {
-                                DerSequence crlInRevValUnparsed = (DerSequence)((Asn1Sequence)crlValsInRevVals)[i];
+                                DerSequence crlInRevValUnparsed = (DerSequence)crlValsInRevVals[i];
                                 CertificateList crlInRevValParsed = CertificateList.GetInstance(crlInRevValUnparsed);
 
                                 int crlCheckResult = checkCertWithGivenCRL(toBeValidatedCert, issuerCert, crlInRevValParsed, referansZaman);
@@ -342,7 +342,7 @@ namespace ImzaDogrulamaKutuphanesi
                 SignedData signed_data = SignedData.GetInstance(seq1);
                 DerSequence signer_infoSeq = (DerSequence)signed_data.SignerInfos[0];
 
-                SignerInfo firstSignerInfo = new SignerInfo((Asn1Sequence)signer_infoSeq);
+                SignerInfo firstSignerInfo = new SignerInfo(signer_infoSeq);
 
                 ArrayList certs_in_certs_value_attr = new ArrayList();
                 
@@ -522,7 +522,7 @@ namespace ImzaDogrulamaKutuphanesi
 
                 SignedData signed_data = SignedData.GetInstance(seq1);
                 DerSequence signer_infoSeq = (DerSequence)signed_data.SignerInfos[0];
-                SignerInfo firstSignerInfo = new SignerInfo((Asn1Sequence)signer_infoSeq);
+                SignerInfo firstSignerInfo = new SignerInfo(signer_infoSeq);
 
                 DerSequence ocspValsInRevVals = null;
                 DerSequence crlValsInRevVals = null;
@@ -544,9 +544,9 @@ namespace ImzaDogrulamaKutuphanesi
                         // Within RevocationValues, tag 0 holds the CRL values and tag 1 the OCSP
                         // values; other tags are ignored, and a repeated tag keeps the last one
                         // seen.
-                        for (int i = 0; i < ((Asn1Sequence)revVals).Count; i++)
+                        for (int i = 0; i < revVals.Count; i++)
                         {
-                            DerTaggedObject tagged_obj = (DerTaggedObject)((Asn1Sequence)revVals)[i];
+                            DerTaggedObject tagged_obj = (DerTaggedObject)revVals[i];
                             if (tagged_obj.TagNo == 0)
                             {
                                 crlValsInRevVals = (DerSequence)tagged_obj.GetObject();
@@ -569,7 +569,7 @@ namespace ImzaDogrulamaKutuphanesi
                 {
                     for (int i = 0; i < crlValsInRevVals.Count; i++)
                     {
-                        CertificateList crlInRevValParsed = CertificateList.GetInstance(((Asn1Sequence)crlValsInRevVals)[i]);
+                        CertificateList crlInRevValParsed = CertificateList.GetInstance(crlValsInRevVals[i]);
                         crlListInRevVals.Add(crlInRevValParsed);
                     }
                 }
@@ -579,7 +579,7 @@ namespace ImzaDogrulamaKutuphanesi
                 {
                     for (int i = 0; i < ocspValsInRevVals.Count; i++)
                     {
-                        BasicOcspResponse ocspInRevValParsed = BasicOcspResponse.GetInstance(((Asn1Sequence)ocspValsInRevVals)[i]);
+                        BasicOcspResponse ocspInRevValParsed = BasicOcspResponse.GetInstance(ocspValsInRevVals[i]);
                         ocspListInRevVals.Add(ocspInRevValParsed);
                     }
                 }
@@ -618,7 +618,7 @@ namespace ImzaDogrulamaKutuphanesi
                 
                 // One slot per reference; -1 marks a reference not yet claimed, and any other
                 // value is the index of the CRL or OCSP value that claimed it.
-                int[] validationObjIndexesThatAreUsed = new int[((Asn1Sequence)revocation_refs_der_seq).Count];
+                int[] validationObjIndexesThatAreUsed = new int[revocation_refs_der_seq.Count];
 
                 for (int i = 0; i < validationObjIndexesThatAreUsed.Length; i++)
                     validationObjIndexesThatAreUsed[i] = -1;
@@ -630,12 +630,12 @@ namespace ImzaDogrulamaKutuphanesi
                     Boolean crlMatched = false;
                     Boolean crlHashErrorFound = false;
 
-                    for (int j = 0; j < ((Asn1Sequence)revocation_refs_der_seq).Count; j++)
+                    for (int j = 0; j < revocation_refs_der_seq.Count; j++)
                     {
                         if (validationObjIndexesThatAreUsed[j] != -1)
                             continue;
 
-                        CrlOcspRef ocspRef = CrlOcspRef.GetInstance(((Asn1Sequence)revocation_refs_der_seq)[j]);
+                        CrlOcspRef ocspRef = CrlOcspRef.GetInstance(revocation_refs_der_seq[j]);
 
                         if (ocspRef.CrlIDs != null)
                         {
@@ -672,7 +672,7 @@ namespace ImzaDogrulamaKutuphanesi
                             // With fewer references than values, an unmatched CRL is reported as
                             // unmatched; otherwise every value had a reference slot available, so
                             // the failure is reported as a mismatch.
-                            if (((Asn1Sequence)revocation_refs_der_seq).Count < totalRevValObjCount) {
+                            if (revocation_refs_der_seq.Count < totalRevValObjCount) {
                                 return REV_REF_UNMATCHED_CRL;
                             }
                             else {
@@ -689,12 +689,12 @@ namespace ImzaDogrulamaKutuphanesi
                     Boolean ocspMatched = false;
                     Boolean ocspHashErrorFound = false;
 
-                    for (int j = 0; j < ((Asn1Sequence)revocation_refs_der_seq).Count; j++)
+                    for (int j = 0; j < revocation_refs_der_seq.Count; j++)
                     {
                         if (validationObjIndexesThatAreUsed[j] != -1)
                             continue;
 
-                        CrlOcspRef ocspRef = CrlOcspRef.GetInstance(((Asn1Sequence)revocation_refs_der_seq)[j]);
+                        CrlOcspRef ocspRef = CrlOcspRef.GetInstance(revocation_refs_der_seq[j]);
 
                         if (ocspRef.OcspIDs != null)
                         {
@@ -728,7 +728,7 @@ namespace ImzaDogrulamaKutuphanesi
                             return REV_REF_MISMATCH_OCSP;
                         }
                         else {
-                            if (((Asn1Sequence)revocation_refs_der_seq).Count < totalRevValObjCount) {
+                            if (revocation_refs_der_seq.Count < totalRevValObjCount) {
                                 return REV_REF_UNMATCHED_OCSP;
                             }
                             else {
@@ -741,7 +741,7 @@ namespace ImzaDogrulamaKutuphanesi
                 // A reference that no value in RevocationValues matched is accepted only when its certificate
                 // carries the OCSP no-check extension, or has no CRL address and verifies.
 
-                for (int i = 0; i < ((Asn1Sequence)revocation_refs_der_seq).Count; i++)
+                for (int i = 0; i < revocation_refs_der_seq.Count; i++)
                 {
                     X509Certificate certToBeValidated = null;
 

@@ -546,7 +546,7 @@ namespace ImzaDogrulamaKutuphanesi
 
                 DerSequence newSignerInfo = new DerSequence(arrNewVals);
 
-                SignerInfo newSi = new SignerInfo((Asn1Sequence)newSignerInfo);
+                SignerInfo newSi = new SignerInfo(newSignerInfo);
 
                 return newSi;
             }

@@ -336,7 +336,7 @@ namespace ImzaDogrulamaKutuphanesi
 
 				CRLIslemleri crlIslemleri = new CRLIslemleri();
 				
-				return crlIslemleri.verilenCrlIleKontrolYap((byte[])crl.GetDerEncoded(), cert, issuerCert, referansZaman);
+				return crlIslemleri.verilenCrlIleKontrolYap(crl.GetDerEncoded(), cert, issuerCert, referansZaman);
 			}
 			catch (Exception e)
 			{

@@ -399,7 +399,7 @@ namespace ImzaDogrulamaKutuphanesi
                 Asn1Sequence seq = (Asn1Sequence) asn1is.ReadObject();
                 SignedData sd = SignedData.GetInstance(seq);
                 DerSequence ds = (DerSequence)sd.SignerInfos[0];
-                SignerInfo sif = new SignerInfo((Asn1Sequence)ds);
+                SignerInfo sif = new SignerInfo(ds);
 
                 SignerInfo newSI = updateSignerInfoForESCXLong(sif, imzaSahibiSertifikasi, eshsSertifikaByteDizileri, imzaSahibiSertifikaOCSPCevabi, imzaSahibiSertifikaCRLBytes, eshsCRLByteDizileri);
 
@@ -514,7 +514,7 @@ namespace ImzaDogrulamaKutuphanesi
                 Asn1Sequence seq = (Asn1Sequence)asn1is.ReadObject();
                 SignedData sd = SignedData.GetInstance(seq);
                 DerSequence ds = (DerSequence)sd.SignerInfos[0];
-                sif = new SignerInfo((Asn1Sequence)ds);
+                sif = new SignerInfo(ds);
 
                 SertifikaBilgileri sb = DogrulamaNesnesi.imzaSahibiSertifikaBilgileriniAl(imzaBytes);
                 X509CertificateParser sertParser = new X509CertificateParser();
@@ -703,7 +703,7 @@ namespace ImzaDogrulamaKutuphanesi
                         Asn1Sequence tmpSeq = (Asn1Sequence)tmpAsn1is.ReadObject();
                         SignedData tmpSd = SignedData.GetInstance(tmpSeq);
                         DerSequence tmpDs = (DerSequence)tmpSd.SignerInfos[0];
-                        SignerInfo tmpSif = new SignerInfo((Asn1Sequence)tmpDs);
+                        SignerInfo tmpSif = new SignerInfo(tmpDs);
 
                         counterSignerinfo = updateCounterSignatureOnSignerInfo(tmpSif, counterSignerinfo);
                     }
@@ -713,7 +713,7 @@ namespace ImzaDogrulamaKutuphanesi
                     Asn1Sequence seqq = (Asn1Sequence)asn1iss.ReadObject();
                     SignedData sdd = SignedData.GetInstance(seqq);
                     DerSequence dss = (DerSequence)sdd.SignerInfos[0];
-                    SignerInfo siff = new SignerInfo((Asn1Sequence)dss);
+                    SignerInfo siff = new SignerInfo(dss);
 
                     // The outer signature of the original data is updated last, with the whole
                     // rebuilt counter-signature chain. Its digest algorithms, content and
