@@ -313,7 +313,7 @@ namespace ImzaDogrulamaKutuphanesi
                 OCSPIslemleri ocspIslemleri = new OCSPIslemleri();
                 // The loaded roots are also handed to OCSP as the ESHS list. If
                 // dizindenKokleriYukle was never called, kokler is null here.
-                ocspIslemleri.eshsSertifikaListesiYukle((ArrayList)kokler);
+                ocspIslemleri.eshsSertifikaListesiYukle(kokler);
 
                 return ocspIslemleri.sertifikaOCSPSorgusuYapTumCevabiVer(imzaSahibiSertifikasi, eshsSertifikasi);
             }
@@ -546,7 +546,7 @@ namespace ImzaDogrulamaKutuphanesi
                 }
 
                 OCSPIslemleri ocspIslemleri = new OCSPIslemleri();
-                ocspIslemleri.eshsSertifikaListesiYukle((ArrayList)kokler);
+                ocspIslemleri.eshsSertifikaListesiYukle(kokler);
 
                 ArrayList ocspOrCrlResponses = new ArrayList();
                 ArrayList revValuesArr = new ArrayList();

@@ -302,7 +302,7 @@ namespace ImzaDogrulamaKutuphanesi
                     {
                         //OCSP kontrolü yapılması isteniyor ise
                         KontrolIslemleri.OCSPIslemleri ocspIslemleri = new KontrolIslemleri.OCSPIslemleri();
-                        ocspIslemleri.eshsSertifikaListesiYukle((ArrayList)kokler);
+                        ocspIslemleri.eshsSertifikaListesiYukle(kokler);
                         ocspIslemleri.setOcspHashAlgorithm(ocspHashAlgorithm);
                         if (imzaZamaniKullan) dogrulamaSonucu = ocspIslemleri.sertifikaOCSPSorgusuYap(imzaSahibiSertifika, varsayilanESHSSertifikasi, imzaZamani);
                         else dogrulamaSonucu = ocspIslemleri.sertifikaOCSPSorgusuYap(imzaSahibiSertifika, varsayilanESHSSertifikasi);
@@ -1024,7 +1024,7 @@ namespace ImzaDogrulamaKutuphanesi
             {
                 KontrolIslemleri.OCSPIslemleri ocspIslemleri = new KontrolIslemleri.OCSPIslemleri();
                 ocspIslemleri.setCevapSertifikasiCevrimiciKontrol(checkOcspCertWithCRL);
-                ocspIslemleri.eshsSertifikaListesiYukle((ArrayList)kokler);
+                ocspIslemleri.eshsSertifikaListesiYukle(kokler);
                 return ocspIslemleri.sertifikaOCSPSorgusuYap(sonuc.getImzaSahibiSertifika(), sonuc.getESHSSertifikasi());
             }
             catch (Exception e)
