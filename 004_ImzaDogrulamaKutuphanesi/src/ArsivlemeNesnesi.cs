@@ -522,8 +522,8 @@ namespace ImzaDogrulamaKutuphanesi
 
                 // A null result means no issuer chain could be built from the loaded roots for the
                 // signer certificate.
-                ArrayList eshsSertifikaByteDizileri = sortIssuerChain(imzaSahibiSertifikasi, kokler);
-                if (eshsSertifikaByteDizileri == null)
+                ArrayList eshsSertifikalari = sortIssuerChain(imzaSahibiSertifikasi, kokler);
+                if (eshsSertifikalari == null)
                 {
                     escxLongHataKodu = ESCXLONG_OLUSTURULMADI_ESHS_SERTIFIKA_LISTESI_GECERSIZ;
                     return null;
@@ -534,15 +534,15 @@ namespace ImzaDogrulamaKutuphanesi
                 // returns the chain root-first, which is why it is walked backwards.
                 ArrayList remainingChain = new ArrayList();
                 remainingChain.Add(imzaSahibiSertifikasi);
-                for (int i = eshsSertifikaByteDizileri.Count - 1; i >= 0; i--)
+                for (int i = eshsSertifikalari.Count - 1; i >= 0; i--)
                 {
-                    remainingChain.Add(eshsSertifikaByteDizileri[i]);
+                    remainingChain.Add(eshsSertifikalari[i]);
                 }
 
                 ArrayList sortedRemainingChain = new ArrayList();
-                for (int i = eshsSertifikaByteDizileri.Count - 1; i >= 0; i--)
+                for (int i = eshsSertifikalari.Count - 1; i >= 0; i--)
                 {
-                    sortedRemainingChain.Add(eshsSertifikaByteDizileri[i]);
+                    sortedRemainingChain.Add(eshsSertifikalari[i]);
                 }
 
                 OCSPIslemleri ocspIslemleri = new OCSPIslemleri();
