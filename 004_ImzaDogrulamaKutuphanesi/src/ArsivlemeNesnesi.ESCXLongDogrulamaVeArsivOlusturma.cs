@@ -215,12 +215,12 @@ namespace ImzaDogrulamaKutuphanesi
                         // can work with the responder and issuer certificates from that list.
                         ocspIslemleri.eshsSertifikaListesiYukle(kokler);
 
-                        int ocpsResponse = ocspIslemleri.sertifikaOCSPSorgusuYap(imzaSahibiKok, imzaSahibiKok, zaman);
+                        int ocspResponse = ocspIslemleri.sertifikaOCSPSorgusuYap(imzaSahibiKok, imzaSahibiKok, zaman);
 
                         // Results 60 and 61 mean that OCSP could not be used for the root, so the
                         // code falls back to a CRL check. For the CRL check, both "valid" and 121
                         // are accepted.
-                        if (ocpsResponse == OCSP_ADRESI_BULUNAMADI || ocpsResponse == OCSP_BAGLANTISI_KURULAMADI) //sertifikada ocsp bilgisi yoksa ocsp sorgulanamaz
+                        if (ocspResponse == OCSP_ADRESI_BULUNAMADI || ocspResponse == OCSP_BAGLANTISI_KURULAMADI) //sertifikada ocsp bilgisi yoksa ocsp sorgulanamaz
                         {
                             CRLIslemleri crlIslemleri = new CRLIslemleri();
                             int crlResponse = crlIslemleri.sertifikaCrlKontroluYap(imzaSahibiKok, imzaSahibiKok, zaman);
@@ -232,10 +232,10 @@ namespace ImzaDogrulamaKutuphanesi
                                 escxlongDogrulamaHataMesaji = getMessageForRevocationCheckResult(crlResponse, imzaSahibiKok);
                                 return ESCXLONG_DOGRULAMA_SERTIFIKA_ZINCIRINDE_GECERSIZ_SERTIFIKA;
                             }
-                        } else if (ocpsResponse != OCSP_SERTIFIKA_GECERLI) {
-                            kokCevrimiciIptalKontrolSonucu = ocpsResponse;
-                            iptalKontrolDurumuKodu = ocpsResponse;
-                            escxlongDogrulamaHataMesaji = getMessageForRevocationCheckResult(ocpsResponse, imzaSahibiKok);
+                        } else if (ocspResponse != OCSP_SERTIFIKA_GECERLI) {
+                            kokCevrimiciIptalKontrolSonucu = ocspResponse;
+                            iptalKontrolDurumuKodu = ocspResponse;
+                            escxlongDogrulamaHataMesaji = getMessageForRevocationCheckResult(ocspResponse, imzaSahibiKok);
                             return ESCXLONG_DOGRULAMA_SERTIFIKA_ZINCIRINDE_GECERSIZ_SERTIFIKA;
                         }
 
